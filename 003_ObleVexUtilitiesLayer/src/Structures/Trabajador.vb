@@ -1,0 +1,81 @@
+Namespace Structures
+    Public Class Trabajador
+        Public Property Empresa As Integer
+        Public Property EmpresaName As String
+        Public Property Trabajador As String
+        Public Property TrabajadorName As String
+        Public Property Departamento As Integer
+        Public Property DepartamentoName As String
+        Public Property Seccion As Integer
+        Public Property SeccionName As String
+        Public Property Categoria As Integer
+        Public Property CategoriaName As String
+        ''' <summary>
+        ''' Long, unlike the Integer TerminalId on Terminal.
+        ''' </summary>
+        Public Property UserTerminal As Long
+
+        ''' <summary>
+        ''' Values that were never set still format, e.g. 5 with no name gives "5 - ".
+        ''' </summary>
+        Public ReadOnly Property EmpresaToString As String
+            Get
+                Return String.Format("{0} - {1}", Empresa, EmpresaName)
+            End Get
+        End Property
+
+        Public ReadOnly Property TrabajadorToString As String
+            Get
+                Return String.Format("{0} - {1}", Trabajador, TrabajadorName)
+            End Get
+        End Property
+
+        Public ReadOnly Property DepartamentoToString As String
+            Get
+                Return String.Format("{0} - {1}", Departamento, DepartamentoName)
+            End Get
+        End Property
+
+        Public ReadOnly Property SeccionToString As String
+            Get
+                Return String.Format("{0} - {1}", Seccion, SeccionName)
+            End Get
+        End Property
+
+        Public ReadOnly Property CategoriaToString As String
+            Get
+                Return String.Format("{0} - {1}", Categoria, CategoriaName)
+            End Get
+        End Property
+
+
+        Public Property FotoBase64 As String
+        ''' <summary>
+        ''' Uses the same Departamento = 1 test as ReadTarj_IsCorrect, so change both together.
+        ''' Otherwise the colour and the result can disagree.
+        ''' </summary>
+        Public ReadOnly Property ReadTarj_ResultColor As System.Drawing.Color
+            Get
+                If Departamento = 1 Then
+                    Return Drawing.Color.DarkGreen
+                Else
+                    Return Drawing.Color.Coral
+                End If
+            End Get
+        End Property
+
+        Public ReadOnly Property ReadTarj_IsCorrect As Boolean
+            Get
+                Return (Departamento = 1)
+            End Get
+        End Property
+
+
+        ''' <summary>
+        ''' Returns Nothing when TrabajadorName is unset, so display bindings show blank.
+        ''' </summary>
+        Public Overrides Function ToString() As String
+            Return TrabajadorName
+        End Function
+    End Class
+End Namespace
