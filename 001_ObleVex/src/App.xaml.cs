@@ -17,12 +17,12 @@ namespace ObleVex
         {
             InitializeComponent();
 
-            if (string.IsNullOrEmpty(SelnoviaConfig.Cultura)) SelnoviaConfig.Cultura = "es";
+            if (string.IsNullOrEmpty(AdvConfig.Cultura)) AdvConfig.Cultura = "es";
             AppUtilities.CultureCheck();
             // Every web-service debug message reaches the user as an error dialog; the handler is
             // never detached, which holds only because App lives for the whole process.
             IxtaTec.DebugMessage += IxtaTec_DebugMessage;
-            AppBase.TipoCnn = SelnoviaConfig.TipoConecc;
+            AppBase.TipoCnn = AdvConfig.TipoConecc;
 
             // Forces the light theme whatever the device setting.
             Current.UserAppTheme = OSAppTheme.Light;

@@ -184,9 +184,9 @@ namespace ObleVex.Code
 			// TipoCnn 1 selects the Web API interface. Any other value uses the web service, and
 			// the second argument tells it whether the app runs on OSX.
 			if (AppBase.TipoCnn == 1)
-				ws.ConectarAPI(SelnoviaConfig.HostWS);
+				ws.ConectarAPI(AdvConfig.HostWS);
 			else
-				ws.Conectar(SelnoviaConfig.HostWS, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
+				ws.Conectar(AdvConfig.HostWS, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
 
 			return ws;
 		}
@@ -203,7 +203,7 @@ namespace ObleVex.Code
 				// This always uses the web service interface and ignores TipoCnn. Any exception
 				// gives false.
 				IxtaTec ws = new IxtaTec();
-				ws.Conectar(SelnoviaConfig.HostWS, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
+				ws.Conectar(AdvConfig.HostWS, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
 
 				res = await ws.GetFechaHora();
 			}
@@ -236,8 +236,8 @@ namespace ObleVex.Code
 				// The address and connection type are written to the global config before the
 				// test, so later calls to GetConnectedWS use this address even if the test fails.
 				// A failure falls back to the web service and resets the type to 0.
-				SelnoviaConfig.TipoConecc = 1;
-				SelnoviaConfig.HostWS = url;
+				AdvConfig.TipoConecc = 1;
+				AdvConfig.HostWS = url;
 				try
 				{
 					await ws.GetFechaHora();
@@ -252,7 +252,7 @@ namespace ObleVex.Code
 					// address under test and not to the previous one.
 					await AddLog(ex);
 					ws.Conectar(url, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
-					SelnoviaConfig.TipoConecc = 0;
+					AdvConfig.TipoConecc = 0;
 					try
 					{
 						await ws.GetFechaHora();
@@ -336,7 +336,7 @@ namespace ObleVex.Code
 						if (AppBase.gUsuario == null)
 							throw new Exception("No se ha definido el usuario. Por favor, desconecte y vuelva a conectar al sistema.");
 
-						if (await ws.Notes_AddReplica(sol.Id, dialog.Texto, string.Empty, AppBase.gUsuario.UserId, modo_supervisor && dialog.Condicion ? Solicitud.Estado_Solicitud.ANADIENDO_NOTAS_SUPER : Solicitud.Estado_Solicitud.ANADIENDO_NOTAS))
+						if (await ws.Notes_AddReplica(sol.Id, dialog.Texto, string.Empty, AppBase.gUsuario.UserId, modo_supervisor && dialog.Condicion ? Solicitud.Estado_Solicitud.NotaFinalizada : Solicitud.Estado_Solicitud.Nota))
 							ok = true;
 						else
 							throw new Exception("Se produjo un error al agregar la respuesta. Por favor, póngase en contacto con su distribuidor.");
@@ -376,7 +376,7 @@ namespace ObleVex.Code
 
 						if (modo_supervisor)
 						{
-							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.ACEPTADA, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
+							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.Aceptada, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
 								ok = true;
 							else
 								throw new Exception("Se produjo un error al aceptar la solicitud. Por favor, póngase en contacto con su distribuidor.");
@@ -414,7 +414,7 @@ namespace ObleVex.Code
 						// data. Any other user withdraws the request with Propuestas_Cancelar.
 						if (modo_supervisor)
 						{
-							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.RECHAZADA, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
+							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.Rechazada, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
 								ok = true;
 							else
 								throw new Exception("Se produjo un error al cancelar la solicitud. Por favor, póngase en contacto con su distribuidor.");
@@ -454,7 +454,7 @@ namespace ObleVex.Code
 						if (AppBase.gUsuario == null)
 							throw new Exception("No se ha definido el usuario. Por favor, desconecte y vuelva a conectar al sistema.");
 
-						if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.RECHAZADA_DOCUMENTO, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
+						if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.PendienteDoc, dialog.Texto, AppBase.gUsuario.SupervisoresOf, AppBase.gUsuario.UserId, AppBase.gUsuario.SupervisorDirecto))
 							ok = true;
 						else
 							throw new Exception("Se produjo un error al cancelar la solicitud. Por favor, póngase en contacto con su distribuidor.");
@@ -487,12 +487,12 @@ namespace ObleVex.Code
 						if (AppBase.gUsuario == null)
 							throw new Exception("No se ha definido el usuario. Por favor, desconecte y vuelva a conectar al sistema.");
 
-						// Only a non-supervisor reply sends the request back to CREADA, with -1
+						// Only a non-supervisor reply sends the request back to Espera, with -1
 						// and false as the user and direct-supervisor values. A supervisor sees
 						// the dialog but always gets false.
 						if (!modo_supervisor)
 						{
-							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.CREADA, dialog.Texto, AppBase.gUsuario.SupervisoresOf, -1, false))
+							if (await ws.Propuestas_ChangeEstado(sol.Id, Solicitud.Estado_Solicitud.Espera, dialog.Texto, AppBase.gUsuario.SupervisoresOf, -1, false))
 								ok = true;
 							else
 								throw new Exception("Se produjo un error al aceptar la solicitud. Por favor, póngase en contacto con su distribuidor.");
@@ -717,9 +717,9 @@ namespace ObleVex.Code
 
 		public static void CultureCheck()
 		{
-			// SelnoviaConfig.Cultura must be a valid culture name, or the CultureInfo constructor
+			// AdvConfig.Cultura must be a valid culture name, or the CultureInfo constructor
 			// throws.
-			CultureInfo cultureInfo = new CultureInfo(SelnoviaConfig.Cultura);
+			CultureInfo cultureInfo = new CultureInfo(AdvConfig.Cultura);
 
 			// Only the UI culture of the current thread is changed. Number and date formatting
 			// keep the current culture.

@@ -43,7 +43,7 @@ namespace ObleVex.ViewModels
                     // Non-numeric or out-of-range text throws here, and nothing in this method
                     // catches it.
                     int xVal = Convert.ToInt32(res.Texto);
-                    bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.Zonax, xVal);
+                    bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.AforoMax, xVal);
 
                     if (isOk)
                     {
@@ -71,7 +71,7 @@ namespace ObleVex.ViewModels
                 else
                 {
                     int xVal = Convert.ToInt32(res.Texto);
-                    bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.ZonaDentro, xVal);
+                    bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.AforoActual, xVal);
 
                     if (isOk)
                     {

@@ -4,7 +4,6 @@ using ObleVex.UtilitiesLayer.Lordanix.UtilitiesMobile;
 using ObleVex.UtilitiesLayer.Lordanix.UtilitiesMobile.WS;
 using ObleVex.UtilitiesLayer.Code;
 using ObleVex.UtilitiesLayer.Structures;
-using ObleVex.UtilitiesLayer.Structures.Fichar;
 using System;
 using System.Collections.ObjectModel;
 using System.Threading.Tasks;

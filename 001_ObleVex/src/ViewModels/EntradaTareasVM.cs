@@ -526,13 +526,13 @@ namespace ObleVex.ViewModels
         #endregion //Incidencias
 
         /// <summary>
-        /// This property and the label texts below raise no change notification, so a bound view
-        /// will not pick up changes made after binding.
+        /// These two raise no change notification, so a bound view will not pick up changes made
+        /// after binding.
         /// </summary>
         public bool IncidenciaVisible { get; set; }
         public string TextoButtonEnviar { get; set; }
 
-        public ICommand cmdAddMarcajeTarea;
+        public ICommand cmdAddMarcajeTarea { get; set; }
         public ICommand Commandss;
 
         public EntradaTareasVM()
@@ -543,8 +543,24 @@ namespace ObleVex.ViewModels
             cmdAddMarcajeTarea = new Command(async (x) =>  await AddMarcajeTarea(Convert.ToString(x)));
         }
 
-        public string TextolblPosicion { get; set; }
-        public string TextolblInfo { get; set; }
+        private string _textolblPosicion;
+        public string TextolblPosicion
+        {
+            get { return _textolblPosicion; }
+            set { _textolblPosicion = value; OnPropertyChanged("TextolblPosicion"); }
+        }
+        private string _textolblInfo;
+        public string TextolblInfo
+        {
+            get { return _textolblInfo; }
+            set { _textolblInfo = value; OnPropertyChanged("TextolblInfo"); }
+        }
+        private Color _foreColorlblInfo = Color.Default;
+        public Color ForeColorlblInfo
+        {
+            get { return _foreColorlblInfo; }
+            set { _foreColorlblInfo = value; OnPropertyChanged("ForeColorlblInfo"); }
+        }
         public bool IsEnvioError = false;
         /// <summary>
         /// tipoMov starts as "E", which is the entry movement code.
@@ -737,7 +753,7 @@ namespace ObleVex.ViewModels
             List<Project_Marcaje> lista;
             if (Tipo == "R")
             {
-                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Las_cerradas);
+                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimatareaCerrada);
                 if(lista == null || lista.Count == 0)
                 {
                     AppUtilities.Mensajes_Error("No se han encontrado tareas.", "Error");
@@ -749,14 +765,14 @@ namespace ObleVex.ViewModels
                     string sMensjeandDatos = GetFullNameTarea(lista[0]);
                     if(await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea reabrir la siguiente tarea ?\n{sMensjeandDatos}", "Brightline Labs"))
                     {
-                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Las_cerradas, lista[0].Id.ToString());
+                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimatareaCerrada, lista[0].Id.ToString());
                     }
                 }
             }
             else if (Tipo == "U")
             {
                 
-                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Las_abiertas);
+                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimaTareaAbierta);
                 if (lista == null || lista.Count == 0)
                 {
                     AppUtilities.Mensajes_Error("No se han encontrado tareas.", "Error");
@@ -766,7 +782,7 @@ namespace ObleVex.ViewModels
                     string sMensjeandDatos = GetFullNameTarea(lista[0]);
                     if (await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea cerrar la siguiente tarea ?\n{sMensjeandDatos}", "Brightline Labs"))
                     {
-                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Las_abiertas, lista[0].Id.ToString());
+                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimaTareaAbierta, lista[0].Id.ToString());
                     }
                 }
             }
@@ -775,7 +791,7 @@ namespace ObleVex.ViewModels
                 
                 // Unlike R and U, the T case acts on every returned task at once. Their Ids go to
                 // the service as a single comma-separated string, for example "12,15,20".
-                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Tareas_mismo_dia);
+                lista = await ws.Project_LastTareaInfo(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.TodasTareasAbiertas);
                 if (lista == null || lista.Count == 0)
                 {
                     AppUtilities.Mensajes_Error("No se han encontrado tareas.", "Error");
@@ -790,7 +806,7 @@ namespace ObleVex.ViewModels
 
                     if (await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea cerrar la(s) siguiente(s) tarea(s) ?\n{sbTareas.ToString()}", "Brightline Labs"))
                     {
-                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.Tareas_mismo_dia
+                        ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.TodasTareasAbiertas
                             , string.Join(",", lista.Select(x => x.Id.ToString()).ToArray()));
                     }
 

@@ -176,6 +176,7 @@ namespace ObleVex.ViewModels
         public string TextoButtonEnviar { get; set; }
         public string TextolblPosicion { get; set; }
         public string TextolblInfo { get; set; }
+        public Color ForeColorlblInfo { get; set; }
 
     }
 }

@@ -118,6 +118,7 @@ namespace ObleVex.ViewModels
         public string TextoButtonEnviar { get; set; }
         public string TextolblPosicion { get; set; }
         public string TextolblInfo { get; set; }
+        public Color ForeColorlblInfo { get; set; }
         public bool MarcajeSoloEdit { get; set; }
         public Marcaje MarcajeToEdit { get; set; }
 

@@ -273,9 +273,9 @@ namespace ObleVex.ViewModels
             Marcados_saved = new List<string>();
             // Saved marks count only on the day they were written; keys from an earlier day are
             // ignored.
-            if (SelnoviaConfig.VIS_FechaMarcados.ToString("yyyyMMdd").Equals(DateTime.Now.ToString("yyyyMMdd")))
+            if (AdvConfig.VIS_FechaMarcados.ToString("yyyyMMdd").Equals(DateTime.Now.ToString("yyyyMMdd")))
             {
-                var clavesm = SelnoviaConfig.VIS_ClavesMarcados;
+                var clavesm = AdvConfig.VIS_ClavesMarcados;
                 if (!string.IsNullOrWhiteSpace(clavesm))
                 {
                     // Keys are joined with '#', so a key that contains '#' will not round-trip.
@@ -308,8 +308,8 @@ namespace ObleVex.ViewModels
                     }
                     Marcados_saved.Add(clave);
                 }
-                SelnoviaConfig.VIS_ClavesMarcados = clavesm;
-                SelnoviaConfig.VIS_FechaMarcados = DateTime.Now;
+                AdvConfig.VIS_ClavesMarcados = clavesm;
+                AdvConfig.VIS_FechaMarcados = DateTime.Now;
             }
 
         }
@@ -383,7 +383,7 @@ namespace ObleVex.ViewModels
             }
 
             // Stores the program key as a side effect each time the list is filtered.
-            SelnoviaConfig.EMER_Aplicacion = ProgramaSelected.Key;
+            AdvConfig.EMER_Aplicacion = ProgramaSelected.Key;
 
             switch (tipoSel.Key)
             {

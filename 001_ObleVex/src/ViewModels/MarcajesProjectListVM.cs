@@ -63,7 +63,7 @@ namespace ObleVex.ViewModels
             // any range the user picked.
             FechaIni = DateTime.Now.Date.AddDays(-7);
             FechaFin = DateTime.Now.Date;
-            return await search(xEmp, xTrab, IxtaTec.GetLastTareaInfoTipoEnum.LastTareaFaseOpened);
+            return await search(xEmp, xTrab, IxtaTec.GetLastTareaInfoTipoEnum.TodasTareasAbiertasYCerradasUlt7dias);
         }
 
         public async Task<bool> BtnBuscar()
@@ -187,12 +187,12 @@ namespace ObleVex.ViewModels
                 if (isOpen)
                 {
                     txt = Forms.Resx.AppResources.Abrir.ToLower();
-                    tipo = IxtaTec.GetLastTareaInfoTipoEnum.SetLastTareaFase_Open;
+                    tipo = IxtaTec.GetLastTareaInfoTipoEnum.UltimatareaCerrada;
                 }
                 else
                 {
                     txt = Forms.Resx.AppResources.Cerrar.ToLower();
-                    tipo = IxtaTec.GetLastTareaInfoTipoEnum.SetLastTareaFase_Close;
+                    tipo = IxtaTec.GetLastTareaInfoTipoEnum.UltimaTareaAbierta;
                 }
                 bool confirm = await Code.AppUtilities.Mensajes_PreguntaSiNoAsync(string.Format(Forms.Resx.AppResources.Proj_WantOpenCloseTarea, txt, m.TareaString), "Northwind Apps");
                 // Declining the confirmation leaves ok false, so the error message below is shown

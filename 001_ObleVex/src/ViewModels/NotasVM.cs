@@ -2,14 +2,11 @@ using System;
 using System.Collections.Generic;
 using System.Threading.Tasks;
 using Xamarin.Forms;
-using Rg.Plugins.Popup.Extensions;
 using Acr.UserDialogs;
 using Xamarin.Essentials;
 
-using ObleVex.Popups;
 using ObleVex.Forms.Resx;
 using ObleVex.Code;
-using ObleVex.Helpers;
 
 using ObleVex.UtilitiesLayer.Structures;
 using ObleVex.UtilitiesLayer.Code;
@@ -33,6 +30,9 @@ namespace ObleVex.ViewModels
             get { return this._selNota; }
             set { this._selNota = value; OnPropertyChanged(nameof(NotaSelected)); }
         }
+        private Solicitud _selNota;
+        private ObservableCollection<Solicitud> _notasList;
+        public ObservableCollection<Solicitud> NotasAll { get; set; }
         private DateTime _fi;
         private bool _btnRespuestaVisible;
         private bool _btnReplicarVisible;

@@ -1,6 +1,8 @@
+using System.Collections.ObjectModel;
 using System.Windows.Input;
 using Xamarin.Forms;
 using ObleVex.Forms.Resx;
+using ObleVex.UtilitiesLayer.Structures;
 
 namespace ObleVex.ViewModels
 {
@@ -11,6 +13,11 @@ namespace ObleVex.ViewModels
     public class Notas_infoVM : BaseViewModelSup
     {
         #region Propiedades
+        /// <summary>
+        /// The note shown; the page sets it before loading its replies.
+        /// </summary>
+        public Solicitud _solicitud;
+        public ObservableCollection<Solicitud> RespuestasList { get; set; }
         #endregion
         #region Constructores
         public Notas_infoVM()

@@ -1,7 +1,6 @@
 using System;
 using System.Threading.Tasks;
 using Xamarin.Forms;
-using Rg.Plugins.Popup.Extensions;
 
 using ObleVex.Code;
 using ObleVex.UtilitiesLayer.Code;
@@ -9,7 +8,6 @@ using ObleVex.UtilitiesLayer.Structures;
 using ObleVex.UtilitiesLayer.Lordanix.UtilitiesMobile.WS;
 using ObleVex.UtilitiesLayer.Structures.Reservas;
 
-using ObleVex.Popups;
 using ObleVex.Forms.Resx;
 using System.Collections.ObjectModel;
 

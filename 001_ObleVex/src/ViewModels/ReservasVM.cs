@@ -2,7 +2,6 @@ using System;
 using System.Threading.Tasks;
 using System.Windows.Input;
 using Xamarin.Forms;
-using Rg.Plugins.Popup.Extensions;
 
 using ObleVex.Code;
 using ObleVex.UtilitiesLayer.Code;
@@ -10,7 +9,6 @@ using ObleVex.UtilitiesLayer.Structures;
 using ObleVex.UtilitiesLayer.Lordanix.UtilitiesMobile.WS;
 using ObleVex.UtilitiesLayer.Structures.Reservas;
 
-using ObleVex.Popups;
 using ObleVex.Forms.Resx;
 using System.Collections.ObjectModel;
 

@@ -21,6 +21,23 @@ namespace ObleVex.ViewModels
         private bool _btnSubirDocvisible;
         private bool _btnVerDocvisible;
         private bool _btnNuevaVisible=true;
+        private UtilitiesLayer.Structures.Solicitud _selSolic;
+        private ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud> _solicitudesList;
+        private Xamarin.Forms.Color _ActivePendientes, _ActiveAceptadas, _ActiveDenegadas;
+        private Xamarin.Forms.Color active, desactive;
+        /// <summary>
+        /// The request whose replies GetRespuestasSolicitudes loads.
+        /// </summary>
+        public UtilitiesLayer.Structures.Solicitud _solicitud;
+        /// <summary>
+        /// Everything the last server query returned; the status filters select from it.
+        /// </summary>
+        public ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud> SolicitudesAll { get; set; }
+        public ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud> RespuestasList { get; set; }
+        /// <summary>
+        /// The status of the last GetSolicitudes call (null = all), so a reload keeps the filter.
+        /// </summary>
+        public UtilitiesLayer.Structures.Solicitud.Estado_Solicitud? LastEstado { get; set; }
         /// <summary>
         /// This is a plain field, so changes to it raise no PropertyChanged notification.
         /// </summary>
@@ -93,11 +110,11 @@ namespace ObleVex.ViewModels
             // value as an int, and EstadoSelectedChanged casts it back.
             this.Estados = new ObservableCollection<UtilitiesLayer.Structures.ClaveValor1>()
             {
-                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Pendiente, Valor=ObleVex.Forms.Resx.AppResources.EnEspera},
+                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera, Valor=ObleVex.Forms.Resx.AppResources.EnEspera},
                 new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada, Valor=ObleVex.Forms.Resx.AppResources.Aceptadas},
-                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Denegada, Valor=ObleVex.Forms.Resx.AppResources.Denegadas},
-                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.DocNOK, Valor=ObleVex.Forms.Resx.AppResources.PendienteDoc},
-                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.DocPendRev, Valor=ObleVex.Forms.Resx.AppResources.PendienteRevisiondoc},
+                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada, Valor=ObleVex.Forms.Resx.AppResources.Denegadas},
+                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc, Valor=ObleVex.Forms.Resx.AppResources.PendienteDoc},
+                new UtilitiesLayer.Structures.ClaveValor1(){Clave= (int)UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc, Valor=ObleVex.Forms.Resx.AppResources.PendienteRevisiondoc},
             };
             isRevision = rev;
         }
@@ -428,30 +445,30 @@ namespace ObleVex.ViewModels
                     {
                         switch (Estado)
                         {
-                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Pendiente:
+                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera:
                                 // The chosen status button takes the desactive colour and the
                                 // others take active.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Pendiente));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera));
                                 ActivePendientes = this.desactive;
                                 ActiveAceptadas = this.ActiveDenegadas = this.active;
                                 break;
-                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Cancelada:
+                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada:
                                 // This filter keeps both cancelled and denied requests.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Cancelada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Denegada));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada:
                                 SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada));
                                 this.ActivePendientes = ActiveDenegadas = this.active;
                                 this.ActiveAceptadas = this.desactive;
                                 break;
-                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Denegada:
+                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada:
                                 // The Denegadas filter also includes cancelled requests.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Cancelada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Denegada));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;
-                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.DocNOK:
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.DocNOK));
+                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc:
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc));
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;

@@ -15,6 +15,12 @@ namespace ObleVex.ViewModels
     {
        public ICommand BtnReplicarSolicitud_Tapped { get; }
 
+        /// <summary>
+        /// The request shown; the page sets it before loading its replies.
+        /// </summary>
+        public Solicitud _solicitud;
+        private ObservableCollection<Solicitud> _solicitudesList;
+
         public Solicitudes_infoVM()
         {
             Title = ObleVex.Forms.Resx.AppResources.TIT_ListadoSolicitudes;

@@ -1,6 +1,5 @@
 using ObleVex.Code;
 using ObleVex.UtilitiesLayer.Code;
-using ObleVex.UtilitiesLayer.Operations;
 using ObleVex.UtilitiesLayer.Structures.Transito;
 using System;
 using System.Collections.ObjectModel;

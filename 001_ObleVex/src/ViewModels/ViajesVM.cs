@@ -25,6 +25,9 @@ namespace ObleVex.ViewModels
             }
         }
 
+        private Solicitud _selNota;
+        private ObservableCollection<Solicitud> _notasList;
+        public ObservableCollection<Solicitud> NotasAll { get; set; }
         private DateTime _fi;
 
         public ViajesVM()

@@ -331,7 +331,7 @@ namespace ObleVex.Views
             }
 
             bool ret = true;
-            ResultadosLogin res = ResultadosLogin.ErrorInesperado;
+            ResultadosLogin res = ResultadosLogin.Errores;
 
             try
             {
@@ -449,7 +449,7 @@ namespace ObleVex.Views
                             await DisplayAlert("DEBUG", "006", "Ok");
                         }
                         break;
-                    case ResultadosLogin.UsuarioIncorrecto:
+                    case ResultadosLogin.UsuarioPassIncorrecto:
                         await DisplayAlert("Acceso al sistema", "Usuario/Password Incorrecto", "Ok");
                         await BtnCheckVersion();
                         break;
@@ -457,7 +457,7 @@ namespace ObleVex.Views
                         await DisplayAlert("Acceso al sistema", "Dispositivo no admitido o incorrecto", "Ok");
                         await BtnCheckVersion();
                         break;
-                    case ResultadosLogin.ErrorInesperado:
+                    case ResultadosLogin.Errores:
                         await DisplayAlert("Acceso al sistema", "Error inesperado al acceder al sistema", "Ok");
                         await BtnCheckVersion();
                         break;
@@ -465,11 +465,11 @@ namespace ObleVex.Views
                         await DisplayAlert("Acceso al sistema", "Formato no reconocido", "Ok");
                         await BtnCheckVersion();
                         break;
-                    case ResultadosLogin.NoDefinidoUsuarioYPassword:
+                    case ResultadosLogin.UsuarioPasswordNoDefinido:
                         await DisplayAlert("Acceso al sistema", "Usuario/Password no definidos", "Ok");
                         await BtnCheckVersion();
                         break;
-                    case ResultadosLogin.SinLicencias:
+                    case ResultadosLogin.LicenciaIncorrecta:
                         await DisplayAlert("Acceso al sistema", "No tiene licencia de acceso disponible", "Ok");
                         await BtnCheckVersion();
                         break;

@@ -130,7 +130,7 @@ namespace ObleVex.Views
                     g.RowDefinitions.Add(new RowDefinition { Height = new GridLength(buttonDefaultHeight) });
 				}
 
-				var b = new ObleVex.Code.SelnoviaCustomButton();
+				var b = new ObleVex.Code.AdvCustomButton();
 				b.CornerRadius = 15;
                 b.ImageSource = item.Imagen;
                 b.Scale = 0.9;

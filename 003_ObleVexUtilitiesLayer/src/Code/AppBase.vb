@@ -65,6 +65,7 @@ Namespace Code
         Public Shared IntegratorTipoProg As enumAppTypes
 
         Public Enum enumAppTypes
+            None = -1
             Essentials
             Pymes
             Profesional

@@ -20,7 +20,7 @@ Namespace Structures
             End Set
         End Property
         Sub Rotar45()
-            If Not IsNothing(img) Then
+            If img IsNot Nothing Then
                 Dim result As SKBitmap = New SKBitmap(img.Height, img.Width)
 
                 Using surface As SKCanvas = New SKCanvas(result)

@@ -1,6 +1,14 @@
 Namespace Structures
     Public Class Incidencia
+        Property Incidencia As Integer
         Property afx As Integer
+            Get
+                Return Incidencia
+            End Get
+            Set(value As Integer)
+                Incidencia = value
+            End Set
+        End Property
         Property Nombre As String
         ''' <summary>
         ''' Shows "afx - Nombre", for example "2 - Revisión técnica".

@@ -91,7 +91,7 @@ Namespace Structures
         End Function
         Public Sub FromSerialized(ByVal strSerialized As String)
             If Not String.IsNullOrWhiteSpace(strSerialized) Then
-                strSerialized = AppBase.zGetXmlItem("Marcaje", strSerialized)
+                strSerialized = AppBase.zGetXmlItem(strSerialized, "Marcaje")
                 If strSerialized.Contains("|") Then
                     Dim aux As String() = strSerialized.Split("|"c)
 

@@ -72,6 +72,34 @@ Namespace Structures
 
 
         ''' <summary>
+        ''' Fields in order: Empresa, EmpresaName, Trabajador, TrabajadorName, Departamento,
+        ''' DepartamentoName, Seccion, SeccionName, Categoria, CategoriaName, UserTerminal.
+        ''' </summary>
+        Public Function ToSerialized() As String
+            Return $"<Trabajador>{Empresa}|{EmpresaName}|{Trabajador}|{TrabajadorName}|{Departamento}|{DepartamentoName}|{Seccion}|{SeccionName}|{Categoria}|{CategoriaName}|{UserTerminal}</Trabajador>"
+        End Function
+
+        Public Sub FromSerialized(ByVal strSerialized As String)
+            If Not String.IsNullOrWhiteSpace(strSerialized) Then
+                strSerialized = Code.AppBase.zGetXmlItem(strSerialized, "Trabajador")
+                If strSerialized.Contains("|") Then
+                    Dim aux As String() = strSerialized.Split("|"c)
+                    Me.Empresa = CInt(aux(0))
+                    Me.EmpresaName = aux(1)
+                    Me.Trabajador = aux(2)
+                    Me.TrabajadorName = aux(3)
+                    Me.Departamento = CInt(aux(4))
+                    Me.DepartamentoName = aux(5)
+                    Me.Seccion = CInt(aux(6))
+                    Me.SeccionName = aux(7)
+                    Me.Categoria = CInt(aux(8))
+                    Me.CategoriaName = aux(9)
+                    Me.UserTerminal = CLng(aux(10))
+                End If
+            End If
+        End Sub
+
+        ''' <summary>
         ''' Returns Nothing when TrabajadorName is unset, so display bindings show blank.
         ''' </summary>
         Public Overrides Function ToString() As String

@@ -100,9 +100,9 @@ namespace ObleVex.Forms.Models
                 switch (this.MarcajeEdicion.TipoSolMarcaje)
                 {
 
-                    case TipoMarcajeEnum.Alta:
+                    case TipoMarcajeEnum.Add:
                         return Color.Green;
-                    case TipoMarcajeEnum.Cambio:
+                    case TipoMarcajeEnum.Edit:
                         return Color.Orange;
                     default://Baja
                         return Color.Red;
@@ -123,9 +123,9 @@ namespace ObleVex.Forms.Models
 
                 switch (this.MarcajeEdicion.TipoSolMarcaje) {
 
-                    case TipoMarcajeEnum.Alta:
+                    case TipoMarcajeEnum.Add:
                         return ObleVex.Forms.Resx.AppResources.MarcajeSolicitudEdit + "\n" + ObleVex.Forms.Resx.AppResources.MarcajeAdd  + "\n\n" + ObleVex.Forms.Resx.AppResources.Estado + ": " + this.EstadoPropuestaDesc;                             
-                    case TipoMarcajeEnum.Cambio:
+                    case TipoMarcajeEnum.Edit:
                         // Index 0 is the newline, so "{0}{0}" puts a blank line after the title
                         // and "{0}" separates each label/value pair.
                         return string.Format("{1}{0}{0}{2}: {3}{0}{4}: {5}{0}{6}: {7}{0}{8}: {9}",

@@ -1,5 +1,4 @@
 using ObleVex.Code;
-using ObleVex.Responses;
 using ObleVex.Services;
 using ObleVex.ViewModels;
 using System;

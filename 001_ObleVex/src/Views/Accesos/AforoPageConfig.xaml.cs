@@ -1,5 +1,4 @@
 using ObleVex.ViewModels;
-using Rg.Plugins.Popup.Extensions;
 using System;
 using System.ComponentModel;
 using Xamarin.Forms;

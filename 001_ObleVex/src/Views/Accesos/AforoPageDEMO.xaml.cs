@@ -1,4 +1,3 @@
-using ObleVex.UtilitiesLayer.Services;
 using ObleVex.ViewModels;
 using System;
 using System.ComponentModel;

@@ -17,7 +17,7 @@ namespace ObleVex.Views.Config
         {
             InitializeComponent();
 
-            txtURL.Text = SelnoviaConfig.HostWSLabel;
+            txtURL.Text = AdvConfig.HostWSLabel;
             Title = AppResources.Configuracion;
         }
 
@@ -33,8 +33,8 @@ namespace ObleVex.Views.Config
                 {
                     // Two forms are kept: Value_Intern is what service calls use, Value_ToShow is
                     // what the entry shows next time, so both must come from the same test result.
-                    SelnoviaConfig.HostWS = resultado.Value_Intern;
-                    SelnoviaConfig.HostWSLabel = resultado.Value_ToShow;
+                    AdvConfig.HostWS = resultado.Value_Intern;
+                    AdvConfig.HostWSLabel = resultado.Value_ToShow;
 
                     await DisplayAlert(AppResources.TIT_Aplicacion, AppResources.GuardadoCorrectamente, AppResources.btnOK);
                 }

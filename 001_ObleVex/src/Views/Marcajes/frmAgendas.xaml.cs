@@ -1,8 +1,6 @@
-using ObleVex.Code.Globals;
 using ObleVex.Code.Helpers;
 using ObleVex.Forms.Resx;
 using ObleVex.ViewModels;
-using Rg.Plugins.Popup.Extensions;
 using System.ComponentModel;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -474,7 +474,7 @@ namespace ObleVex.Views.Marcajes
                     {
                         // QR codes are looked up as an external code, the same kind NFC uses. Any
                         // lookup error counts as "not found".
-                        Trabajador t = await ws.FindTrabajador(IxtaTec.FindTrabajadorTipoEnum.CodigoExterno, code_read);
+                        Trabajador t = await ws.FindTrabajador(IxtaTec.FindTrabajadorTipoEnum.TarjetaOCode, code_read);
                         bOK = (t != null);
                         if (bOK)
                         {
@@ -528,7 +528,7 @@ namespace ObleVex.Views.Marcajes
                     IxtaTec ws = AppUtilities.GetConnectedWS();
                     try
                     {
-                        Trabajador t = await ws.FindTrabajador(IxtaTec.FindTrabajadorTipoEnum.CodigoExterno, code_read);
+                        Trabajador t = await ws.FindTrabajador(IxtaTec.FindTrabajadorTipoEnum.TarjetaOCode, code_read);
                         bOK = (t != null);
                         if (bOK)
                         {
@@ -588,7 +588,7 @@ namespace ObleVex.Views.Marcajes
                 if (!string.IsNullOrWhiteSpace(trab_id))
                 {
 
-                    await get_trabajador(IxtaTec.FindTrabajadorTipoEnum.Id, trab_id);
+                    await get_trabajador(IxtaTec.FindTrabajadorTipoEnum.NumUserTerminal, trab_id);
                 }
 
                 btnEnviar.Focus(); //focus enviar
@@ -606,7 +606,7 @@ namespace ObleVex.Views.Marcajes
             {
                 if (!string.IsNullOrWhiteSpace(trab_nif))
                 {
-                    await get_trabajador(IxtaTec.FindTrabajadorTipoEnum.Nif, trab_nif);
+                    await get_trabajador(IxtaTec.FindTrabajadorTipoEnum.NIF, trab_nif);
                 }
 
                 btnEnviar.Focus(); //focus enviar

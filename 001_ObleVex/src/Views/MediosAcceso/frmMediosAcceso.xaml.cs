@@ -11,7 +11,6 @@ namespace ObleVex.Views.MediosAcceso
     using System.Threading.Tasks;
     using ObleVex.UtilitiesLayer.Code;
     using Forms.Resx;
-    using ObleVex.UtilitiesLayer.Lordanix.Utilities;
     using Acr.UserDialogs;
 
     /// <summary>

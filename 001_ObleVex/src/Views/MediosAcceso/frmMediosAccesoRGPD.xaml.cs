@@ -2,15 +2,12 @@ using System;
 using System.Net.Http;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
-using UtilitiesLayer.utils;
 using Acr.UserDialogs;
-using Rg.Plugins.Popup.Extensions;
 using Rg.Plugins.Popup.Pages;
 using Rg.Plugins.Popup.Services;
 using ObleVex.Views.MediosAcceso;
 using ZXing;
 using Plugin.NFC;
-using static UtilitiesLayer.enumeradores.MediosAcceso.HKConstants;
 using Plugin.Fingerprint.Abstractions;
 using Plugin.Fingerprint;
 

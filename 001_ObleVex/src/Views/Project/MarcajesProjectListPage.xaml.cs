@@ -1,6 +1,4 @@
-using ObleVex.Services.Interfaces;
 using ObleVex.ViewModels;
-using Rg.Plugins.Popup.Extensions;
 using System;
 using System.ComponentModel;
 using Xamarin.Forms;

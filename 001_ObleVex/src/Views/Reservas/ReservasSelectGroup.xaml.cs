@@ -1,4 +1,3 @@
-using ObleVex.Code.Frame;
 using ObleVex.Code.Helpers;
 using ObleVex.UtilitiesLayer.Code;
 using ObleVex.ViewModels;

@@ -1,6 +1,5 @@
 using System;
 using ObleVex.Code;
-using ObleVex.UtilitiesLayer.Functions;
 using ObleVex.ViewModels;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;

@@ -67,7 +67,7 @@ namespace ObleVex.Views.Solicitudes
                         {
                             UserDialogs.Instance.ShowLoading(AppResources.LoadingData);
                             var trabajador = (Trabajador)cboTrabajadores.SelectedItem;
-                            if (await ws.Notes_AddNew(trabajador.Empresa, trabajador.Trabajador, this.txtMensaje.Text, this.fecha.Date.ToString("dd/MM/yyyy"), Solicitud.Estado_Solicitud.NoConforme, -1, UtilitiesLayer.Code.AppBase.gUsuario.SupervisoresOf))
+                            if (await ws.Notes_AddNew(trabajador.Empresa, trabajador.Trabajador, this.txtMensaje.Text, this.fecha.Date.ToString("dd/MM/yyyy"), Solicitud.Estado_Solicitud.Nota, -1, UtilitiesLayer.Code.AppBase.gUsuario.SupervisoresOf))
                             {
                                 await DisplayAlert("Agregar nueva nota", "Nota añadida correctamente", "Aceptar");
                                 await Navigation.PopAsync();

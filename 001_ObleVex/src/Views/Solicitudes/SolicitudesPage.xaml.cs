@@ -4,33 +4,40 @@ using System.ComponentModel;
 using System.Linq;
 using System.Threading.Tasks;
 using ObleVex.Code;
+using ObleVex.Forms.Resx;
 using ObleVex.UtilitiesLayer.Code;
 using ObleVex.UtilitiesLayer.Structures;
-using ObleVex.UtilitiesLayer.Structures.Solicitudes;
 using ObleVex.ViewModels;
-using Plugin.Fingerprint.Abstractions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 using Xamarin.Essentials;
 
 namespace ObleVex.Views.Solicitudes
 {
+    [XamlCompilation(XamlCompilationOptions.Compile)]
     [DesignTimeVisible(false)]
     public partial class SolicitudesPage : ContentPage
     {
         // ===================  OBJETOS PRIVADOS ==============================
 
         readonly SolicitudesVM viewModel;
-        //-----------------------------MENÚ CONTEXTUAL
-        MenuItem mnuActionCancelar;
-        MenuItem mnuActionRespuestas;
-        MenuItem mnuActionReplicar;
 
 
         // ===================  EVENTOS DEL FORMULARIO =========================
         //-------------------------------------------------------------
+        /// <summary>
+        /// Layout and controls come from the page's XAML; only construction logic lives in this
+        /// code-behind.
+        /// </summary>
+        public SolicitudesPage()
+            : this(new SolicitudesVM())
+        {
+        }
+        //-------------------------------------------------------------
         public SolicitudesPage(SolicitudesVM vm)
         {
+            // Must run first: it builds the controls declared in markup, which are null until
+            // then.
             InitializeComponent();
             viewModel = vm;
             BindingContext = viewModel;
@@ -50,18 +57,33 @@ namespace ObleVex.Views.Solicitudes
             {
                 // Respuestas is offered only when the request already has responses (Count > 0).
                 if (current_sol.Count > 0)
-                    vcell.ContextActions.Add(mnuActionRespuestas);
-                // Cancel is offered while a request is CREADA, or while it is PROGRAMADA and
-                // starts after today. A PROGRAMADA request that starts today or earlier, or has no
+                    vcell.ContextActions.Add(NewContextAction("Respuestas", false, sol_respondida, current_sol));  // gray background
+                // Cancel is offered while a request is Espera, or while it is Aceptada and
+                // starts after today. An Aceptada request that starts today or earlier, or has no
                 // start date, cannot be cancelled. BtnCancelarSolicitud's visibility in
                 // LstSolicitudes_ItemSelected uses the same rule, so the two must change together.
-                if (current_sol.Estado == Solicitud.Estado_Solicitud.CREADA ||
-                    (current_sol.Estado == Solicitud.Estado_Solicitud.PROGRAMADA &&
+                if (current_sol.Estado == Solicitud.Estado_Solicitud.Espera ||
+                    (current_sol.Estado == Solicitud.Estado_Solicitud.Aceptada &&
                      current_sol.ApplyDateStart.HasValue && current_sol.ApplyDateStart.Value > DateTime.Now.Date))
                 {
-                    vcell.ContextActions.Add(mnuActionCancelar);
+                    vcell.ContextActions.Add(NewContextAction("Cancelar", true, sol_cancelar, current_sol));   // red background
                 }
+                // Replicar follows btnReplicarSolicitud: a rejected request, outside review mode.
+                if (!viewModel.isRevision && current_sol.Estado == Solicitud.Estado_Solicitud.Rechazada)
+                    vcell.ContextActions.Add(NewContextAction("Replicar", false, sol_replicar, current_sol));  // gray background
             }
+        }
+        //-------------------------------------------------------------
+        // Each cell gets its own menu items, since an item shared by all cells would carry only
+        // one row. CommandParameter holds the row's Id (a long). A click first selects the row
+        // (ON_MenuItemClicked) and then runs the action. IsDestructive gives the item its red
+        // style.
+        private MenuItem NewContextAction(string text, bool isDestructive, EventHandler action, Solicitud sol)
+        {
+            var mnu = new MenuItem { Text = text, IsDestructive = isDestructive, CommandParameter = sol.Id };
+            mnu.Clicked += ON_MenuItemClicked;
+            mnu.Clicked += action;
+            return mnu;
         }
 
         //----------------------------------------------------------
@@ -73,142 +95,8 @@ namespace ObleVex.Views.Solicitudes
                 Title = "Revisión Solicitudes";
             }
 
-            // The menu items are created here, not in the constructor. Frm_load must run before
-            // any cell binds, or null actions reach ContextActions.Add. IsDestructive gives the
-            // item its red style.
-            mnuActionCancelar = new MenuItem { Text = "Cancelar", IsDestructive = true };   // red background
-            mnuActionCancelar.Clicked += MnuCancelar_Clicked;
-
-            mnuActionRespuestas = new MenuItem { Text = "Respuestas", IsDestructive = false };  // gray background
-            mnuActionRespuestas.Clicked += MnuRespuestas_Clicked;
-
-            mnuActionReplicar = new MenuItem { Text = "Replicar", IsDestructive = false };  // gray background
-            mnuActionReplicar.Clicked += MnuActionReplicar_Clicked;
-
-
             // The start-date filter defaults to the first day of the current month.
             fechaIni.Date = new DateTime(DateTime.Now.Year, DateTime.Now.Month, 1);
-        }
-
-        //-------------------------------------------------------------
-        private async void MnuCancelar_Clicked(object sender, EventArgs e)
-        {
-            if (await DisplayAlert("Cancelar Solicitud", "¿Seguro desea cancelar la solicitud seleccionada?", "Si", "No") == false)
-            {
-                return;
-            }
-            try
-            {
-                var itm = (sender as MenuItem).CommandParameter;
-                // CommandParameter is expected to hold the request Id. Convert.ToInt64 throws on a
-                // value that is not numeric, and the catch turns that into an alert. An Id with no
-                // match does nothing.
-                var sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(itm)).FirstOrDefault();
-                if (sol != null)
-                {
-                    
-                    // Supervisors, both project and regular, move the request to CORAZON; everyone
-                    // else moves it to CANCELADA. The change is made on the local object first,
-                    // then saved, then the list is reloaded from the view model.
-                    sol.CambiarEstado(viewModel.IsSupervisorProyecto || viewModel.IsSuperVisor ? Solicitud.Estado_Solicitud.CORAZON : Solicitud.Estado_Solicitud.CANCELADA, AppBase.gUsuario.NombreUsuario);
-                    await AppBase.GeneralWebController.GuardarSolicitud(sol);
-                    viewModel.RefillListSolicitud();
-                }
-            }
-            catch (Exception err)
-            {
-                await DisplayAlert("Cancelar Action", $"ERROR: {err.Message}", "OK");
-            }
-        }
-        //-------------------------------------------------------------
-        private async void MnuActionReplicar_Clicked(Object sender, EventArgs e)
-        {
-            if (viewModel.SolicitudSelected == null)
-            {
-                await DisplayAlert("Replicar Solicitud", "No ha seleccionado una solicitud para replicar", "OK");
-                return;
-            }
-            // Only a request whose type data is DiaLaborales and whose state is NO_PROCEDE_RRHH
-            // may be copied. Every other combination stops with a message before anything is
-            // saved.
-            if (viewModel.SolicitudSelected.Tipo.Datos.Equals(typeof(DiaLaborales).FullName))
-            {
-                if (viewModel.SolicitudSelected.Estado != Solicitud.Estado_Solicitud.NO_PROCEDE_RRHH)
-                {
-                    await DisplayAlert("No se puede replicar por Tipo solicitud", "Solo una solicitud 'Día Laboral' en Estado 'No Procede' se puede replicar", "OK");
-                    return;
-                }
-            }
-            else
-            {
-                await DisplayAlert("No se puede replicar por Tipo solicitud", "Solo una solicitud 'Día Laboral' se puede replicar", "OK");
-                return;
-            }
-            // Copying is refused when the user's SupervisoresOf equals the request's
-            // Cod_Supervisor_Aprueba.
-            if (AppBase.gUsuario.SupervisoresOf == viewModel.SolicitudSelected.Cod_Supervisor_Aprueba)
-            {
-                await DisplayAlert("No se puede replicar", "La solicitud, ya no cuenta con un cordian de aprobación valido.", "OK");
-                return;
-            }
-            // The month name in the prompt comes from FechaInicio with the "MMMM" format, so it
-            // follows the device culture.
-            if (await DisplayAlert("Replicar", $"Desea replicar la solicitud selecionada para todo el mes de {viewModel.SolicitudSelected.VacacionesAux.FechaInicio.Value.ToString("MMMM")}", "Si", "No"))
-            {
-                try
-                {
-                    // The loading overlay is shown only after the user confirms, and the finally
-                    // block always hides it, even when saving throws.
-                    GlobalVar.gLoading.Show();
-                    var NewSol = viewModel.SolicitudSelected;
-                    var ListDates = new List<(DateTime, DateTime, TimeSpan, TimeSpan)>();
-                    // FechaInicio must have a value. Its year and month set the month that is
-                    // filled.
-                    DateTime fecha = new DateTime(NewSol.VacacionesAux.FechaInicio.Value.Year, NewSol.VacacionesAux.FechaInicio.Value.Month, 1);
-
-                    // The loop walks one calendar month from its first day and stops as soon as
-                    // AddDays rolls into the next month. For a source request dated Wednesday 10
-                    // of a 30-day month whose first day is a Monday, there are 22 weekdays, so 21
-                    // dates are queued: every weekday except the 10th.
-                    while (fecha.Month == NewSol.VacacionesAux.FechaInicio.Value.Month)
-                    {
-                        // Saturdays, Sundays and the day of the source request are left out, so
-                        // the copies never duplicate the original date. Public holidays are not
-                        // checked here.
-                        if (fecha.DayOfWeek == DayOfWeek.Saturday || fecha.DayOfWeek == DayOfWeek.Sunday || fecha.Date == NewSol.VacacionesAux.FechaInicio.Value.Date)
-                        {
-                            fecha = fecha.AddDays(1);
-                            continue;
-                        }
-                        // Each entry covers a single day, with the same date as start and end, and
-                        // reuses the source request's start and end hours. HoraInicio and HoraFin
-                        // must have values, or .Value throws and the catch below shows the error.
-                        ListDates.Add((fecha.Date, fecha.Date, NewSol.VacacionesAux.HoraInicio.Value, NewSol.VacacionesAux.HoraFin.Value));
-                        fecha = fecha.AddDays(1);
-                    }
-                    // All dates go to the server in one call, saved under the current user's name
-                    // and Trabajador, not the original requester's. An empty or null return means
-                    // success; any other string is shown as the error message.
-                    var setError = await AppBase.GeneralWebController.GuardarSolicitudes(NewSol.Tipo, NewSol.Titulo, NewSol.Motivo, AppBase.gUsuario.NombreUsuario, AppBase.gUsuario.Trabajador, ListDates);
-                    if (string.IsNullOrEmpty(setError))
-                    {
-                        await DisplayAlert("Solicitudes replicadas", "Las solicitudes han sido replicadas y guardadas en nombre del supervisor", "Ok");
-                    }
-                    else
-                    {
-                        await DisplayAlert("Error en solicitudes", setError, "Ok");
-                    }
-
-                }
-                catch (Exception err)
-                {
-                    await DisplayAlert("Replicar solicitudes Action", $"ERROR: {err.Message}", "OK");
-                }
-                finally
-                {
-                    GlobalVar.gLoading.Hide();
-                }
-            }
         }
         //-------------------------------------------------------------
         private void MnuRespuestas_Clicked(object sender, EventArgs e)
@@ -230,96 +118,7 @@ namespace ObleVex.Views.Solicitudes
         //-------------------------------------------------------------
         private void FechaIni_DateSelected(object sender, DateChangedEventArgs e)
         {
-            SolicitudesList = null;
-        }
-        //-------------------------------------------------------------
-        private async void BtnCancelarSolicitud_Tapped(object sender, EventArgs e)
-        {
-            if (viewModel.SolicitudSelected == null)
-                return;
-            if (await DisplayAlert("Cancelar Solicitud", "¿Seguro desea cancelar la solicitud seleccionada?", "Si", "No") == false)
-            {
-                return;
-            }
-
-            try
-            {
-                // Same state rule as the context-menu Cancel, applied to the selected request.
-                viewModel.SolicitudSelected.CambiarEstado(viewModel.IsSupervisorProyecto || viewModel.IsSuperVisor ? Solicitud.Estado_Solicitud.CORAZON : Solicitud.Estado_Solicitud.CANCELADA, AppBase.gUsuario.NombreUsuario);
-                await AppBase.GeneralWebController.GuardarSolicitud(viewModel.SolicitudSelected);
-                viewModel.RefillListSolicitud();
-            }
-            catch (Exception err)
-            {
-                await DisplayAlert("Cancelar Action", $"ERROR: {err.Message}", "OK");
-            }
-        }
-        //-------------------------------------------------------------
-        private async void BtnReplicarSolicitud_Tapped(object sender, EventArgs e)
-        {
-            if (viewModel.SolicitudSelected == null)
-            {
-                await DisplayAlert("Replicar Solicitud", "No ha seleccionado una solicitud para replicar", "OK");
-                return;
-            }
-            if (viewModel.SolicitudSelected.Tipo.Datos.Equals(typeof(DiaLaborales).FullName))
-            {
-                if (viewModel.SolicitudSelected.Estado != Solicitud.Estado_Solicitud.NO_PROCEDE_RRHH)
-                {
-                    await DisplayAlert("No se puede replicar por Tipo solicitud", "Solo una solicitud 'Día Laboral' en Estado 'No Procede' se puede replicar", "OK");
-                    return;
-                }
-            }
-            else
-            {
-                await DisplayAlert("No se puede replicar por Tipo solicitud", "Solo una solicitud 'Día Laboral' se puede replicar", "OK");
-                return;
-            }
-            if (AppBase.gUsuario.SupervisoresOf == viewModel.SolicitudSelected.Cod_Supervisor_Aprueba)
-            {
-                await DisplayAlert("No se puede replicar", "La solicitud, ya no cuenta con un cordian de aprobación valido.", "OK");
-                return;
-            }
-            if (await DisplayAlert("Replicar", $"Desea replicar la solicitud selecionada para todo el mes de {viewModel.SolicitudSelected.VacacionesAux.FechaInicio.Value.ToString("MMMM")}", "Si", "No"))
-            {
-                try
-                {
-                    GlobalVar.gLoading.Show();
-                    var NewSol = viewModel.SolicitudSelected;
-                    var ListDates = new List<(DateTime, DateTime, TimeSpan, TimeSpan)>();
-                    DateTime fecha = new DateTime(NewSol.VacacionesAux.FechaInicio.Value.Year, NewSol.VacacionesAux.FechaInicio.Value.Month, 1);
-
-                    while (fecha.Month == NewSol.VacacionesAux.FechaInicio.Value.Month)
-                    {
-                        if (fecha.DayOfWeek == DayOfWeek.Saturday || fecha.DayOfWeek == DayOfWeek.Sunday || fecha.Date == NewSol.VacacionesAux.FechaInicio.Value.Date)
-                        {
-                            fecha = fecha.AddDays(1);
-                            continue;
-                        }
-                        ListDates.Add((fecha.Date, fecha.Date, NewSol.VacacionesAux.HoraInicio.Value, NewSol.VacacionesAux.HoraFin.Value));
-                        fecha = fecha.AddDays(1);
-                    }
-                    var setError = await AppBase.GeneralWebController.GuardarSolicitudes(NewSol.Tipo, NewSol.Titulo, NewSol.Motivo, AppBase.gUsuario.NombreUsuario, AppBase.gUsuario.Trabajador, ListDates);
-                    if (string.IsNullOrEmpty(setError))
-                    {
-                        await DisplayAlert("Solicitudes replicadas", "Las solicitudes han sido replicadas y guardadas en nombre del supervisor", "Ok");
-                    }
-                    else
-                    {
-                        await DisplayAlert("Error en solicitudes", setError, "Ok");
-                    }
-
-                }
-                catch (Exception err)
-                {
-                    await DisplayAlert("Replicar solicitudes Action", $"ERROR: {err.Message}", "OK");
-                }
-                finally
-                {
-                    GlobalVar.gLoading.Hide();
-                }
-            }
-           
+            viewModel.SolicitudesList = null;
         }
         //-------------------------------------------------------------
         private void BtnRespuestasSolicitud_Tapped(object sender, EventArgs e)
@@ -330,78 +129,6 @@ namespace ObleVex.Views.Solicitudes
             }
         }
 
-        //-------------------------------------------------------------
-        private async void BtnNuevaSolicitud_Tapped(object sender, EventArgs e)
-        {
-            try
-            {
-                if (viewModel.SolicitudSelected != null)
-                {
-                    GlobalVar.gLoading.Show();
-                    await Task.Delay(10);
-                    // The short delay gives the loading overlay a chance to render before the web
-                    // call starts.
-                    var resp = await AppBase.GeneralWebController.RespuestaSolicitud(viewModel.SolicitudSelected);
-                    // The document is opened only when the call succeeds, the request has a
-                    // document, and the returned bytes are not empty. Otherwise the server's error
-                    // text or a fixed message is shown.
-                    if (resp.Result)
-                    {
-                        if (viewModel.SolicitudSelected.ExisteDocumento)
-                        {
-                            // On success, resp.Object is cast to Documento. Any other type throws
-                            // and ends in the catch.
-                            var currentDoc = (Documento)resp.Object;
-                            if (currentDoc.BytesDoc != null && currentDoc.BytesDoc.Length > 0)
-                            {
-                                await AppBase.OpenFileInMemory(currentDoc);
-                            }
-                            else
-                                await DisplayAlert("Respuestas Action", resp.ResponseError, "OK");
-                        }
-                        else
-                            await DisplayAlert("Respuestas Action", "La solicitud no requiere adjuntar documentos", "OK");
-                    }
-                    else
-                    {
-                        await DisplayAlert("Respuestas Action", resp.ResponseError, "OK");
-                    }
-                }
-            }
-            catch (Exception err)
-            {
-                await DisplayAlert("Respuestas Action", $"ERROR: {err.Message}", "OK");
-            }
-            finally
-            {
-                GlobalVar.gLoading.Hide();
-            }
-        }
-        //###########################################  BTN ACEPTAR #########################################
-        private async void BtnAceptarSolicitud_Tapped(object sender, EventArgs e)
-        {
-            if (viewModel.SolicitudSelected == null)
-                return;
-            try
-            {
-                // In review mode Accept answers the request directly; otherwise it opens the
-                // responses page.
-                if (viewModel.isRevision)
-                {
-                    await Respond(viewModel.SolicitudSelected);
-                }
-                else
-                {
-                    Respuestas(viewModel.SolicitudSelected);
-                }
-
-            }
-            catch (Exception err)
-            {
-                AppBase.gErrorController.SaveError("frmListado->BtnAceptarSolicitud_Tapped", err);
-                await DisplayAlert("Error", err.Message, "Ok");
-            }
-        }
         //-------------------------------------------------------------
         private async void Respuestas(Solicitud sol)
         {
@@ -422,24 +149,12 @@ namespace ObleVex.Views.Solicitudes
         {
             try
             {
-                if (viewModel.SolicitudSelected != null)
-                {
-                    // SolicitudSelected is replaced by the fresh copy from the server, matched by
-                    // Id.
-                    viewModel.SolicitudSelected = await AppBase.GeneralWebController.GetSolicitudsOne(viewModel.SolicitudSelected.Id);
-                    // Returns true when one of the responses has Id -1. Any failure also returns
-                    // true, and the loading overlay is always hidden.
-                    return viewModel.SolicitudSelected.Respuestas.Find(itm => itm.Id == -1) != null;
-                }
-                return true;
+                // The list is reloaded from the server for the last chosen status.
+                return await GetSolicitudesList();
             }
             catch (Exception)
             {
                 return true;
-            }
-            finally
-            {
-                GlobalVar.gLoading.Hide();
             }
         }
         //-------------------------------------------------------------
@@ -467,15 +182,15 @@ namespace ObleVex.Views.Solicitudes
                     // This button opens the attached document. Outside review mode it shows only
                     // for users with a non-empty SupervisoresOf.
                     btnNuevaSolicitud.IsVisible = !(string.IsNullOrEmpty(AppBase.gUsuario.SupervisoresOf));
-                    btnCancelarSolicitud.IsVisible = (objSolicitud.Estado == Solicitud.Estado_Solicitud.CREADA) ||
-                        (objSolicitud.Estado == Solicitud.Estado_Solicitud.PROGRAMADA &&
+                    btnCancelarSolicitud.IsVisible = (objSolicitud.Estado == Solicitud.Estado_Solicitud.Espera) ||
+                        (objSolicitud.Estado == Solicitud.Estado_Solicitud.Aceptada &&
                          objSolicitud.ApplyDateStart.HasValue && objSolicitud.ApplyDateStart.Value > DateTime.Now.Date);
-                    // Accept shows once a supervisor has confirmed, or for a CREADA request that
+                    // Accept shows once a supervisor has confirmed, or for an Espera request that
                     // needs a document.
-                    btnAceptarSolicitud.IsVisible = objSolicitud.Estado == Solicitud.Estado_Solicitud.CONFIRMADA_SUPER || (objSolicitud.RequiereDoc &&
-                        objSolicitud.Estado == Solicitud.Estado_Solicitud.CREADA);
+                    btnAceptarSolicitud.IsVisible = objSolicitud.Estado == Solicitud.Estado_Solicitud.Aceptada || (objSolicitud.RequiereDoc &&
+                        objSolicitud.Estado == Solicitud.Estado_Solicitud.Espera);
                     btnRespuestasSolicitud.IsVisible = ((objSolicitud.Count > 0) || (objSolicitud.PorRevisar));
-                    btnReplicarSolicitud.IsVisible = (objSolicitud.Estado == Solicitud.Estado_Solicitud.NO_PROCEDE_RRHH);
+                    btnReplicarSolicitud.IsVisible = (objSolicitud.Estado == Solicitud.Estado_Solicitud.Rechazada);
                 }
             }
             catch (Exception err)
@@ -497,6 +212,254 @@ namespace ObleVex.Views.Solicitudes
         //-------------------------------------------------------------
         private void txtTrabajador_TextChanged(object sender, TextChangedEventArgs e)
         {
+        }
+
+        /// <summary>
+        /// Does nothing when no request is selected.
+        /// </summary>
+        private async void ON_AceptarSolicitudClicked(object sender, EventArgs e)
+        {
+
+            if (viewModel.SolicitudSelected != null)
+            {
+                try
+                {
+                    // Outside review, acceptance continues on the photo page, so no confirmation or list
+                    // reload happens here.
+                    if (!viewModel.isRevision)
+                    {
+                        var pagePhotos = new Solicitudes_TakePhoto((int)viewModel.SolicitudSelected.Id);
+                        await Navigation.PushAsync(pagePhotos);
+                    }
+                    else
+                    {
+                        var okAceptar = await AppUtilities.Solicitud_Aceptar(viewModel.SolicitudSelected, viewModel.IsSuperVisor);
+                        // A false result shows nothing and keeps the list as it is; only exceptions reach the
+                        // error alert.
+                        if (okAceptar)
+                        {
+                            await DisplayAlert("Aceptar solicitud", "Solicitud aceptada correctamente", "OK");
+                            await RefreshLista();
+                        }
+                    }
+                }
+                catch (Exception ex)
+                {
+                    await DisplayAlert("Aceptar solicitud", "Error: " + ex.Message, "Aceptar");
+                }
+            }
+        }
+
+        private async void ON_CancelarSolicitudClicked(object sender, EventArgs e)
+        {
+            if (viewModel.SolicitudSelected != null){
+                try
+                {
+
+                    // Only a pending request offers the choice between cancelling it and rejecting its
+                    // document; any other state goes straight to cancellation.
+                    if (viewModel.SolicitudSelected.Estado != Solicitud.Estado_Solicitud.Espera){
+                        var okCancelar = await AppUtilities.Solicitud_Cancelar(viewModel.SolicitudSelected, viewModel.IsSuperVisor);
+                        if (okCancelar){
+                            await DisplayAlert("Cancelar solicitud", "Solicitud cancelada correctamente", "OK");
+                            await RefreshLista();
+                        }
+                    }
+                    else{
+                        string action = "";
+                        // The action sheet returns the cancel-button text (Volver) when dismissed, which matches
+                        // neither option, so nothing happens.
+                        action = await DisplayActionSheet("Seleccione una de las dos opciones disponibles", AppResources.Volver, null, AppResources.Cancelarsolicitud, AppResources.RechazarDocumento);
+                        if (action == AppResources.Cancelarsolicitud){
+                            var okCancelar = await AppUtilities.Solicitud_Cancelar(viewModel.SolicitudSelected, viewModel.IsSuperVisor);
+                            if (okCancelar){
+                                await DisplayAlert("Cancelar solicitud", "Solicitud cancelada correctamente", "OK");
+                                await RefreshLista();
+                            }
+                        }
+                        else if (action == AppResources.RechazarDocumento){
+                            // Rejecting the document reuses the cancellation title and message in its
+                            // confirmation.
+                            var okCancelar = await AppUtilities.Solicitud_RechazarDocumento(viewModel.SolicitudSelected);
+                            if (okCancelar){
+                                await DisplayAlert("Cancelar solicitud", "Solicitud cancelada correctamente", "OK");
+                                await RefreshLista();
+                            }
+                        }
+
+                    }
+                }
+                catch (Exception ex)
+                {
+                    await DisplayAlert("Cancelar solicitud", "Error: " + ex.Message, "Aceptar");
+                }
+            }
+        }
+
+        private async void ON_NuevaSolicitudClicked(object sender, EventArgs e)
+        {
+            // In review mode this button opens the attached proof instead of starting a new request;
+            // with no selection or no document it does nothing.
+            if (viewModel.isRevision)
+            {
+                if (viewModel.SolicitudSelected != null && viewModel.SolicitudSelected.ExisteDocumento)
+                {
+                    try
+                    {
+
+                        FilePicked result = await AppUtilities.GetConnectedWS().PropuestasGetJustificante(viewModel.SolicitudSelected.Id);
+                        if (result != null)
+                        {
+                            var pageVP = new Solicitudes_ViewPhoto(result.ImageBase64);
+                            await Navigation.PushAsync(pageVP);
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        // Any failure fetching the proof is reported with a fixed message instead of the
+                        // exception text.
+                        AppUtilities.Mensajes_Error(AppResources.CannotViewDocument, "Error");
+                    }
+                }
+            }
+            else
+            { 
+                await Principal_controllers.OpenSolicitudes_nueva(Navigation, viewModel);
+            }
+        }
+
+        private async void ON_ReplicarSolicitudClicked(object sender, EventArgs e)
+        {
+            if (viewModel.SolicitudSelected != null) {
+                try {
+                    var okReplicar = await AppUtilities.Solicitud_Replicar(viewModel.SolicitudSelected, viewModel.IsSuperVisor);
+                    if (okReplicar) {
+                        await DisplayAlert("Responder solicitud", "Respuesta agregada correctamente", "OK");
+                        await RefreshLista();
+                    }
+                }
+                catch (Exception ex){
+                    await DisplayAlert("Responder solicitud", "Error: " + ex.Message, "Aceptar");
+                }
+            }
+        }
+
+        private void ON_MenuItemClicked(object sender, EventArgs e)
+        {
+
+            MenuItem mi = (MenuItem)sender;
+
+            // Matching is on the menu text itself, so these labels must stay identical to the menu
+            // items' Text values.
+            switch (mi.Text)
+            {
+
+                case "Aceptar":
+
+                    // CommandParameter must convert to a number; if no item has that Id, the selection
+                    // becomes null and the action buttons do nothing.
+                    viewModel.SolicitudSelected = viewModel.SolicitudesList.FirstOrDefault(itm => itm.Id == Convert.ToInt64(mi.CommandParameter));
+
+                    break;
+
+                case "Cancelar":
+
+                    viewModel.SolicitudSelected = viewModel.SolicitudesList.FirstOrDefault(itm => itm.Id == Convert.ToInt64(mi.CommandParameter));
+
+                    break;
+
+                case "Replicar":
+                    viewModel.SolicitudSelected = viewModel.SolicitudesList.FirstOrDefault(itm => itm.Id == Convert.ToInt64(mi.CommandParameter));
+
+                    break;
+
+                default:
+                    break;
+            }
+        }
+
+        /// <summary>
+        /// async void is required for the event handler signature, so every failure must be caught
+        /// here or it would escape unobserved.
+        /// </summary>
+        private async void sol_cancelar(object sender, EventArgs e)
+        {
+            try
+            {
+                MenuItem mi = (MenuItem)sender;
+                // Looks up the entry by the id carried in the menu item's CommandParameter, which
+                // must convert to a number or the catch shows the error.
+                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+
+                if (sol != null)
+                {
+                    // Confirmation and list refresh happen only when the cancel call reports true;
+                    // a false result leaves the list untouched and shows nothing.
+                    if(await AppUtilities.Solicitud_Cancelar(sol, viewModel.IsSuperVisor))
+                    {
+                        await DisplayAlert("Cancelar solicitud", "Solicitud cancelada correctamente", "OK");
+                        await RefreshLista();
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                await DisplayAlert("Cancelar Solicitud", "ERROR: " + ex.Message, "OK");
+            }
+        }
+
+
+
+        private async void sol_respondida(object sender, EventArgs e)
+        {
+            try
+            {
+                MenuItem mi = (MenuItem)sender;
+                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+
+                // Unlike the other handlers, sol is not null-checked here, so a missing id is
+                // passed through as null.
+                await Principal_controllers.OpenSolicitudes_respuestas(Navigation, sol, viewModel.IsSuperVisor);
+
+                // Reloads after returning from the replies page, since replies may have changed
+                // the request's state.
+                await RefreshLista();
+            }
+            catch (Exception ex)
+            {
+                await DisplayAlert("Respuestas Action", "ERROR: " + ex.Message, "OK");
+            }
+        }
+
+
+        private async void sol_replicar(object sender, EventArgs e)
+        {
+            try
+            {
+                MenuItem mi = (MenuItem)sender;
+                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+
+                if (sol != null)
+                {
+                    if (await AppUtilities.Solicitud_Replicar(sol, viewModel.IsSuperVisor))
+                    {
+                        await DisplayAlert("Responder solicitud", "Respuesta agregada correctamente", "OK");
+                        await RefreshLista();
+                    }
+                }
+            }
+            catch (Exception ex)
+            {
+                await DisplayAlert("Responder solicitud", "ERROR: " + ex.Message, "OK");
+            }
+        }
+
+        private async System.Threading.Tasks.Task<bool> GetSolicitudesList()
+        {
+            // Clears the list before reloading so stale entries are not shown while the request
+            // for the last chosen status runs.
+            viewModel.SolicitudesList = null;
+            return await viewModel.GetSolicitudes(viewModel.LastEstado);
         }
     }
 }

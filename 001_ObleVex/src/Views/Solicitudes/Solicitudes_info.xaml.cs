@@ -68,13 +68,13 @@ namespace ObleVex.Views.Solicitudes
                 // start date is strictly after today. For example, a start tomorrow shows the
                 // button, while a start today or no start date hides it. The same rule is repeated
                 // in RefreshAll, so keep both in step.
-                this.btnCancelarSolicitud.IsVisible = viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.SOLICITADO 
-                    || (viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.ACEPTADO &&
+                this.btnCancelarSolicitud.IsVisible = viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Espera 
+                    || (viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Aceptada &&
                         viewModel._solicitud.ApplyDateStart.HasValue &&
                         viewModel._solicitud.ApplyDateStart.Value > DateTime.Now.Date);
                 this.btnAceptarSolicitud.IsVisible = false;
                 // Replying is offered only on a rejected request.
-                this.btnReplicarSolicitud.IsVisible = viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.RECHAZADO;
+                this.btnReplicarSolicitud.IsVisible = viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Rechazada;
             }
             // The reply thread is fetched last, after the header fields are already shown.
             await viewModel.GetRespuestasSolicitudes();
@@ -174,12 +174,12 @@ namespace ObleVex.Views.Solicitudes
             }
             else
             {
-                this.btnCancelarSolicitud.IsVisible = this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.SOLICITADO
-                    || (this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.ACEPTADO &&
+                this.btnCancelarSolicitud.IsVisible = this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Espera
+                    || (this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Aceptada &&
                         this.viewModel._solicitud.ApplyDateStart.HasValue &&
                         this.viewModel._solicitud.ApplyDateStart.Value > DateTime.Now.Date);
                 this.btnAceptarSolicitud.IsVisible = false;
-                this.btnReplicarSolicitud.IsVisible = this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.RECHAZADO;
+                this.btnReplicarSolicitud.IsVisible = this.viewModel._solicitud.Estado == Solicitud.Estado_Solicitud.Rechazada;
             }
             // The thread is reloaded after the request so new replies appear.
             await this.viewModel.GetRespuestasSolicitudes();

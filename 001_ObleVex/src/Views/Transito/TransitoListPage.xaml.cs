@@ -1,10 +1,8 @@
 using System;
 using System.ComponentModel;
-using ObleVex.Interfaces;
 using ObleVex.UtilitiesLayer.Structures;
 using ObleVex.UtilitiesLayer.Structures.Transito;
 using ObleVex.ViewModels;
-using Rg.Plugins.Popup.Extensions;
 using Xamarin.Forms;
 using Xamarin.Forms.Xaml;
 

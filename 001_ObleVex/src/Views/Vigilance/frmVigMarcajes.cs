@@ -1,5 +1,4 @@
 using ObleVex.Code;
-using ObleVex.UtilitiesLayer.Bases;
 using ObleVex.UtilitiesLayer.Code;
 using ObleVex.UtilitiesLayer.Structures.Vigilance;
 using System;

@@ -5,7 +5,7 @@ namespace ObleVex.Views.Vigilance
     using static ObleVex.UtilitiesLayer.Lordanix.UtilitiesMobile.WS.IxtaTec;
     using ObleVex.UtilitiesLayer.Code;
     using ObleVex.UtilitiesLayer.Structures;
-    using ObleVex.UtilitiesLayer.Structures.QR;
+    using Marcaje = ObleVex.UtilitiesLayer.Structures.Vigilance.Marcaje;
     using ObleVex.UtilitiesLayer.Structures.Vigilance;
     using System;
     using System.Collections.Generic;
@@ -135,7 +135,7 @@ namespace ObleVex.Views.Vigilance
                     var config = new Ws_vig_config();
                     config.TipoValidacion = info.TipoLectura;
 
-                    if (code_qr_active && config.IsActiveType(Ws_config_types.QRCode))
+                    if (code_qr_active && config.IsActiveType(Ws_config_types.CodigoQR_Barras))
                     {
                         btnLeerCodigo.IsEnabled = true;
                         btnLeerCodigo.Text = "Leer código QR";
@@ -238,7 +238,7 @@ namespace ObleVex.Views.Vigilance
                 { ConfigVigilance = new Ws_vig_config() { TipoValidacion = 2 }; }
 
                 // Actualizar variables
-                code_qr_active = ConfigVigilance.IsActiveType(Ws_config_types.QRCode);
+                code_qr_active = ConfigVigilance.IsActiveType(Ws_config_types.CodigoQR_Barras);
                 code_nfc_active = ConfigVigilance.IsActiveType(Ws_config_types.NFC);
 
                 comandos.Append("9-");

@@ -13,6 +13,9 @@ Public Enum EnumReservaSalas_Estados As Byte
     Reservada
     Otros
     Efectuada
+    Pendiente = Solicitada
+    Aceptada = Reservada
+    Pasada = Efectuada
 End Enum
 
 End Namespace

@@ -36,7 +36,7 @@ Public Class RecursoGrupo
     ''' </summary>
     Public Sub FromSerialized(strSerialized As String)
         If String.IsNullOrWhiteSpace(strSerialized) = False Then
-            strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso")
+            strSerialized = AppBase.zGetXmlItem(strSerialized, "RecursoGrupo")
             If strSerialized.Contains("|") = True Then
                 Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
                 Try

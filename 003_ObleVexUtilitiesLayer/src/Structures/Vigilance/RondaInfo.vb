@@ -26,7 +26,7 @@ Public Class RondaInfo
                     Order By itm.RondaUID).Select(Function(itm) New Ronda_Inicio With {
                                                      .RondaUID = itm.RondaUID,
                                                      .RondaHoraInicio = itm.HoraPaso,
-                                                     .RondaName = (From x In Rondas Where x.RondaId = itm.Ronda).First.Descripcion
+                                                     .RondaName = (From x In Rondas Where x.Ronda = itm.Ronda).First.Descripcion
                                                  }).ToList
          Catch ex As Exception
             Return New List(Of Ronda_Inicio)
@@ -67,7 +67,7 @@ Public Class RondaInfo
                     Order By itm.RondaUID).Select(Function(itm) New Ronda_Inicio With {
                                                      .RondaUID = itm.RondaUID,
                                                      .RondaHoraInicio = itm.HoraPaso,
-                                                     .RondaName = (From x In Rondas Where x.RondaId = itm.Ronda).First.Descripcion
+                                                     .RondaName = (From x In Rondas Where x.Ronda = itm.Ronda).First.Descripcion
                                                  }).ToList
          Catch ex As Exception
             Return New List(Of Ronda_Inicio)

@@ -45,7 +45,7 @@ Partial Public Class IxtaTec
                                         Dim xItems = asItem.Split("|"c)
                                         If xItems.Length >= 3 Then
                                             Dim oItem As New Trabajador With {.Empresa = CInt(xItems(0)),
-                                                .WorkStationID = xItems(1),
+                                                .Trabajador = xItems(1),
                                                 .TrabajadorName = xItems(2),
                                                 .UserTerminal = -1
                                             }
@@ -80,6 +80,47 @@ Partial Public Class IxtaTec
 
         ' The server order is not kept: the result is always sorted by TrabajadorName.
         Return oList.OrderBy(Function(xTr) xTr.TrabajadorName).ToList
+    End Function
+
+    ''' <summary>
+    ''' Loads a worker's data and balances. The reply holds one "Trabajador" record and one
+    ''' "AgendaInfo" record, each ended by "#"; a missing record gives Nothing in its place.
+    ''' </summary>
+    Public Async Function GetTrabajadorInfo(Empresa As Integer, Trabajador As String) As Task(Of KeyValuePair(Of Trabajador, AgendaInfo))
+        Dim oTrab As Trabajador = Nothing
+        Dim oAgenda As AgendaInfo = Nothing
+
+        Try
+            Dim args As New AppArguments With {.Empresa = Empresa, .Trabajador = Trabajador}
+            Dim oResult As AppResult = Await CallFunction(args, _EnumAppFunctions.F004_GetTrabajadorInfo, False)
+            If oResult.IsError Then
+                Throw New WebserviceException(oResult.ResultString, "GetTrabajadorInfo", oResult)
+            End If
+
+            Dim asResult As String = oResult.ResultString
+            If Not String.IsNullOrWhiteSpace(asResult) Then
+                asResult = CompressionUtilities.ZipDeCompress_NoBase64(asResult)
+                If Not String.IsNullOrWhiteSpace(asResult) AndAlso asResult.Contains("#") Then
+                    For Each asItem In asResult.Split("#"c)
+                        If asItem.Contains("|") Then
+                            If asItem.Contains("<Trabajador>") Then
+                                oTrab = New Trabajador
+                                oTrab.FromSerialized(asItem)
+                            ElseIf asItem.Contains("<AgendaInfo>") Then
+                                oAgenda = New AgendaInfo
+                                oAgenda.FromSerialized(asItem)
+                            End If
+                        End If
+                    Next
+                End If
+            End If
+        Catch exLogin As NotLoggedException
+            Throw exLogin
+        Catch ex As Exception
+            Throw New WebserviceException("Err 01: " & ex.Message, ex, "GetTrabajadorInfo", Nothing)
+        End Try
+
+        Return New KeyValuePair(Of Trabajador, AgendaInfo)(oTrab, oAgenda)
     End Function
 
     ''' <summary>
@@ -147,7 +188,7 @@ Partial Public Class IxtaTec
     ''' Sends one check-in and stores the returned server time in AppBase.ServerDateTime. Unlike the
     ''' getters, every failure here reaches the caller as an exception.
     ''' </summary>
-    Public Async Function UpdateMarcaje(oMarc As Marcaje, Empresa As Integer, Vigilante As String) As Task(Of KeyValuePair(Of Boolean, Date))
+    Public Async Function UpdateMarcaje(oMarc As Vigilance.Marcaje, Empresa As Integer, Vigilante As String) As Task(Of KeyValuePair(Of Boolean, Date))
         Dim sbMarcaje As New Text.StringBuilder
         sbMarcaje.Append(oMarc.ToSerializedString)
 
@@ -213,7 +254,7 @@ Partial Public Class IxtaTec
                                     If Not String.IsNullOrWhiteSpace(asItem) Then
                                         Dim xItems = asItem.Split("|"c)
                                         If xItems.Length >= 2 Then
-                                            Dim oItem As New Incidencia With {.IdIncidencia = CInt(xItems(0)),
+                                            Dim oItem As New Incidencia With {.Incidencia = CInt(xItems(0)),
                                                 .Nombre = xItems(1)
                                             }
                                             oList.Add(oItem)

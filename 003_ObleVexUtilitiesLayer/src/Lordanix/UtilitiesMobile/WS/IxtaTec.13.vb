@@ -242,15 +242,6 @@ Namespace Lordanix.UtilitiesMobile.WS
             End Try
         End Function
 
-        ''' <summary>
-        ''' The numeric value of each member is what goes to the service, so reordering or inserting
-        ''' members changes the request.
-        ''' </summary>
-        Public Enum FindTrabajadorTipoEnum
-            PorDigMedio
-            NumTarjeta
-        End Enum
-
         Public Async Function FindTrabajador(tipo As FindTrabajadorTipoEnum, valor As String) As Task(Of Trabajador)
             Dim lst As New List(Of String)
             Dim args As AppArguments
@@ -287,7 +278,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                                         Dim res As String() = zDevuelve.Split("|"c)
                                         trab = New Trabajador With {
                                         .Empresa = CInt(res(0)),
-                                        .TrabFormattedNumber = res(1),
+                                        .Trabajador = res(1),
                                         .TrabajadorName = res(2),
                                         .UserTerminal = -1L
                                     }

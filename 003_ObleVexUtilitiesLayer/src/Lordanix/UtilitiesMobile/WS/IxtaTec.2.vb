@@ -41,7 +41,7 @@ Namespace Lordanix.UtilitiesMobile.WS
     End Function
 
     Public Async Function Notes_AddNew(ByVal Empresa As Double, ByVal Productor As String, ByVal Mensaje As String, DateApply As String,
-                                       ByVal Estado As Structures.Solicitud.Estado_Solicitud, Supervisor As Long, SupervisoresOf As String) As Task(Of Boolean)
+                                       ByVal iDEstado As Structures.Solicitud.Estado_Solicitud, idSolicitud As Long, Supervisores As String) As Task(Of Boolean)
 
         Try
             Dim xArgs As New AppArguments
@@ -49,8 +49,8 @@ Namespace Lordanix.UtilitiesMobile.WS
             xArgs.Empresa = CInt(Empresa)
             xArgs.Trabajador = Productor
             ' The service reads these fields by position from one pipe-joined string: message,
-            ' state as an integer, supervisor, SupervisoresOf, DateApply. Keep this order.
-            xArgs.Datos = {$"{Mensaje}|{CInt(Estado)}|{Supervisor}|{SupervisoresOf}|{DateApply}"}
+            ' state as an integer, idSolicitud, Supervisores, DateApply. Keep this order.
+            xArgs.Datos = {$"{Mensaje}|{CInt(iDEstado)}|{idSolicitud}|{Supervisores}|{DateApply}"}
 
             '# Call WS
             Dim xResultObj As AppResult = Await CallFunction(xArgs, _EnumAppFunctions.F123_NOTAS_AddNew, False)
@@ -137,7 +137,7 @@ Namespace Lordanix.UtilitiesMobile.WS
         xArgs.Empresa = Empresa
         xArgs.Trabajador = Trabajador
         ' This sends the device's local clock time, not server time.
-        xArgs.FechaIni = Now
+        xArgs.FechaIni = Date.Now
 
         Try
             '# Call WS
@@ -190,7 +190,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                                                     End If
                                                     xFH = xParams(4).Trim
                                                     If xFH.Length >= 8 + 6 Then
-                                                        xItem.FHIni = New Date(CInt(xFH.Substring(0, 4)), CInt(xFH.Substring(4, 2)), CInt(xFH.Substring(6, 2)), CInt(xFH.Substring(8, 2)), CInt(xFH.Substring(10, 2)), CInt(xFH.Substring(12, 2)))
+                                                        xItem.FHFin = New Date(CInt(xFH.Substring(0, 4)), CInt(xFH.Substring(4, 2)), CInt(xFH.Substring(6, 2)), CInt(xFH.Substring(8, 2)), CInt(xFH.Substring(10, 2)), CInt(xFH.Substring(12, 2)))
                                                     End If
 
                                                     xRdo.Add(xItem)

@@ -64,7 +64,7 @@ Partial Public Class IxtaTec
                                         Item = AppBase.zGetXmlItem(Item, "Incidencia")
                                         Dim oS = Item.Split("|"c)
                                         If oS.Length >= 2 Then
-                                            olI.ID = CInt(oS(0))
+                                            olI.Incidencia = CInt(oS(0))
                                             olI.Nombre = oS(1)
                                             oRet.oLista_PrjectIncid.Add(olI)
                                         End If

@@ -60,7 +60,7 @@ Partial Public Class IxtaTec
         End If
 
         ' 3. Devolver
-        HuellaStatus = oReturn
+        Return oReturn
     End Function
 
 #End Region

@@ -185,7 +185,7 @@ Partial Public Class IxtaTec
         Dim _lstIncid As List(Of Incidencia) = Await GetIncidencias(Empresa, False)
         If _lstIncid Is Nothing Then _lstIncid = New List(Of Incidencia)
         For Each obj As Marcaje In _Result
-            obj.Incidencia = (From x As Incidencia In _lstIncid Where x.Id.Equals(obj.IncidenciaId)).FirstOrDefault
+            obj.Incidencia = (From x As Incidencia In _lstIncid Where x.Incidencia.Equals(obj.IncidenciaId)).FirstOrDefault
         Next
 
         Return _Result

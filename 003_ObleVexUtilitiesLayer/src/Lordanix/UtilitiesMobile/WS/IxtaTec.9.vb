@@ -48,12 +48,12 @@ Partial Public Class IxtaTec
 
                                             If vItems.Length >= 2 Then
                                                 If Not filtrar OrElse AppBase.FiltroIncidencias.Contains(CInt(vItems(0))) Then
-                                                    Dim Item = New Incidencia() With {.codigo = CInt(vItems(0)), .Nombre = vItems(1)}
+                                                    Dim Item = New Incidencia() With {.Incidencia = CInt(vItems(0)), .Nombre = vItems(1)}
 
                                                     ' Once a code-0 row is found this stays true; later
                                                     ' rows cannot reset it.
                                                     If Not zInsertarNull Then
-                                                        zInsertarNull = (Item.codigo = 0)
+                                                        zInsertarNull = (Item.Incidencia = 0)
                                                     End If
 
                                                     Result.Add(Item)
@@ -85,7 +85,7 @@ Partial Public Class IxtaTec
 
         ' A code-0 row dropped by the filter does not count, so the default entry is added.
         If Not zInsertarNull Then
-            Result.Insert(0, New Incidencia() With {.codigo = 0, .Nombre = "Sin Incidencia"})
+            Result.Insert(0, New Incidencia() With {.Incidencia = 0, .Nombre = "Sin Incidencia"})
         End If
 
         Return Result

@@ -243,7 +243,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                 Else
 
                     Dim str_Result As String = objResult.ResultString
-                    Notes_GetFromSupervisor = ResultStringToListSolicitudes(str_Result, orr)
+                    Return ResultStringToListSolicitudes(str_Result, orr)
 
                 End If
             Catch noLog As NotLoggedException
