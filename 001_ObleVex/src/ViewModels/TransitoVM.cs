@@ -44,7 +44,7 @@ namespace ObleVex.ViewModels
         public bool IsDemo { get; set; }
 
         public ObservableCollection<Marcaje> Marcajes { get { return _marc; } set { _marc = value; OnPropertyChanged("Marcajes"); } }
-        public ObservableCollection<Fase> Fases { get { return _fase; } set { _fase = value; OnPropertyChanged("Fases_Tipo"); } }
+        public ObservableCollection<Fase> Fases_Tipo { get { return _fase; } set { _fase = value; OnPropertyChanged("Fases_Tipo"); } }
         public ObservableCollection<Trabajo> Trabajos { get { return _trabajo; } set { _trabajo = value; OnPropertyChanged("Trabajos"); } }
 
 
@@ -73,7 +73,7 @@ namespace ObleVex.ViewModels
                 {
                     this.Transitos = Transito.TEST();
                     this.TransitosFiltered = Transito.TEST();
-                    this.Fases = Fase.TEST();
+                    this.Fases_Tipo = Fase.TEST();
                     this.Trabajos = Trabajo.TEST();
                 }
                 else
