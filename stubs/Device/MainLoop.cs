@@ -118,7 +118,7 @@ namespace ObleVex.Device
                     var quiet = now - lastActivity;
                     bool busy = queue.Count > 0 || running || HttpRequests.Open > 0
                         || timers.Any(t => t.Due <= now.AddMilliseconds(200))
-                        || quiet < TimeSpan.FromMilliseconds(30)
+                        || quiet < TimeSpan.FromMilliseconds(150)
                         || (asyncOperations > 0 && quiet < TimeSpan.FromSeconds(2) && !dialogPending());
                     if (!busy || stopped) return true;
                     if (now >= end) return false;

@@ -5,7 +5,7 @@ using Newtonsoft.Json;
 
 namespace ObleVex.Server;
 
-public class Store
+public partial class Store
 {
     // Fixed credentials that RestConn sends to /api/login/authenticate for a bearer token.
     public ApiAccount Api { get; set; } = new();

@@ -129,7 +129,8 @@ namespace ObleVex.Code
                     pPage = GetPage_Config();
                     break;
                 case 5:
-                    pPage = await GetPage_PWDRecovery(arg);
+                    // Asked for on the login page, where no menu exists yet: shown over that page.
+                    await Application.Current.MainPage.Navigation.PushModalAsync(await GetPage_PWDRecovery(arg));
                     break;
 
                 case 100:

@@ -17,7 +17,8 @@ namespace ObleVex.ViewModels
     /// </summary>
     public class AperturaPuertasVM : BaseViewModelSup
     {
-        public ObservableCollection<PuertaApertura> Puertas { get; set; }
+        ObservableCollection<PuertaApertura> _puertas;
+        public ObservableCollection<PuertaApertura> Puertas { get { return _puertas; } set { _puertas = value; OnPropertyChanged("Puertas"); } }
         public ObservableCollection<ZonaRele> Zonas { get; set; }
         bool _lblObteniendoVisible;
         bool _panel_zonasVisible;

@@ -29,7 +29,7 @@ namespace ObleVex.ViewModels
         public Recurso_Zona ZonaSelected { get; set; }
         public Recurso RecursoSelected { get; set; }
         public ObservableCollection<Recurso_Zona> Zonas { get; set; }
-        public ObservableCollection<Recurso> RecursosFiltered { get; set; }
+        public ObservableCollection<Recurso> RecursosFiltered { get; set; } = new ObservableCollection<Recurso>();
         #endregion
         #region Atributos a nivel de clase
         private ObservableCollection<Reserva> _acumProx;
@@ -89,7 +89,7 @@ namespace ObleVex.ViewModels
         }
         /// <summary>
         /// Rebuilds RecursosFiltered in place rather than replacing it, so bindings keep the same
-        /// collection. Recursos and RecursosFiltered must be non-null; a null zone means no filter,
+        /// collection. Recursos must be non-null; a null zone means no filter,
         /// so every resource is listed.
         /// </summary>
         public void Filtrar()

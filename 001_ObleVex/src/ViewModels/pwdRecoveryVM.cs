@@ -47,8 +47,8 @@ namespace ObleVex.ViewModels
             ChangeSendToUser = new Command(async () => await BtnSentToUser_Clicked());
             _ispanel_uservis = false;
             _ispanel_pwdchgvis = false;
-            // Starts on the code panel, not the user panel, so the first visible step is entering
-            // a received code.
+            // Starts on the code panel, as the two-factor page needs; the recovery page shows the
+            // user panel first.
             _ispanel_codevis = true;
         }
 

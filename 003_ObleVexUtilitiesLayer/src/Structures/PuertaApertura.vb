@@ -28,7 +28,7 @@ Namespace Structures
 
         Public ReadOnly Property ButtonVisible As Boolean
             Get
-                Return Distancia >= 0 AndAlso Distancia <= DistanciaMax
+                Return Not AppBase.bObligarGPS OrElse (Distancia >= 0 AndAlso Distancia <= DistanciaMax)
             End Get
         End Property
 

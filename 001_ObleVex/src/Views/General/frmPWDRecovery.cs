@@ -29,13 +29,16 @@ namespace ObleVex.Views.General
             viewModel = new ViewModels.pwdRecoveryVM();
             // Usuario is set before BindingContext so the user entry shows it on the first bind.
             viewModel.Usuario = usuario;
+            // Recovery starts by asking the server to send a code to this user.
+            viewModel.IsPanelUserVisible = true;
+            viewModel.IsPanelCodeVisible = false;
             BindingContext = viewModel;
 
         }
 
         void BtnCancel_Clicked(object sender, EventArgs e)
         {
-            Navigation.PopAsync();
+            Navigation.PopModalAsync();
         }
 
         async void txtCodigo_TextChanged(object sender, TextChangedEventArgs e)

@@ -356,7 +356,7 @@ namespace ObleVex.Views.Vigilance
                     ok = await ws.SET_SOS(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador);
                 }
 
-                if (ok)
+                if (!ok)
                     throw new Exception("No se ha recibido respuesta positiva del servidor.");
 
                 await DisplayAlert("Mensaje SOS", "Mensaje SOS enviado correctamente.", "Aceptar");
