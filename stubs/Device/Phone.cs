@@ -308,10 +308,12 @@ namespace ObleVex.Device
             loop = null;
             // The app's static events outlive it: drop the handlers of this App so the next one starts alone.
             foreach (var assembly in AppDomain.CurrentDomain.GetAssemblies().Where(a => a.GetName().Name.StartsWith("ObleVex") && a != GetType().Assembly))
-                foreach (var field in assembly.GetTypes().SelectMany(t => t.GetFields(BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic)))
-                    if (!field.FieldType.ContainsGenericParameters && !field.IsLiteral && field.GetValue(null) is Delegate handlers && !field.IsInitOnly)
+                foreach (var field in assembly.GetTypes().Where(t => !t.ContainsGenericParameters).SelectMany(t => t.GetFields(BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic)))
+                    if (!field.IsLiteral && !field.IsInitOnly && field.GetValue(null) is Delegate handlers)
                         field.SetValue(null, handlers.GetInvocationList().Where(d => d.Target != App).Aggregate((Delegate)null, Delegate.Combine));
             Application.Current = null;
+            GpsOff();
+            Plugin.Fingerprint.CrossFingerprint.Available = true;
         }
 
         // ---- the console's commands ----

@@ -18,10 +18,13 @@ public partial class Store
     }
 
     // Minutes worked from each entry to the next exit between two days (an open entry of today
-    // counts until now), and the minutes due on the working days (Monday to Friday) among them.
-    public (int Worked, int Due) Hours(int company, string worker, DateTime from, DateTime to)
+    // counts until now), and the minutes due on the working days (Monday to Friday) among them;
+    // both from the worker's first clock-in on, if that is later.
+    public (int Worked, int Due, DateTime From) Hours(int company, string worker, DateTime from, DateTime to)
     {
         int worked = 0, due = 0;
+        var first = ClockIns.Where(c => c.Company == company && c.Worker == worker && c.App == "PRE").Select(c => c.Time.Date).DefaultIfEmpty(to.Date).Min();
+        if (first > from) from = first;
         var daily = AllowanceOf(company, worker).DailyMinutes;
         for (var day = from.Date; day <= to.Date; day = day.AddDays(1))
         {
@@ -35,7 +38,7 @@ public partial class Store
             }
             if (day.DayOfWeek != DayOfWeek.Saturday && day.DayOfWeek != DayOfWeek.Sunday) due += daily;
         }
-        return (worked, due);
+        return (worked, due, from);
     }
 }
 

@@ -37,8 +37,8 @@ public static class Account
         {
             limit, limit,
             HoursText(month.Due), HoursText(month.Worked), HoursText(month.Worked - month.Due),
-            $"{today:01/MM/yyyy} - {today:dd/MM/yyyy}",
-            HoursText(year.Worked - year.Due), $"{today:01/01/yyyy} - {today:dd/MM/yyyy}",
+            $"{month.From:dd/MM/yyyy} - {today:dd/MM/yyyy}",
+            HoursText(year.Worked - year.Due), $"{year.From:dd/MM/yyyy} - {today:dd/MM/yyyy}",
             DateTime.Now.ToString("dd/MM/yyyy HH:mm"),
         }.Concat(Days(today.Year, today.Year - 1, a.Holidays)).Concat(Days(today.Year, today.Year - 1, a.DaysOff));
         var trabajador = new object[]
@@ -58,14 +58,14 @@ public static class Account
     static AppResult ChangePassword(Store store, AppArguments args, Session session)
     {
         var d = args.Datos ?? Array.Empty<string>();
-        if (d.Length < 3) return Functions.Error("Parametros incorrectos");
+        if (d.Length < 3) return Functions.Error("Parámetros incorrectos");
         string current = Functions.Unzip(d[1]), next = Functions.Unzip(d[2]);
-        if (string.IsNullOrWhiteSpace(next)) return Functions.Error("Escriba la nueva contrasena");
+        if (string.IsNullOrWhiteSpace(next)) return Functions.Error("Escriba la nueva contraseña");
         User user;
         if (current == RecoveryMarker)
         {
             var code = store.FindCode(d.Length > 3 ? Functions.Unzip(d[3]) : "", "recovery");
-            if (code == null) return Functions.Error("No se ha encontrado el codigo o el tiempo ha expirado");
+            if (code == null) return Functions.Error("No se ha encontrado el código o el tiempo ha expirado");
             store.Codes.Remove(code);
             user = code.User;
         }
@@ -75,7 +75,7 @@ public static class Account
                 ? store.Users.FirstOrDefault(u => u.Company == args.Empresa && u.Worker == args.Trabajador)
                 : store.Users.FirstOrDefault(u => u.Id == args.Empresa);
             if (user == null) return Functions.Error("Usuario no encontrado");
-            if (user.Password != current) return Functions.Error("La contrasena actual no es correcta");
+            if (user.Password != current) return Functions.Error("La contraseña actual no es correcta");
         }
         user.Password = next;
         Console.WriteLine($"[account] password of {user.Login} changed");
