@@ -22,9 +22,9 @@ public static class Notes
         Functions.Register(125, (store, args, session) => Requests.MarkRead(store.Notes, args, session));
     }
 
-    // Conversations with something said since FechaIni, newest first.
+    // Conversations with something said since FechaIni, the newest started first.
     static AppResult ListOf(Store store, IEnumerable<Request> notes, AppArguments args, Session session) =>
-        Functions.List("Solicitud", notes.Where(n => n.LastActivity >= args.FechaIni.Date).OrderByDescending(n => n.LastActivity)
+        Functions.List("Solicitud", notes.Where(n => n.LastActivity >= args.FechaIni.Date).OrderByDescending(n => n.Created)
             .Select(n => Requests.Row(store, n, session.User)));
 
     // Empresa, Trabajador, Datos[0] = "message|state|id|supervisors|dd/MM/yyyy". From the worker

@@ -540,13 +540,12 @@ namespace ObleVex.Views.Marcajes
                     if (bOK)
                     {
                         btnEnviar.IsEnabled = true;
+                        // The name is read first: btnEnviar_Click clears _trab_selected.
+                        string trab_leido = _trab_selected.TrabajadorName + " (" + _trab_selected.Trabajador + ")";
                         // An NFC read sends the marcaje at once, with no confirmation, unlike QR.
                         btnEnviar_Click(null, new EventArgs());
 
-                        // By now btnEnviar_Click has set _trab_selected to null at its first
-                        // await, unless it bailed out earlier. So this line can hit a null
-                        // reference.
-                        scanPage.set_texto_acceso(_trab_selected.TrabajadorName + " (" + _trab_selected.Trabajador + ")");
+                        scanPage.set_texto_acceso(trab_leido);
                     }
                     else
                     {

@@ -50,8 +50,7 @@ namespace ObleVex.Views.Solicitudes
                 this.Title = "Revisión de Mensajes";
             }
 
-            // These items are shared by every cell and are not given a CommandParameter here, so
-            // the id lookup in their handlers depends on a parameter being set elsewhere.
+            // Templates for the items each cell copies with its own note's Id (RowAction).
             mnuActionRespuestas = new MenuItem() { Text = "Respuestas", IsDestructive = false };
             mnuActionRespuestas.Clicked += MnuRespuestas_Clicked;
             mnuActionReplicar = new MenuItem() { Text = "Replicar", IsDestructive = false };
@@ -82,17 +81,30 @@ namespace ObleVex.Views.Solicitudes
                 // The replies item is offered only when the note has at least one reply.
                 if (solI.Count > 0)
                 {
-                    viewCell.ContextActions.Add(mnuActionRespuestas);
+                    viewCell.ContextActions.Add(RowAction(mnuActionRespuestas, MnuRespuestas_Clicked, solI));
                 }
+                // Replicar follows btnReplicarSolicitud: a conversation that is not closed.
+                if (solI.MostrarRespuestaNotas)
+                    viewCell.ContextActions.Add(RowAction(mnuActionReplicar, MnuActionReplicar_Clicked, solI));
             }
         }
 
         /// <summary>
-        /// Deselection raises this event with a null item, which throws on the Count access and
-        /// shows the error alert.
+        /// Each cell gets its own copy of the menu item, carrying its note's Id as CommandParameter.
+        /// </summary>
+        MenuItem RowAction(MenuItem item, EventHandler action, Solicitud sol)
+        {
+            var mnu = new MenuItem { Text = item.Text, IsDestructive = item.IsDestructive, CommandParameter = sol.Id };
+            mnu.Clicked += action;
+            return mnu;
+        }
+
+        /// <summary>
+        /// Deselection raises this event with a null item, which is ignored.
         /// </summary>
         void LstSolicitudes_ItemSelected(object sender, SelectedItemChangedEventArgs e)
         {
+            if (e.SelectedItem == null) return;
             try
             {
                 Solicitud sol = (Solicitud)e.SelectedItem;
