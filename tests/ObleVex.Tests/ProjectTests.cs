@@ -206,7 +206,13 @@ public class ProjectTests
         using var h = Worker();
         h.Open(998);
         Assert.IsType<TransitoListPage>(h.Page);
-        Assert.Contains("2565XDJ", h.Screen);
+        h.Phone.Select("lstMarcajes", 2);
+        Assert.IsType<TransitoInfoPage>(h.Page);
+        Assert.Contains("8793KGP", h.Screen);
+        Assert.Contains("Naranjas", h.Screen);
+        Assert.Contains("| Peso |", h.Screen); // its phase history
+        h.Phone.Back();
+
         h.Phone.Pick("btnSelectFase", "Carga");
         Assert.DoesNotContain("2565XDJ", h.Screen);
         Assert.Contains("1712HVK", h.Screen);
@@ -215,9 +221,5 @@ public class ProjectTests
         Assert.Contains("1582GYH", h.Screen);
         h.Phone.Tap(AppResources.Vaciar); // the warehouse
         Assert.Contains("1712HVK", h.Screen);
-        h.Phone.Select("lstMarcajes", 1);
-        Assert.IsType<TransitoInfoPage>(h.Page);
-        Assert.Contains("1222FXZ", h.Screen);
-        Assert.Contains("Harina", h.Screen);
     }
 }

@@ -250,7 +250,8 @@ public class RequestTests
         Prompt(h, "Llegare tarde el lunes", "Enviar");
         h.Expect("Nota agregada correctamente.");
         var n = Note(h, 2);
-        Assert.Equal(("00021", 20, new[] { 7 }, 0), (n.Worker, n.State, n.NextSupervisors.ToArray(), n.StartedBy));
+        Assert.Equal(("00021", 20, 0), (n.Worker, n.State, n.StartedBy));
+        Assert.Equal(new[] { 7 }, n.NextSupervisors);
         Assert.Contains("Llegare tarde el lunes", h.Screen);
     }
 

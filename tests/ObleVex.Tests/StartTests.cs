@@ -130,11 +130,14 @@ public class StartTests
         h.Phone.Select("ListViewMenu", 1);                 // Información
         Assert.IsType<ObleVex.Views.General.InfoPage>(h.Page);
         h.Phone.Menu();
-        h.Phone.Tap("caras.png");
-        Assert.IsType<AboutPage>(h.Page);
-        h.Phone.Menu();
         h.Phone.Tap("home_up.png");
         Assert.IsType<PrincipalPage>(h.Page);
+        h.Phone.Menu();
+        h.Phone.Select("ListViewMenu", 1);                 // the same entry again
+        Assert.IsType<ObleVex.Views.General.InfoPage>(h.Page);
+        h.Phone.Menu();
+        h.Phone.Tap("caras.png");
+        Assert.IsType<AboutPage>(h.Page);
     }
 
     [Fact]

@@ -60,6 +60,7 @@ namespace ObleVex.Views
             {
                 if (e.SelectedItem == null) return;
                 Principal_controllers.OpenFormInMainFromId(((PrincipalButton)e.SelectedItem).Id, "");
+                ListViewMenu.SelectedItem = null;
             };
         }
 
