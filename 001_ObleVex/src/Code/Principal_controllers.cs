@@ -579,7 +579,7 @@ namespace ObleVex.Code
             }
             catch (Exception ex)
             {
-                throw;
+                AppUtilities.AddLog(ex);
             }
 
             if (model.GruposEvacuacion == null)

@@ -7,11 +7,10 @@ public static class Fingerprint
 {
     static readonly Dictionary<int, string> Steps = new()
     {
-        [0] = "Iniciando captura en el terminal",
-        [2] = "Coloque el dedo en el lector",
+        [2] = "Ponga el dedo en el lector",
         [3] = "Retire el dedo",
-        [4] = "Coloque de nuevo el dedo",
-        [5] = "Procesando la huella",
+        [4] = "Vuelva a poner el dedo en el lector",
+        [5] = "Retire el dedo",
         [255] = "Huella registrada",
     };
 
@@ -59,7 +58,7 @@ public static class Fingerprint
     {
         if (!store.Captures.TryGetValue(args.Empresa, out var capture))
             return Functions.Ok("254|0|No hay ninguna captura en curso|1");
-        capture.Step = capture.Step switch { 0 => 2, 5 => 255, var s => s + 1 };
+        capture.Step = capture.Step switch { 0 => 2, 5 => 255, var step => step + 1 };
         if (capture.Step == 255)
         {
             while (capture.Worker.Fingerprints.Count < capture.Finger) capture.Worker.Fingerprints.Add(false);
