@@ -294,6 +294,7 @@ public class ClockInTests
         h.Login("worker");
         h.Open(990);
         Assert.IsType<frmAgendaMonthView>(h.Page);
+        Assert.Contains("Noviembre", h.Screen);
         Assert.Empty(h.Phone.Errors);
     }
 }

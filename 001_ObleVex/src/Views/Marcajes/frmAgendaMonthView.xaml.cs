@@ -16,6 +16,7 @@ namespace ObleVex.Views.Marcajes
             // InitializeComponent builds the XAML, which creates the MSEIVM binding context that
             // supplies the page Title.
             InitializeComponent();
+            oAgenda.Recalcular();
         }
     }
 }
