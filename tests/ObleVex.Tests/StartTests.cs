@@ -83,16 +83,22 @@ public class StartTests
     }
 
     [Fact]
-    public void WrongPasswordShowsItsMessage()
+    public void RefusedLoginsShowTheirMessages()
     {
         using var h = new Harness();
         h.Connect();
-        h.Phone.Type("txtUser", "worker");
-        h.Phone.Type("txtPass", "wrong");
-        h.Phone.Tap("Acceder");
-        h.Expect("Usuario/Password Incorrecto");
-        Assert.IsType<LoginPage>(h.Page);
-        Assert.True(h.Shows("btnAcceder"));
+        foreach (var (user, password, message) in new[] {
+            ("worker", "wrong", "Usuario/Password Incorrecto"),
+            ("nopassword", "x", "Usuario/Password no definidos"),
+            ("nolicence", "nolic1", "No tiene licencia de acceso disponible") })
+        {
+            h.Phone.Type("txtUser", user);
+            h.Phone.Type("txtPass", password);
+            h.Phone.Tap("Acceder");
+            h.Expect(message);
+            Assert.IsType<LoginPage>(h.Page);
+            Assert.True(h.Shows("btnAcceder"));
+        }
     }
 
     [Fact]
