@@ -204,6 +204,7 @@ public class AccountTests
         using var h = new Harness();
         h.Login("integrator");
         Assert.True(h.Shows("Frame_info_redu"), h.Screen);
+        Assert.DoesNotContain("{0}", h.Screen);
         h.Phone.Tap("Frame_info_redu");
         Assert.True(h.Shows("Frame_info"), h.Screen);
         Assert.Equal("Northwind Works - Oficina", h.OnLoop(() => h.Page.FindByName<Label>("lblInfo02_Empresa").Text));

@@ -260,7 +260,7 @@ namespace ObleVex.Views
 			lblInfo01_Titulo_redu.Text = linea01;
 
 			lblInfo02_Empresa.Text = AppBase.info_dep_sec;
-			lblInfo03_HorasRealizadas.Text = AppResources.InfoHorasRealizadasHoy.ToString();
+			lblInfo03_HorasRealizadas.Text = string.Format(AppResources.InfoHorasRealizadasHoy, string.Empty);
 			// The trailing asterisk ties the hours to the note that the figure is an approximate
 			// calculation.
 			lblInfo04_Horas.Text = MyUtilities.MinutosToHMS(AppBase.TrabInfo_Minutos) + "*";
