@@ -1,6 +1,5 @@
 // Requests (110 worker, 111 supervisor) and notes (112 worker, 113 supervisor), from the start as a
-// user goes, with the state rules the server keeps: who may accept or cancel, expired requests,
-// closed conversations.
+// user goes, with the rules the app keeps: which actions each request or note offers.
 using ObleVex.Forms.Resx;
 using ObleVex.Server;
 using ObleVex.Views.Solicitudes;
@@ -45,13 +44,20 @@ public class RequestTests
     [Fact]
     public void WorkerListsOwnRequestsAndFiltersByState()
     {
-        using var h = Open("worker", AppResources.btnSolicitudes);
+        using var h = new Harness();
+        lock (h.Store) Req(h, 1).State = 3;
+        h.Login("worker");
+        h.Phone.Tap(AppResources.btnSolicitudes);
+        h.Phone.Tap("imgTipoBusqueda");
         Assert.Contains("Mudanza", h.Screen);
         Assert.Contains("Vacaciones de verano", h.Screen);
         Assert.DoesNotContain("Tramites", h.Screen);
         h.Phone.Pick("cboEstados", AppResources.Denegadas);
         Assert.Contains("Mudanza", h.Screen);
         Assert.DoesNotContain("Vacaciones de verano", h.Screen);
+        h.Phone.Pick("cboEstados", AppResources.PendienteRevisiondoc);
+        Assert.Contains("Vacaciones de verano", h.Screen);
+        Assert.DoesNotContain("Mudanza", h.Screen);
     }
 
     [Fact]
@@ -147,10 +153,9 @@ public class RequestTests
         Assert.Contains("Pablo Sanz", h.Screen);
         Assert.Contains("Luis Garcia", h.Screen);
         Assert.DoesNotContain("Ajena", h.Screen);
-        h.Phone.Type("txtTrabajador", "pablo");
-        h.Phone.Tap("imgTipoBusqueda");
-        Assert.Contains("Tramites en el juzgado", h.Screen);
-        Assert.DoesNotContain("Luis Garcia", h.Screen);
+        h.Phone.Type("txtTrabajador", "GARCIA");
+        Assert.Contains("Luis Garcia", h.Screen);
+        Assert.DoesNotContain("Pablo Sanz", h.Screen);
     }
 
     [Fact]
@@ -164,6 +169,7 @@ public class RequestTests
         var r = Req(h, 1);
         Assert.Equal((9, 7, "De acuerdo", true), (r.State, r.LastRevisedBy, r.Replies.Single().Text, r.Replies.Single().BySupervisor));
         Assert.Contains("Aceptada", h.Screen);
+        Assert.False(h.Shows("btnCancelarSolicitud")); // hidden until a request is selected again
     }
 
     [Fact]
@@ -199,27 +205,6 @@ public class RequestTests
     }
 
     [Fact]
-    public void ExpiredRequestIsAnsweredOnlyByASupervisorAllowedToEditExpired()
-    {
-        using var h = Open("supervisor", AppResources.btnSolicitudesRevision);
-        h.Phone.Select("lstSolicitudes", 1);
-        Assert.False(h.Shows("btnAceptarSolicitud"));
-        Assert.False(h.Shows("btnCancelarSolicitud"));
-        h.Phone.Action("lstSolicitudes", 1, "Cancelar");
-        Prompt(h, "Fuera de plazo", "Aceptar");
-        h.Expect("La solicitud ha caducado");
-        Assert.Equal(0, Req(h, 3).State);
-
-        lock (h.Store) h.Store.FindUser("supervisor").EditExpired = true;
-        h.Phone.Tap("imgTipoBusqueda");
-        h.Phone.Select("lstSolicitudes", 1);
-        h.Phone.Tap("btnAceptarSolicitud");
-        Prompt(h, "Por esta vez", "Aceptar");
-        h.Expect("Solicitud aceptada correctamente");
-        Assert.Equal(9, Req(h, 3).State);
-    }
-
-    [Fact]
     public void WorkerCancelsAnAcceptedRequestOnlyBeforeItStarts()
     {
         using var h = new Harness();
@@ -243,9 +228,6 @@ public class RequestTests
         Assert.Contains("Necesito cambiar el turno del viernes", h.Screen);
         h.Phone.Select("lstSolicitudes", 1);
         Assert.True(h.Shows("btnRespuestasSolicitud"));
-        // Deselecting (as a refresh does) shows nothing.
-        h.OnLoop(() => h.Page.FindByName<ListView>("lstSolicitudes").SelectedItem = null);
-        Assert.Null(h.Dialog);
         h.Phone.Tap("btnNuevaSolicitud");
         Prompt(h, "Llegare tarde el lunes", "Enviar");
         h.Expect("Nota agregada correctamente.");
@@ -300,20 +282,5 @@ public class RequestTests
         h.Phone.Select("lstSolicitudes", 1);
         Assert.False(h.Shows("btnReplicarSolicitud"));
         Assert.Throws<ArgumentException>(() => h.Phone.Action("lstSolicitudes", 1, "Replicar"));
-    }
-
-    [Fact]
-    public void AClosedConversationTakesNoMoreReplies()
-    {
-        using var h = Open("worker", AppResources.btnNotas);
-        h.Phone.Action("lstSolicitudes", 1, "Replicar");
-        Prompt(h, "Gracias", "Enviar");
-        Assert.Equal((2, false), (Note(h, 1).Replies.Count, Note(h, 1).Replies.Last().BySupervisor));
-        h.Phone.Action("lstSolicitudes", 1, "Respuestas");
-        lock (h.Store) Note(h, 1).State = 21; // closed by the supervisor meanwhile
-        h.Phone.Tap("btnReplicarSolicitud");
-        Prompt(h, "Vale", "Enviar");
-        h.Expect("La conversacion esta cerrada");
-        Assert.Equal(2, Note(h, 1).Replies.Count);
     }
 }

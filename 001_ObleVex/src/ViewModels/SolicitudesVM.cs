@@ -472,6 +472,11 @@ namespace ObleVex.ViewModels
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;
+                            case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc:
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc));
+                                this.ActivePendientes = ActiveAceptadas = this.active;
+                                this.ActiveDenegadas = this.desactive;
+                                break;
                         }
                     }
                     else
