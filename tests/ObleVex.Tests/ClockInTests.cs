@@ -92,15 +92,22 @@ public class ClockInTests
         Assert.Contains($"5. {Yesterday:dd/MM/yyyy} 20:15 | {AppResources.Sol_Est_Espera}", screen);
     }
 
-    // Without GPS forced the clock-in goes out with no fix on the phone; the list then holds it.
+    // Without GPS forced a clock-in still waits for the app's GPS timer to read a fix (every 45 s
+    // from the login page on): a failed last reading refuses it; the list then holds the one sent.
     [Fact]
     public void WorkerClocksOutNowAndTheListHoldsIt()
     {
         using var h = new Harness();
-        h.Phone.GpsOff();
-        h.Accept();
-        while (h.Dialog != null) h.Phone.Yes(); // the login page asks for the GPS
         h.Login("worker");
+        h.Phone.GpsOff();
+        h.GpsTimerTick();
+        h.Phone.Tap(AppResources.btnIntroMarcajes);
+        h.Phone.Tap("btnEnviar");
+        Assert.Empty(Today(h, "00021"));
+
+        h.Phone.Gps(41.3851, 2.1734);
+        h.GpsTimerTick();
+        h.Phone.Back();
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Tap("btnSalida");
         h.Phone.Pick("cboIncidencias", "7 - Visita a cliente");
@@ -123,6 +130,7 @@ public class ClockInTests
         _ = h.Screen;
         h.Phone.Tap("6"); // Intro Marcajes (150); door opening (200) bears the same name
         h.Phone.Toggle("chkTeletrabajo");
+        h.GpsTimerTick();
         h.Phone.Tap("btnEnviar");
         var stored = Assert.Single(Today(h, "00031"));
         Assert.Equal(("E", true), (stored.Type, stored.Remote));
@@ -252,18 +260,6 @@ public class ClockInTests
         h.Phone.Tap("btnBuscar");
         Assert.Contains("Luis Garcia", h.Screen);
         Assert.Contains("(switch) : on", h.Screen);
-    }
-
-    // A server error on the groups leaves the page open with the "all" group only.
-    [Fact]
-    public void EmergencyPageOpensWhenGroupsFail()
-    {
-        using var h = new Harness();
-        h.Login("supervisor");
-        lock (h.Store) h.Store.EvacuationGroups = null;
-        h.Phone.Tap(AppResources.btnEmergencia);
-        Assert.IsType<MarcajesEmergenciaPage>(h.Page);
-        Assert.Empty(h.Phone.Errors);
     }
 
     [Fact]

@@ -72,6 +72,9 @@ public sealed class Harness : IDisposable
     public void OnLoop(Action action) { Phone.OnLoop(action); Phone.RunUntilIdle(); }
     public T OnLoop<T>(Func<T> func) { var result = Phone.OnLoop(func); Phone.RunUntilIdle(); return result; }
 
+    /// <summary>The app's GPS timer ticks (every 45 s from the login page on): it reads the phone's fix now.</summary>
+    public void GpsTimerTick() => OnLoop(() => { _ = AppUtilities.Refresh_posicion(); });
+
     /// <summary>Opens a page by its menu id as the app's dispatcher does (also ids no button carries).</summary>
     public void Open(int id, string arg = "") => OnLoop(() => Principal_controllers.OpenFormInMainFromId(id, arg));
 

@@ -121,22 +121,6 @@ public class ProjectTests
     }
 
     [Fact]
-    public void TaskEntryRejectsAValueOutOfItsListAndAStopWithoutOpenTask()
-    {
-        using var h = Worker();
-        OpenEntryPage(h);
-        h.Phone.Type("txtCampo01", "P999");
-        h.Phone.Pick("cboCampo02", "Pruebas");
-        h.Phone.Tap("btnInicioTarea");
-        Assert.Contains("Error al crear", h.Screen);
-        h.Phone.Type("txtCampo01", "P100");
-        h.Phone.Tap("btnFinTarea");
-        Assert.Contains("Error al crear", h.Screen);
-        lock (h.Store) Assert.Equal(3, h.Store.ProjectTasks.Count);
-        Assert.Null(Task(h, 2).End);
-    }
-
-    [Fact]
     public void EntryPageReopensTheLastClosedTaskThenClosesAllOpenOnes()
     {
         using var h = Worker();

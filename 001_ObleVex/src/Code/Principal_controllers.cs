@@ -579,7 +579,7 @@ namespace ObleVex.Code
             }
             catch (Exception ex)
             {
-                AppUtilities.AddLog(ex);
+                throw;
             }
 
             if (model.GruposEvacuacion == null)

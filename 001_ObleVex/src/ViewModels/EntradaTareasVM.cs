@@ -526,13 +526,13 @@ namespace ObleVex.ViewModels
         #endregion //Incidencias
 
         /// <summary>
-        /// These two raise no change notification, so a bound view will not pick up changes made
-        /// after binding.
+        /// This property and the label texts below raise no change notification, so a bound view
+        /// will not pick up changes made after binding.
         /// </summary>
         public bool IncidenciaVisible { get; set; }
         public string TextoButtonEnviar { get; set; }
 
-        public ICommand cmdAddMarcajeTarea { get; set; }
+        public ICommand cmdAddMarcajeTarea;
         public ICommand Commandss;
 
         public EntradaTareasVM()
@@ -543,24 +543,9 @@ namespace ObleVex.ViewModels
             cmdAddMarcajeTarea = new Command(async (x) =>  await AddMarcajeTarea(Convert.ToString(x)));
         }
 
-        private string _textolblPosicion;
-        public string TextolblPosicion
-        {
-            get { return _textolblPosicion; }
-            set { _textolblPosicion = value; OnPropertyChanged("TextolblPosicion"); }
-        }
-        private string _textolblInfo;
-        public string TextolblInfo
-        {
-            get { return _textolblInfo; }
-            set { _textolblInfo = value; OnPropertyChanged("TextolblInfo"); }
-        }
-        private Color _foreColorlblInfo = Color.Default;
-        public Color ForeColorlblInfo
-        {
-            get { return _foreColorlblInfo; }
-            set { _foreColorlblInfo = value; OnPropertyChanged("ForeColorlblInfo"); }
-        }
+        public string TextolblPosicion { get; set; }
+        public string TextolblInfo { get; set; }
+        public Color ForeColorlblInfo { get; set; }
         public bool IsEnvioError = false;
         /// <summary>
         /// tipoMov starts as "E", which is the entry movement code.

@@ -242,6 +242,18 @@ Namespace Lordanix.UtilitiesMobile.WS
             End Try
         End Function
 
+        ' Left out: the copy in UtilitiesMobile.vb, with the values the service takes, is the one built.
+#If FIND_TRABAJADOR_TIPO_COPY Then
+        ''' <summary>
+        ''' The numeric value of each member is what goes to the service, so reordering or inserting
+        ''' members changes the request.
+        ''' </summary>
+        Public Enum FindTrabajadorTipoEnum
+            PorDigMedio
+            NumTarjeta
+        End Enum
+#End If
+
         Public Async Function FindTrabajador(tipo As FindTrabajadorTipoEnum, valor As String) As Task(Of Trabajador)
             Dim lst As New List(Of String)
             Dim args As AppArguments
