@@ -104,6 +104,7 @@ public class AccessTests
         h.Login("worker");
         h.Open(151);
         Assert.IsType<FrmIntroMarcajes>(h.Page);
+        h.GpsTimerTick();
         h.Phone.Tap("btnEnviar");
         Assert.Contains("creado", h.Screen);
         Assert.Equal(AppBase.DeviceId, Assert.Single(Accesses(h, "00021")).Terminal);
