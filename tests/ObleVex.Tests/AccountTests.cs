@@ -205,6 +205,7 @@ public class AccountTests
         h.Login("integrator");
         Assert.True(h.Shows("Frame_info_redu"), h.Screen);
         Assert.DoesNotContain("{0}", h.Screen);
+        Assert.Contains($"(button) {AppResources.btnAperturaPuertas}", h.Screen);
         h.Phone.Tap("Frame_info_redu");
         Assert.True(h.Shows("Frame_info"), h.Screen);
         Assert.Equal("Northwind Works - Oficina", h.OnLoop(() => h.Page.FindByName<Label>("lblInfo02_Empresa").Text));

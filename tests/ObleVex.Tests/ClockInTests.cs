@@ -121,7 +121,7 @@ public class ClockInTests
         using var h = new Harness();
         h.Login("integrator");
         _ = h.Screen;
-        h.Phone.Tap("6"); // Intro Marcajes (150); door opening (200) bears the same name
+        h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Toggle("chkTeletrabajo");
         h.Phone.Tap("btnEnviar");
         var stored = Assert.Single(Today(h, "00031"));

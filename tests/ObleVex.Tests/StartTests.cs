@@ -108,11 +108,18 @@ public class StartTests
         h.Connect();
         h.Phone.Tap("btnlang_en");
         h.Expect(string.Format(AppResources.EstablecerIdiomaX, "English", "\n"));
-        Assert.Equal("en", AdvConfig.Cultura);
         h.Login("worker");
         h.Phone.Menu();
         h.Phone.Tap("home_up.png");
-        Assert.Equal("en", AppResources.Culture.Name);
+        Assert.Contains("(button) Rounds", h.Screen);
+        h.Phone.Menu();
+        h.Phone.Tap("logoff.png");
+        h.Phone.Tap("btnlang_es");
+        h.Expect("Set the app to Spanish");
+        h.Login("worker");
+        h.Phone.Menu();
+        h.Phone.Tap("home_up.png");
+        Assert.Contains("(button) Rondas", h.Screen);
     }
 
     [Fact]

@@ -74,7 +74,7 @@ Public Class PrincipalButton
                     End If
                 End If
         End Select
-        If String.IsNullOrWhiteSpace(Filtro) OrElse Filtro.Contains("$200$") Then Res.Add(New PrincipalButton With {.Id = 200, .Grupo = "ACC", .APP = "ACC", .Texto = "Apertura de Puertas", .Nombre = "btnIntroMarcajes", .Imagen = "btn_puertasAcceso.png", .ColorFondo = ColorFromHex("#0072c6")})
+        If String.IsNullOrWhiteSpace(Filtro) OrElse Filtro.Contains("$200$") Then Res.Add(New PrincipalButton With {.Id = 200, .Grupo = "ACC", .APP = "ACC", .Texto = "Apertura de Puertas", .Nombre = "btnAperturaPuertas", .Imagen = "btn_puertasAcceso.png", .ColorFondo = ColorFromHex("#0072c6")})
         If String.IsNullOrWhiteSpace(Filtro) OrElse Filtro.Contains("$201$") Then Res.Add(New PrincipalButton With {.Id = 201, .Grupo = "ACC", .APP = "ACC", .Texto = "Listado de Accesos", .Nombre = "btnAccesos", .Imagen = "btn_marcajesListado.png", .ColorFondo = ColorFromHex("#eb3c00")})
 
         If Modulos.Contains("$VIG$") Then
