@@ -128,7 +128,7 @@ public class ClockInTests
         using var h = new Harness();
         h.Login("integrator");
         _ = h.Screen;
-        h.Phone.Tap("6"); // Intro Marcajes (150); door opening (200) bears the same name
+        h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Toggle("chkTeletrabajo");
         h.GpsTimerTick();
         h.Phone.Tap("btnEnviar");
