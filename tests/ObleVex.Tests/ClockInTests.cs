@@ -127,7 +127,6 @@ public class ClockInTests
     {
         using var h = new Harness();
         h.Login("integrator");
-        _ = h.Screen;
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Toggle("chkTeletrabajo");
         h.GpsTimerTick();
