@@ -33,18 +33,6 @@ Namespace Structures
         Public Property lbl03_Dis_Arr_Resliz As String
         Public Property lbl03_Dis_Arr_Pend As String
 
-        ''' <summary>
-        ''' The 25 fields in the order they are declared, so none may contain "|".
-        ''' </summary>
-        Public Function ToSerialized() As String
-            Return "<AgendaInfo>" & String.Join("|", {
-                lbl00_LimitDiasVac, lbl00_LimitDiasDis, lbl01_HorasTeo, lbl01_HorasRea, lbl01_SaldoAct,
-                lbl01_FechasAct, lbl01_HorasAcu, lbl01_FechasAcu, lbl01_FechaActualizado, lbl02_Vac_Act_Act,
-                lbl02_Vac_Act_Asig, lbl02_Vac_Act_Resliz, lbl02_Vac_Act_Pend, lbl02_Vac_Arr_Arr, lbl02_Vac_Arr_Asig,
-                lbl02_Vac_Arr_Resliz, lbl02_Vac_Arr_Pend, lbl03_Dis_Act_Act, lbl03_Dis_Act_Asig, lbl03_Dis_Act_Resliz,
-                lbl03_Dis_Act_Pend, lbl03_Dis_Arr_Arr, lbl03_Dis_Arr_Asig, lbl03_Dis_Arr_Resliz, lbl03_Dis_Arr_Pend}) & "</AgendaInfo>"
-        End Function
-
         Public Sub FromSerialized(ByVal strSerialized As String)
             If Not String.IsNullOrWhiteSpace(strSerialized) Then
                 strSerialized = AppBase.zGetXmlItem(strSerialized, "AgendaInfo")

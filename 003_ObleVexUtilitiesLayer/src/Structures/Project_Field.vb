@@ -10,10 +10,6 @@ Namespace Structures
         Public Property Id As String
         Public Property Descripcion As String
 
-        Public Function ToSerialized() As String
-            Return $"<Campo>{Campo}|{Id}|{Descripcion}</Campo>"
-        End Function
-
         Public Sub FromSerialized(ByVal strSerialized As String)
             If Not String.IsNullOrWhiteSpace(strSerialized) Then
                 strSerialized = AppBase.zGetXmlItem(strSerialized, "Campo")

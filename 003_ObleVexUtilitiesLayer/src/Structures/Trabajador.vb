@@ -71,14 +71,6 @@ Namespace Structures
         End Property
 
 
-        ''' <summary>
-        ''' Fields in order: Empresa, EmpresaName, Trabajador, TrabajadorName, Departamento,
-        ''' DepartamentoName, Seccion, SeccionName, Categoria, CategoriaName, UserTerminal.
-        ''' </summary>
-        Public Function ToSerialized() As String
-            Return $"<Trabajador>{Empresa}|{EmpresaName}|{Trabajador}|{TrabajadorName}|{Departamento}|{DepartamentoName}|{Seccion}|{SeccionName}|{Categoria}|{CategoriaName}|{UserTerminal}</Trabajador>"
-        End Function
-
         Public Sub FromSerialized(ByVal strSerialized As String)
             If Not String.IsNullOrWhiteSpace(strSerialized) Then
                 strSerialized = Code.AppBase.zGetXmlItem(strSerialized, "Trabajador")

@@ -1,7 +1,7 @@
 // Back-office server stand-in: project tasks — the field set-up (F090), task lists (F091, F093),
 // opening and closing tasks (F092) and a task started or stopped from the app (F005 with a
 // <MarcajeTarea> record, through ClockIns). Records are written and read by the app's own
-// Project_Ini, Project_Field and Project_Marcaje.
+// Project_Ini and Project_Marcaje; the <Campo> rows of Project_Field are written here.
 using ObleVex.UtilitiesLayer.Structures;
 
 namespace ObleVex.Server;
@@ -25,13 +25,10 @@ public static class Projects
             Numero = i.Number, Descripcion = Functions.Clean(i.Description), Usar = i.Use, NumDigitos = i.Digits,
             Mantenimiento = i.Maintenance, TiempoMaximo = i.MaxTime > 0, CerrarTareas = i.CloseTasks, LimitToList = i.LimitToList,
         }.ToSerialized() + "#");
-        var fields = store.ProjectFields.OrderBy(f => f.Field).Select(f => new Project_Field
-        {
-            Campo = f.Field, Id = Functions.Clean(f.Id), Descripcion = Functions.Clean(f.Description),
-        }.ToSerialized() + "#");
+        var fields = Functions.Rows("Campo", store.ProjectFields.OrderBy(f => f.Field).Select(f => new object[] { f.Field, f.Id, f.Description }));
         var incidents = Functions.Rows("Incidencia", store.Incidents.Where(i => i.Company == session.User.Company)
             .OrderBy(i => i.Id).Select(i => new object[] { i.Id, i.Name }));
-        return Functions.Ok(string.Concat(ini) + string.Concat(fields) + incidents);
+        return Functions.Ok(string.Concat(ini) + fields + incidents);
     }
 
     // Empresa, Trabajador, FechaIni, FechaFin, Datos[0] = a GetLastTareaInfoTipoEnum value, or
