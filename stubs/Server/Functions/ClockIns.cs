@@ -108,7 +108,8 @@ public static class ClockIns
 
     // Empresa, Trabajador, FechaIni, FechaFin: one AcumuladoDiario a day up to today, summed from
     // the day's clock-ins: presence from each entry to the next exit, work where the entry has no
-    // incident, absence where it has one; 8 theoretical hours on weekdays. Zip("") for no days.
+    // incident, absence where it has one; the worker's daily minutes are theoretical on weekdays.
+    // Zip("") for no days.
     static AppResult GetDailyTotals(Store store, AppArguments args, Session session)
     {
         var text = new System.Text.StringBuilder();
@@ -116,10 +117,11 @@ public static class ClockIns
         {
             var worker = store.FindWorker(company, code);
             if (worker == null) continue;
+            var daily = TimeSpan.FromMinutes(store.AllowanceOf(company, code).DailyMinutes);
             for (var day = args.FechaIni.Date; day <= args.FechaFin.Date && day <= DateTime.Today; day = day.AddDays(1))
             {
                 var clockIns = store.ClockInsOf(company, code, day, day.AddDays(1).AddTicks(-1)).ToList();
-                var theory = day.DayOfWeek is DayOfWeek.Saturday or DayOfWeek.Sunday ? TimeSpan.Zero : TimeSpan.FromHours(8);
+                var theory = day.DayOfWeek is DayOfWeek.Saturday or DayOfWeek.Sunday ? TimeSpan.Zero : daily;
                 TimeSpan presence = TimeSpan.Zero, work = TimeSpan.Zero, absence = TimeSpan.Zero;
                 ClockIn entry = null;
                 foreach (var c in clockIns)
