@@ -287,6 +287,8 @@ public class Session
     public string Token { get; set; }
     public User User { get; set; }
     public DateTime Started { get; set; }
+    // The login sent a two-factor code that has not been given yet.
+    public bool AwaitsTwoFactor { get; set; }
 }
 
 public class IssuedCode

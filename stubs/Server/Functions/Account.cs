@@ -87,20 +87,23 @@ public static class Account
     {
         var user = store.FindUser(args.Trabajador);
         if (user == null) return Functions.Error("Usuario no encontrado");
+        // An app asking for one has left the two-factor page of its login, if it was on one.
+        if (session != null) session.AwaitsTwoFactor = false;
         store.IssueCode(user, "recovery");
         return Functions.Ok();
     }
 
     // Trabajador = a code: "0" unknown or expired; else "1|1" for a worker's account, "1|0" for a
-    // user's. A two-factor code counts for the session that its login started, and only once.
+    // user's. A session whose login sent a two-factor code checks that user's two-factor code
+    // alone, and only once; any other call checks a recovery code.
     static AppResult CheckCode(Store store, AppArguments args, Session session)
     {
-        var code = store.FindCode(args.Trabajador, "recovery");
-        if (code == null && session != null)
+        var twoFactor = session?.AwaitsTwoFactor == true;
+        var code = store.FindCode(args.Trabajador, twoFactor ? "two-factor" : "recovery");
+        if (code != null && twoFactor)
         {
-            code = store.FindCode(args.Trabajador, "two-factor");
-            if (code != null && code.User != session.User) code = null;
-            if (code != null) store.Codes.Remove(code);
+            if (code.User != session.User) code = null;
+            else { store.Codes.Remove(code); session.AwaitsTwoFactor = false; }
         }
         if (code == null) return Functions.Ok("0");
         return Functions.Ok(code.User.Company >= 0 && !code.User.Supervisor ? "1|1" : "1|0");

@@ -40,7 +40,7 @@ public static class Core
         if (!user.Licensed) return Result(6);
 
         var session = store.StartSession(user);
-        if (user.TwoFactor) store.IssueCode(user, "two-factor");
+        if (user.TwoFactor) { session.AwaitsTwoFactor = true; store.IssueCode(user, "two-factor"); }
         return new AppResult { IsError = false, ResultString = Functions.Zip("<user>" + Profile(store, session) + "</user>") };
     }
 
