@@ -313,6 +313,7 @@ namespace ObleVex.Device
                         field.SetValue(null, handlers.GetInvocationList().Where(d => d.Target != App).Aggregate((Delegate)null, Delegate.Combine));
             Application.Current = null;
             GpsOff();
+            Plugin.NFC.CrossNFC.SwitchOff();
             Plugin.Fingerprint.CrossFingerprint.Available = true;
         }
 

@@ -21,6 +21,15 @@ namespace Plugin.NFC
             return true;
         }
 
+        /// <summary>The phone switches off: the reader stops and the app's handlers are gone.</summary>
+        public static void SwitchOff()
+        {
+            Current.listening = false;
+            Current.OnMessageReceived = null;
+            Current.OnTagDiscovered = null;
+            Current.OnTagListeningStatusChanged = null;
+        }
+
         bool listening;
 
         public bool IsEnabled => true;
