@@ -98,9 +98,13 @@ public class AccountTests
         h.Expect(AppResources.PWD_MessageSent);
         h.Phone.Type("txtCodigo", Mailed(h, "recovery").Code);
         h.Phone.Type("txtPassNew", "nueva55");
+        h.Phone.Type("txtPassNewRepeat", "nueva56");
+        h.Phone.Tap("btnChangePWD_pwd");
+        h.Expect(AppResources.PasswordNoCoincide);
+        Assert.Null(h.Dialog);
         h.Phone.Type("txtPassNewRepeat", "nueva55");
         h.Phone.Tap("btnChangePWD_pwd");
-        while (h.Dialog?.Contains(AppResources.PasswordChangedOK) == true) h.Phone.Yes();
+        h.Expect(AppResources.PasswordChangedOK);
         Assert.IsType<LoginPage>(h.Page);
         Assert.Equal("nueva55", PasswordOf(h, "worker"));
         h.Login("worker", "nueva55");
@@ -127,7 +131,6 @@ public class AccountTests
         h.Phone.Type("txtPassNew", "nueva55");
         h.Phone.Type("txtPassNewRepeat", "nueva55");
         h.Phone.Tap("btnChangePWD_pwd");
-        h.Expect(AppResources.PasswordChangedOK);         // shown before the server is asked
         h.Expect("No se ha encontrado el código o el tiempo ha expirado");
         Assert.Equal("worker1", PasswordOf(h, "worker"));
     }

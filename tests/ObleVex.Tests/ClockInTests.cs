@@ -291,5 +291,13 @@ public class ClockInTests
         Assert.IsType<frmAgendaMonthView>(h.Page);
         Assert.Contains("Noviembre", h.Screen);
         Assert.Empty(h.Phone.Errors);
+        // 1 November 2023 is a Wednesday: header Monday first, one row a week, column 0 onwards.
+        var days = h.OnLoop(() => h.Page.FindByName<ContentView>("oAgenda").FindByName<Grid>("oGrid").Children
+            .Where(c => Grid.GetRow(c) > 0).Select(c => (((Label)c).Text, Grid.GetRow(c), Grid.GetColumn(c))).ToList());
+        Assert.Equal(Enumerable.Range(1, 30).Select(d => d.ToString()), days.Select(d => d.Text));
+        Assert.Contains(("1", 1, 2), days);
+        Assert.Contains(("5", 1, 6), days);
+        Assert.Contains(("6", 2, 0), days);
+        Assert.Contains(("30", 5, 3), days);
     }
 }

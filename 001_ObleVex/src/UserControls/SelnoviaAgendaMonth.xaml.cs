@@ -44,15 +44,9 @@ namespace ObleVex.UserControls
             // both properties before calling Recalcular.
             var iFD = new DateTime(_year, _month, 1);
             var iFDMonth = new DateTime(_year, _month, 1);
-            int iFirstColumn = 7;
+            // Column of day 1 in the header's Monday-first order: Monday 0 to Sunday 6.
+            int iFirstColumn = ((int)iFDMonth.DayOfWeek + 6) % 7;
             string s_month = string.Empty;
-
-            // Only a month starting on Sunday changes iFirstColumn, which becomes 0. Otherwise it
-            // stays 7.
-            if ((int)iFDMonth.DayOfWeek == 0)
-            {
-                iFirstColumn = (int)iFDMonth.DayOfWeek;
-            }
 
             switch (iFDMonth.Month)
             {
@@ -77,26 +71,26 @@ namespace ObleVex.UserControls
 
             for (int i = 1; i <= 7; i++)
             {
-                for (int j = 0; j <= 7; j++)
+                for (int j = 0; j < 7; j++)
                 {
-                    // Days are placed only in columns after iFirstColumn, but the date still
-                    // advances for every column skipped.
-                    if (j > iFirstColumn)
+                    // Days are placed from iFirstColumn on; the date advances only with a day placed.
+                    if (j >= iFirstColumn)
                     {
                         var lbl = new Label() { Text = iFD.Day.ToString() };
                         lbl.FontSize = _fontsize;
 
                         oGrid.Children.Add(lbl, j, i);
+
+                        iFD = iFD.AddDays(1);
                     }
 
-                    iFD = iFD.AddDays(1);
                     // Stops as soon as the date rolls into the next month.
                     if (iFD.Month != _month)
                         break;
                 }
 
-                // After the first row, placement resumes from column 2.
-                iFirstColumn = 1;
+                // After the first row, placement starts at column 0.
+                iFirstColumn = 0;
                 if (iFD.Month != _month)
                     break;
             }

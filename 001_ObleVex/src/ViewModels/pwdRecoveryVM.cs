@@ -116,14 +116,12 @@ namespace ObleVex.ViewModels
 
 
         /// <summary>
-        /// Shows the success message before validating, so it appears even when the passwords
-        /// differ or the call fails.
+        /// Checks the two new passwords, then shows the success message only after the change
+        /// was sent.
         /// </summary>
         private async System.Threading.Tasks.Task<bool> BtnChangePWD_Clicked()
         {
 
-            AppUtilities.Mensajes_Info(AppResources.PasswordChangedOK, "Info");
-            
             // Fixed marker sent in place of the current password, since recovery has no current
             // password to check.
             string PWD_Actual = "NotMakeAutoCheck";
