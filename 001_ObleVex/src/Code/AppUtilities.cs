@@ -116,6 +116,7 @@ namespace ObleVex.Code
 					IxtaTec ws = GetConnectedWS();
 					await ws.Login(AppBase.gUsuario.Username, AppBase.gUsuario.Passw);
 					ws.DesConectar();
+					UserDialogs.Instance.HideLoading();
 
 					// The password is taken from the user object kept in memory in
 					// AppBase.gUsuario.
@@ -124,6 +125,7 @@ namespace ObleVex.Code
 				}
 				catch (Exception ex)
 				{
+					UserDialogs.Instance.HideLoading();
 					await AddLog(ex);
 				}
 			}
