@@ -108,6 +108,13 @@ public class AccessTests
         h.Phone.Tap("btnEnviar");
         Assert.Contains("creado", h.Screen);
         Assert.Equal(AppBase.DeviceId, Assert.Single(Accesses(h, "00021")).Terminal);
+
+        // A session lost for good (the password was changed elsewhere): the page still opens.
+        lock (h.Store) { h.Store.FindUser("worker").Password = "otra1"; h.Store.Sessions.Clear(); }
+        h.Phone.Back();
+        h.Open(151);
+        Assert.IsType<FrmIntroMarcajes>(h.Page);
+        Assert.Empty(h.Phone.Errors);
     }
 
     static void StartNightRound(Harness h)

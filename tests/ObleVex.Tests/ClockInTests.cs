@@ -259,6 +259,13 @@ public class ClockInTests
         h.Phone.Tap("btnBuscar");
         Assert.Contains("Luis Garcia", h.Screen);
         Assert.Contains("(switch) : on", h.Screen);
+
+        // A session lost for good (the password was changed elsewhere): the page still opens.
+        lock (h.Store) { h.Store.FindUser("supervisor").Password = "otra1"; h.Store.Sessions.Clear(); }
+        h.Phone.Menu();
+        h.Phone.Select("ListViewMenu", 4);
+        Assert.Contains("(MarcajesEmergenciaPage)", h.Screen);
+        Assert.Empty(h.Phone.Errors);
     }
 
     [Fact]

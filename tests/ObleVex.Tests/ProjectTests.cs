@@ -108,6 +108,14 @@ public class ProjectTests
         Assert.False(h.Shows("cboCampo01") || h.Shows("txtCampo02") || h.Shows("txtCampo03") || h.Shows("cboCampo03"));
         Assert.Contains("Proyecto", h.Screen);
         Assert.Contains("Tarea", h.Screen);
+
+        // With no level kept as a list, every configured level is typed text and the page still opens.
+        lock (h.Store) h.Store.ProjectIni.Single(i => i.Number == 2).Maintenance = false;
+        h.Phone.Back();
+        h.Phone.Tap("btnNuevaTarea");
+        Assert.IsType<EntradaTareasPage>(h.Page);
+        Assert.True(h.Shows("txtCampo01") && h.Shows("txtCampo02"), h.Screen);
+        Assert.False(h.Shows("cboCampo02") || h.Shows("txtCampo03"));
     }
 
     [Fact]

@@ -417,9 +417,21 @@ namespace ObleVex.Code
                 TextoButtonEnviar = Forms.Resx.AppResources.EnviarAcceso
             };
 
-            // Unlike the clocking page, this one does not catch service errors, and it needs
-            // gUsuario set; a null or empty list falls back to a single "no incident" entry.
-            var lInci = await AppUtilities.GetConnectedWS().GetIncidencias(AppBase.gUsuario.Empresa, true);
+            // Service errors are logged and a lost session sends the user to login; a null or
+            // empty list falls back to a single "no incident" entry.
+            List<Incidencia> lInci = null;
+            try
+            {
+                lInci = await AppUtilities.GetConnectedWS().GetIncidencias(AppBase.gUsuario.Empresa, true);
+            }
+            catch (UtilitiesLayer.Lordanix.UtilitiesMobile.WS.NotLoggedException) //No nos hemos logado o se ha perdido la sesión
+            {
+                AppUtilities.GoToLogin(true);
+            }
+            catch (Exception ex)
+            {
+                await AppUtilities.AddLog(ex);
+            }
             if (lInci == null || lInci.Count == 0)
             {
                 model.Incidencias = new System.Collections.ObjectModel.ObservableCollection<Incidencia>
@@ -577,9 +589,13 @@ namespace ObleVex.Code
                 // The connection must be closed before the next web service call is made.
                 ws.DesConectar(); //Importante para el siguiente WS!!!
             }
+            catch (UtilitiesLayer.Lordanix.UtilitiesMobile.WS.NotLoggedException) //No nos hemos logado o se ha perdido la sesión
+            {
+                AppUtilities.GoToLogin(true);
+            }
             catch (Exception ex)
             {
-                throw;
+                await AppUtilities.AddLog(ex);
             }
 
             if (model.GruposEvacuacion == null)
@@ -763,9 +779,8 @@ namespace ObleVex.Code
             vM.fieldList.Where(x => x.Campo == ind).ToList().ForEach(x => L.Add(x));
             vM.SetDatosCampo(ind, true, ini.Descripcion, ini.Mantenimiento, ini.NumDigitos, L);
 
-            // Loops forever if no later field sets Mantenimiento, because the empty catch keeps it
-            // going even once ini is null.
-            while (!ini.Mantenimiento)
+            // Stops once ini is null, which happens when no later field sets Mantenimiento.
+            while (ini != null && !ini.Mantenimiento)
             {
                 ind++;
                 try
