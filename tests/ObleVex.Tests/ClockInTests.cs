@@ -103,23 +103,22 @@ public class ClockInTests
         h.GpsTimerTick();
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Tap("btnEnviar");
-        Assert.Empty(Today(h, "00021"));
+        // The worker's clock-ins need no GPS, so a failed reading does not block them.
+        Assert.Equal("NO", Assert.Single(Today(h, "00021")).Latitude);
 
-        h.Phone.Gps(41.3851, 2.1734);
-        h.GpsTimerTick();
         h.Phone.Back();
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Tap("btnSalida");
         h.Phone.Pick("cboIncidencias", "7 - Visita a cliente");
         h.Phone.Tap("btnEnviar");
         Assert.Contains(AppResources.MarcajeCreadoOk, h.Screen);
-        var stored = Assert.Single(Today(h, "00021"));
+        var stored = Today(h, "00021").Single(c => c.Type == "S");
         Assert.Equal(("S", 7, "NO", false), (stored.Type, stored.Incident, stored.Latitude, stored.Remote));
 
         h.Phone.Menu();
         h.Phone.Select("ListViewMenu", 2);
         h.Phone.Tap("btnBuscar");
-        Assert.Contains($"1. {stored.Time:dd/MM/yyyy HH:mm} | 7 - Visita a cliente", h.Screen);
+        Assert.Contains($"2. {stored.Time:dd/MM/yyyy HH:mm} | 7 - Visita a cliente", h.Screen);
     }
 
     [Fact]

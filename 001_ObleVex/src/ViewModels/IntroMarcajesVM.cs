@@ -150,13 +150,13 @@ namespace ObleVex.ViewModels
                 marcaje.TerminalId = AppBase.DeviceId;
                 marcaje.IncidenciaId = IncidenciaSelected == null ? 0 : IncidenciaSelected.Incidencia;
 
-                // Retries the position only when GPS is required; without it a stale error still
-                // blocks sending below.
+                // Retries the position only when GPS is required; without it a stale error does not
+                // block sending below.
                 if (GPSForced && AppBase.bErrorPosicion)
                     await AppUtilities.Refresh_posicion();
 
                 // Checked again after the refresh, so a successful retry clears the way to send.
-                if (AppBase.bErrorPosicion)
+                if (GPSForced && AppBase.bErrorPosicion)
                 {
                     TextolblPosicion = string.Format(AppResources.ErrorPosGPS, string.Empty);
                     IsEnvioError = true;
