@@ -14,6 +14,28 @@ namespace ObleVex.Views.Accesos
     {
         private readonly IntroAccesosVM viewModel;
         private DateTime fh;
+        private bool timerHoraActivo = true;
+        private int timerHoraGen;
+        private DateTime pausaUtc;
+
+        protected override void OnAppearing()
+        {
+            base.OnAppearing();
+            if (!timerHoraActivo)
+            {
+                fh = fh.Add(DateTime.UtcNow - pausaUtc);
+                timerHoraActivo = true;
+                timerHoraGen++;
+                StartTimerHora();
+            }
+        }
+
+        protected override void OnDisappearing()
+        {
+            timerHoraActivo = false;
+            pausaUtc = DateTime.UtcNow;
+            base.OnDisappearing();
+        }
 
         public IntroAccesos(IntroAccesosVM viewModel)
         {
@@ -176,12 +198,18 @@ namespace ObleVex.Views.Accesos
 
         private void StartTimerHora()
         {
+            int gen = timerHoraGen;
             Device.StartTimer(TimeSpan.FromSeconds(1), () =>
             {
                 Task.Factory.StartNew(() =>
                 {
                     Device.BeginInvokeOnMainThread(() =>
                     {
+                        if (!timerHoraActivo || gen != timerHoraGen)
+                        {
+                            return;
+                        }
+
                         // Each tick adds one second to the server time captured at construction,
                         // so the label follows the server clock rather than the device clock.
                         fh = fh.AddSeconds(1);
