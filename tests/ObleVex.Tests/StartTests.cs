@@ -163,5 +163,10 @@ public class StartTests
         Assert.IsType<LoginPage>(h.Page);
         Assert.Null(AppBase.gUsuario);
         Assert.True(h.Shows("panel_login"), h.Screen);
+
+        // The fingerprint offer was declined at the first login and is not asked again.
+        h.Phone.Type("txtPass", "worker1");
+        h.Phone.Tap("btnAcceder");
+        Assert.IsType<PrincipalPage>(h.Page);
     }
 }

@@ -406,6 +406,7 @@ namespace ObleVex.Views
                                 useBiometrics = 1;
                             else
                                 useBiometrics = 2;
+                            AdvConfig.useBiometric = useBiometrics;
                         }
 
                         if (useBiometrics == 1)
