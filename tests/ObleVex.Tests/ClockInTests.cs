@@ -289,6 +289,24 @@ public class ClockInTests
     }
 
     [Fact]
+    public void SecondFingerprintRefusedByTheServerShowsAnError()
+    {
+        using var h = new Harness();
+        h.Login("supervisor");
+        h.Phone.Tap(AppResources.btnMediosAcceso);
+        h.Phone.Pick("cboTerminales", "Huella recepcion");
+        h.Phone.Pick("cboTrabajadores", "Luis Garcia");
+        h.Phone.Tap("btnCapturarHuella");
+        h.Phone.Tap("btnIniciarLectura");
+        Until(h, () => h.Dialog?.Contains("Huella 1 registrada correctamente") == true);
+        // The back office takes the terminal away, so it refuses the capture of fingerprint 2.
+        lock (h.Store) h.Store.Terminals.RemoveAll(t => t.Name == "Huella recepcion");
+        h.Phone.Answer("Iniciar Registro Huella 2");
+        h.Expect(AppResources.OperacionNOOk);
+        Assert.Empty(h.Phone.Errors);
+    }
+
+    [Fact]
     public void MonthAgendaOpensFromTheDispatcher()
     {
         using var h = new Harness();

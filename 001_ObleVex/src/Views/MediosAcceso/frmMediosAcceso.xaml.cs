@@ -318,9 +318,18 @@ namespace ObleVex.Views.MediosAcceso
                                     this.btnIniciarLectura.IsEnabled = true;
                                     SetPaso(100);
                                     // Starts capture of fingerprint 2 with the same arguments as
-                                    // the button handler, then begins polling.
-                                    await this.ws.HuellaCapturar( this._curr_emp, this._curr_trab, _curr_termId, 202, _curr_huellaTerm, this._num_huella);
-                                    StartTimerHora();
+                                    // the button handler, then begins polling if it is accepted.
+                                    try
+                                    {
+                                        if (await this.ws.HuellaCapturar( this._curr_emp, this._curr_trab, _curr_termId, 202, _curr_huellaTerm, this._num_huella))
+                                        {
+                                            StartTimerHora();
+                                        } else
+                                            await AppUtilities.Mensajes_ErrorAsync(AppResources.OperacionNOOk, "Error");
+                                    } catch (Exception ex)
+                                    {
+                                        await AppUtilities.Mensajes_ErrorAsync(ex.Message, "Error");
+                                    }
                                 }, "huella_no.png")
                                 .SetCancel("Aceptar", () => this.SetPaso(0)));
                             } else if (this._num_huella == 2)
