@@ -205,6 +205,7 @@ public class AccountTests
     public void IntegratorHomeShowsTodayAndClocksInFromThere()
     {
         using var h = new Harness();
+        lock (h.Store) h.Store.FindUser("integrator").ForceGps = true;
         h.Login("integrator");
         Assert.True(h.Shows("Frame_info_redu"), h.Screen);
         Assert.DoesNotContain("{0}", h.Screen);
@@ -212,6 +213,15 @@ public class AccountTests
         h.Phone.Tap("Frame_info_redu");
         Assert.True(h.Shows("Frame_info"), h.Screen);
         Assert.Equal("Northwind Works - Oficina", h.OnLoop(() => h.Page.FindByName<Label>("lblInfo02_Empresa").Text));
+        // Clocking in needs GPS here: without a fix nothing is sent.
+        h.Phone.GpsOff();
+        h.GpsTimerTick();
+        h.Phone.Tap("btnMarcajeEntrada");
+        h.Expect(AppResources.Marc_WantToCreateMarc);
+        h.Expect(AppResources.ErrorPosGPS);
+        lock (h.Store) Assert.DoesNotContain(h.Store.ClockIns, c => c.Worker == "00031" && c.Time.Date == DateTime.Today);
+
+        h.Phone.Gps(41.3851, 2.1734);
         h.Phone.Tap("btnMarcajeEntrada");
         h.Expect(AppResources.Marc_WantToCreateMarc);
         h.Expect(AppResources.MarcajeCreadoOk);

@@ -316,11 +316,11 @@ namespace ObleVex.Views
                 {
                     AppUtilities.Mensajes_Error(AppResources.ErrorPosGPS, "Error");
                     IsEnvioError = true;
+                    return;
                 }
             }
 
-			// On a GPS error the entry is still sent below, with the coordinates left at their
-			// defaults.
+			// On a GPS error the method has already returned above, so no entry is sent.
 			if(!IsEnvioError)
             {
 				if (b_gps)
@@ -355,6 +355,7 @@ namespace ObleVex.Views
 			catch (Exception ex)
 			{
 				await AppUtilities.AddLog(ex);
+				AppUtilities.Mensajes_Error(String.Format(AppResources.MarcajeCreadoError, "marcaje"));
 			}
 		}
     }
