@@ -81,6 +81,19 @@ public class RequestTests
         Assert.Equal(new[] { 7 }, r.NextSupervisors);
         Assert.IsType<SolicitudesPage>(h.Page);
         Assert.Contains("Analisis de sangre", h.Screen);
+
+        // Switching to a reason without hours takes the request back to whole days.
+        h.Phone.Tap("btnNuevaSolicitud");
+        h.Phone.Pick("cboMotivos", "Visita medica");
+        h.Phone.Toggle("chkPorHoras");
+        h.Phone.Pick("cboMotivos", "Asuntos propios");
+        h.Phone.Date("fechaIni", day);
+        h.Phone.Tap("btnAceptar");
+        h.Phone.Yes();
+        h.Expect("Solicitud añadida correctamente");
+        r = Req(h, 5);
+        Assert.Equal((2, false), (r.Reason, r.ByHours));
+        Assert.Equal(day, r.End?.Date);
     }
 
     [Fact]

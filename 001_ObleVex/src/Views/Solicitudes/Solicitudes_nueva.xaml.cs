@@ -108,6 +108,9 @@ namespace ObleVex.Views.Solicitudes {
                     // Whether the hours panel is offered depends on the chosen reason; exceptions
                     // here are swallowed and leave the panel as it was.
                     this.panel_horas.IsVisible = viewModel._motivo_select.Mostrar_PorHoras;
+                    if (!viewModel._motivo_select.Mostrar_PorHoras) {
+                        chkPorHoras.IsToggled = false;
+                    }
                 }
             }
             catch (System.Exception ex) {
