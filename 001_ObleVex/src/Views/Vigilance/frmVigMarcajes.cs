@@ -76,7 +76,7 @@ namespace ObleVex.Views.Vigilance
                 // Walking back from the end, a slot with no check-in right after a checked-in slot
                 // starts a gap. The first such gap found (the latest one) becomes "99:99", the
                 // checkpoint now due; any earlier gap becomes "77:77", a missed point.
-                if (lst[n].HoraReal == "88:88" && lst[n - 1].HoraReal != "88:88")
+                if (lst[n].HoraReal == "88:88" && (n - 1 == 0 || lst[n - 1].HoraReal != "88:88"))
                 {
                     if (myBollean)
                     {
