@@ -57,6 +57,8 @@ namespace ObleVex.Views.Vigilance
                         {
                             lblCorrecto.IsVisible = false;
                             lblTrabajador.IsVisible = false;
+                            leer = false;
+                            throw;
                         }
                     }
                 }
