@@ -18,6 +18,9 @@ namespace ObleVex.Views.Marcajes
         private readonly IntroMarcajesVM viewModel;
 
         DateTime fh;
+        bool timerHoraActivo = true;
+        int timerHoraGen;
+        DateTime pausaUtc;
       
         public FrmIntroMarcajes(IntroMarcajesVM viewModel)
         {
@@ -61,6 +64,20 @@ namespace ObleVex.Views.Marcajes
                 }
             });
 
+            if (!timerHoraActivo)
+            {
+                fh = fh.Add(DateTime.UtcNow - pausaUtc);
+                timerHoraActivo = true;
+                timerHoraGen++;
+                StartTimerHora();
+            }
+        }
+
+        protected override void OnDisappearing()
+        {
+            timerHoraActivo = false;
+            pausaUtc = DateTime.UtcNow;
+            base.OnDisappearing();
         }
 
         /// <summary>
@@ -294,6 +311,7 @@ namespace ObleVex.Views.Marcajes
 
         private void StartTimerHora()
         {
+            int gen = timerHoraGen;
             // One-shot timer that re-arms itself. Each tick returns false and then calls
             // StartTimerHora again on the main thread, so only one chain of ticks is running at a
             // time.
@@ -301,6 +319,11 @@ namespace ObleVex.Views.Marcajes
             {
                 Task.Factory.StartNew(() => Device.BeginInvokeOnMainThread(() => 
                 {
+                    if (!timerHoraActivo || gen != timerHoraGen)
+                    {
+                        return;
+                    }
+
                     // The clock runs on locally from the last server time. It adds one second per
                     // tick and is only re-synced when fh is assigned from AppBase.ServerDateTime.
                     fh = fh.AddSeconds(1);

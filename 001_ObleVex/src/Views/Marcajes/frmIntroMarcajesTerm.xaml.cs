@@ -26,6 +26,9 @@ namespace ObleVex.Views.Marcajes
 
         private string tipoMov = "E";
         private DateTime fh;
+        private bool timerHoraActivo = true;
+        private int timerHoraGen;
+        private DateTime pausaUtc;
 
         private Trabajador _trab_selected;
 
@@ -34,6 +37,25 @@ namespace ObleVex.Views.Marcajes
         public frmIntroMarcajesTerm()
         {
             InitializeComponent();
+        }
+
+        protected override void OnAppearing()
+        {
+            base.OnAppearing();
+            if (!timerHoraActivo)
+            {
+                fh = fh.Add(DateTime.UtcNow - pausaUtc);
+                timerHoraActivo = true;
+                timerHoraGen++;
+                StartTimerHora();
+            }
+        }
+
+        protected override void OnDisappearing()
+        {
+            timerHoraActivo = false;
+            pausaUtc = DateTime.UtcNow;
+            base.OnDisappearing();
         }
 
         /// <summary>
@@ -321,6 +343,7 @@ namespace ObleVex.Views.Marcajes
         }
         private void StartTimerHora()
         {
+            int gen = timerHoraGen;
             // Each tick schedules the next one and then returns false, so there is never more than
             // one timer chain. The displayed time is fh, seeded from the server clock, plus one
             // second per tick, not the device clock.
@@ -329,6 +352,11 @@ namespace ObleVex.Views.Marcajes
                 Task.Factory.StartNew(() => {
                     Device.BeginInvokeOnMainThread(() =>
                     {
+                        if (!timerHoraActivo || gen != timerHoraGen)
+                        {
+                            return;
+                        }
+
                         // fh is only advanced on the main thread, so it is not raced with
                         // fillDatos, which sets it.
                         fh = fh.AddSeconds(1);

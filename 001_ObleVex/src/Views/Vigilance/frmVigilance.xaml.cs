@@ -27,11 +27,33 @@ namespace ObleVex.Views.Vigilance
         private bool actual_nfc;  // A través de esta variable se identifica si el código que se está leyendo es de NFC o no. Si no lo es, es QR
         private int _incidencia_select;
         private DateTime fh;
+        private bool timerHoraActivo = true;
+        private int timerHoraGen;
+        private DateTime pausaUtc;
         private List<Ronda_Inicio> puntos;  // Puntos
 
         public frmVigilance()
         {
             InitializeComponent();
+        }
+
+        protected override void OnAppearing()
+        {
+            base.OnAppearing();
+            if (!timerHoraActivo)
+            {
+                fh = fh.Add(DateTime.UtcNow - pausaUtc);
+                timerHoraActivo = true;
+                timerHoraGen++;
+                StartTimerHora();
+            }
+        }
+
+        protected override void OnDisappearing()
+        {
+            timerHoraActivo = false;
+            pausaUtc = DateTime.UtcNow;
+            base.OnDisappearing();
         }
 
         /// <summary>
@@ -585,6 +607,7 @@ namespace ObleVex.Views.Vigilance
 
         private void StartTimerHora()
         {
+            int gen = timerHoraGen;
             // The timer fires once (the callback returns false) and each tick schedules the next
             // one from the main thread, so the clock advances one second per tick starting from
             // the server time loaded in FillDatos.
@@ -594,6 +617,11 @@ namespace ObleVex.Views.Vigilance
                 {
                     Device.BeginInvokeOnMainThread(() =>
                     {
+                        if (!timerHoraActivo || gen != timerHoraGen)
+                        {
+                            return;
+                        }
+
                         // fh starts at AppBase.ServerDateTime, so the label shows server time
                         // moved forward locally rather than the device clock.
                         fh = fh.AddSeconds(1);
