@@ -103,23 +103,22 @@ public class ClockInTests
         h.GpsTimerTick();
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Tap("btnEnviar");
-        Assert.Empty(Today(h, "00021"));
+        // The worker's clock-ins need no GPS, so a failed reading does not block them.
+        Assert.Equal("NO", Assert.Single(Today(h, "00021")).Latitude);
 
-        h.Phone.Gps(41.3851, 2.1734);
-        h.GpsTimerTick();
         h.Phone.Back();
         h.Phone.Tap(AppResources.btnIntroMarcajes);
         h.Phone.Tap("btnSalida");
         h.Phone.Pick("cboIncidencias", "7 - Visita a cliente");
         h.Phone.Tap("btnEnviar");
         Assert.Contains(AppResources.MarcajeCreadoOk, h.Screen);
-        var stored = Assert.Single(Today(h, "00021"));
+        var stored = Today(h, "00021").Single(c => c.Type == "S");
         Assert.Equal(("S", 7, "NO", false), (stored.Type, stored.Incident, stored.Latitude, stored.Remote));
 
         h.Phone.Menu();
         h.Phone.Select("ListViewMenu", 2);
         h.Phone.Tap("btnBuscar");
-        Assert.Contains($"1. {stored.Time:dd/MM/yyyy HH:mm} | 7 - Visita a cliente", h.Screen);
+        Assert.Contains($"2. {stored.Time:dd/MM/yyyy HH:mm} | 7 - Visita a cliente", h.Screen);
     }
 
     [Fact]
@@ -259,6 +258,13 @@ public class ClockInTests
         h.Phone.Tap("btnBuscar");
         Assert.Contains("Luis Garcia", h.Screen);
         Assert.Contains("(switch) : on", h.Screen);
+
+        // A session lost for good (the password was changed elsewhere): the page still opens.
+        lock (h.Store) { h.Store.FindUser("supervisor").Password = "otra1"; h.Store.Sessions.Clear(); }
+        h.Phone.Menu();
+        h.Phone.Select("ListViewMenu", 4);
+        Assert.Contains("(MarcajesEmergenciaPage)", h.Screen);
+        Assert.Empty(h.Phone.Errors);
     }
 
     [Fact]
@@ -280,6 +286,24 @@ public class ClockInTests
         h.Phone.Tap("btnCapturarHuella");
         h.Phone.Tap("btnRPGD");
         Assert.IsType<frmMediosAccesoRGPD>(h.Page);
+    }
+
+    [Fact]
+    public void SecondFingerprintRefusedByTheServerShowsAnError()
+    {
+        using var h = new Harness();
+        h.Login("supervisor");
+        h.Phone.Tap(AppResources.btnMediosAcceso);
+        h.Phone.Pick("cboTerminales", "Huella recepcion");
+        h.Phone.Pick("cboTrabajadores", "Luis Garcia");
+        h.Phone.Tap("btnCapturarHuella");
+        h.Phone.Tap("btnIniciarLectura");
+        Until(h, () => h.Dialog?.Contains("Huella 1 registrada correctamente") == true);
+        // The back office takes the terminal away, so it refuses the capture of fingerprint 2.
+        lock (h.Store) h.Store.Terminals.RemoveAll(t => t.Name == "Huella recepcion");
+        h.Phone.Answer("Iniciar Registro Huella 2");
+        h.Expect(AppResources.OperacionNOOk);
+        Assert.Empty(h.Phone.Errors);
     }
 
     [Fact]
