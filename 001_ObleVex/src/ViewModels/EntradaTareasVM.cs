@@ -747,8 +747,8 @@ namespace ObleVex.ViewModels
                 {
                     // Only the first task returned is offered and acted on; any other tasks in the
                     // list are ignored.
-                    string sMensjeandDatos = GetFullNameTarea(lista[0]);
-                    if(await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea reabrir la siguiente tarea ?\n{sMensjeandDatos}", "Brightline Labs"))
+                    string nombreTarea = GetFullNameTarea(lista[0]);
+                    if(await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea reabrir la siguiente tarea ?\n{nombreTarea}", "Brightline Labs"))
                     {
                         ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimatareaCerrada, lista[0].Id.ToString());
                     }
@@ -764,8 +764,8 @@ namespace ObleVex.ViewModels
                 }
                 else
                 {
-                    string sMensjeandDatos = GetFullNameTarea(lista[0]);
-                    if (await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea cerrar la siguiente tarea ?\n{sMensjeandDatos}", "Brightline Labs"))
+                    string nombreTarea = GetFullNameTarea(lista[0]);
+                    if (await AppUtilities.Mensajes_PreguntaSiNoAsync($"¿ Desea cerrar la siguiente tarea ?\n{nombreTarea}", "Brightline Labs"))
                     {
                         ok = await ws.Project_OpenCloseTarea(_emp, _prod, IxtaTec.GetLastTareaInfoTipoEnum.UltimaTareaAbierta, lista[0].Id.ToString());
                     }

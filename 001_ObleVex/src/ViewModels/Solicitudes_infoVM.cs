@@ -46,7 +46,7 @@ namespace ObleVex.ViewModels
         /// </summary>
         public async Task<Boolean> GetRespuestasSolicitudes()
         {
-            List<Solicitud> cuatList = null;
+            List<Solicitud> respuestas = null;
             if (_solicitud == null)
                 return false;
             try
@@ -56,7 +56,7 @@ namespace ObleVex.ViewModels
                 {
                     // Replies are fetched before ChangeLeidos runs, so this load still returns
                     // them even though the call that follows marks them as read.
-                    cuatList = await ws.Propuestas_GetPropuesta(_solicitud.Id);
+                    respuestas = await ws.Propuestas_GetPropuesta(_solicitud.Id);
                     await ws.Propuestas_ChangeLeidos(_solicitud.Id);
                 }
                 finally
@@ -69,8 +69,8 @@ namespace ObleVex.ViewModels
                 // A new collection is always assigned, so the view is notified and shows an empty
                 // list when the server returned null.
                 SolicitudesList = new ObservableCollection<Solicitud>();
-                if (cuatList != null)
-                    foreach (var item in cuatList)
+                if (respuestas != null)
+                    foreach (var item in respuestas)
                         SolicitudesList.Add(item);
                 ws = null;
             }

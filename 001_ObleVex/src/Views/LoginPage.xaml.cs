@@ -181,17 +181,17 @@ namespace ObleVex.Views
                     if (AppBase.ModoDobleFactor)
                     {
                         AppBase.DobleFactorPassed = false;
-                        var protoMainPage = new Views.General.frmDobleFactor() { Title = "Lumora Tech - Conexión" };
-                        Application.Current.MainPage = protoMainPage;
+                        var dobleFactorPage = new Views.General.frmDobleFactor() { Title = "Lumora Tech - Conexión" };
+                        Application.Current.MainPage = dobleFactorPage;
                     }
                     else
                     {
-                        var protoMainPage = new MainPage();
-                        var protoAboutPage = new PrincipalPage() { Title = "Lumora Tech" };
-                        protoMainPage.Detail = new NavigationPage(protoAboutPage);
-                        AppUtilities.FillToolbar(protoAboutPage);
-                        Code.Principal_controllers.PaginaMain = protoMainPage;
-                        await Navigation.PushModalAsync(protoMainPage);
+                        var mainPage = new MainPage();
+                        var principalPage = new PrincipalPage() { Title = "Lumora Tech" };
+                        mainPage.Detail = new NavigationPage(principalPage);
+                        AppUtilities.FillToolbar(principalPage);
+                        Code.Principal_controllers.PaginaMain = mainPage;
+                        await Navigation.PushModalAsync(mainPage);
                     }
                 }
                 else

@@ -41,12 +41,12 @@ namespace ObleVex.Views.General
                     // Set before the main page is built so that page sees the second factor as
                     // passed.
                     AppBase.DobleFactorPassed = true;
-                    MainPage searchPage = new MainPage();
-                    PrincipalPage cuerpo = new PrincipalPage { Title = "Contoso Mobile" };
-                    searchPage.Detail = new NavigationPage(cuerpo);
-                    Code.AppUtilities.FillToolbar(cuerpo);
-                    Code.Principal_controllers.PaginaMain = searchPage;
-                    await Navigation.PushModalAsync(searchPage);
+                    MainPage mainPage = new MainPage();
+                    PrincipalPage principalPage = new PrincipalPage { Title = "Contoso Mobile" };
+                    mainPage.Detail = new NavigationPage(principalPage);
+                    Code.AppUtilities.FillToolbar(principalPage);
+                    Code.Principal_controllers.PaginaMain = mainPage;
+                    await Navigation.PushModalAsync(mainPage);
                 }
             }
             else

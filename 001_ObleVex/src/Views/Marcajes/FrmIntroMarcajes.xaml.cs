@@ -191,7 +191,7 @@ namespace ObleVex.Views.Marcajes
 
         private async void BtnEnviar_Click(object sender, EventArgs e)
         {
-            bool wolksOk = false;
+            bool gpsOK = false;
 
             if (UtilitiesLayer.Code.AppBase.bObligarGPS)
             {
@@ -201,9 +201,9 @@ namespace ObleVex.Views.Marcajes
                     // the same as an exception.
                     var location = await Geolocation.GetLocationAsync(new GeolocationRequest(GeolocationAccuracy.Medium, TimeSpan.FromSeconds(10)));
 
-                    wolksOk = location != null;
+                    gpsOK = location != null;
 
-                    if (!wolksOk)
+                    if (!gpsOK)
                     {
                         await AppUtilities.Mensajes_ErrorAsync(string.Format(AppResources.GPS_GenericError, "location is null"), "Error");
                     }
@@ -230,12 +230,12 @@ namespace ObleVex.Views.Marcajes
             else
             {
                 lblInfo.Text = AppResources.ObteniendoDatos;
-                wolksOk = true;
+                gpsOK = true;
             }
 
             // When GPS is required and no location was obtained, nothing is sent. The matching
             // error dialog has already been shown above.
-            if (wolksOk)
+            if (gpsOK)
             {
                 lblInfo.TextColor = Color.DarkGray;
                 btnEnviar.Text = AppResources.UnMomentoPorFavor;

@@ -68,7 +68,7 @@ namespace ObleVex.Views.Vigilance
             }
 
             //Busca el último marcaje para indicar que el siguiente es el punto que toca
-            bool myBollean = false;
+            bool siguienteMarcado = false;
             // Stops at index 1 because slot 0 is taken as always checked in, so it never gets a
             // marker and is only compared as lst[n - 1].
             for (var n = lst.Count - 1; n >= 1; n--) //Siempre el primer punto esta marcado aunque no haya marcaje en el Marcajes
@@ -78,14 +78,14 @@ namespace ObleVex.Views.Vigilance
                 // checkpoint now due; any earlier gap becomes "77:77", a missed point.
                 if (lst[n].HoraReal == "88:88" && (n - 1 == 0 || lst[n - 1].HoraReal != "88:88"))
                 {
-                    if (myBollean)
+                    if (siguienteMarcado)
                     {
                         lst[n].HoraReal = "77:77";
                     }
                     else
                     {
                         lst[n].HoraReal = "99:99";
-                        myBollean = true;
+                        siguienteMarcado = true;
                     }
                 }
             }

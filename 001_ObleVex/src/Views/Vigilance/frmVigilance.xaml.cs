@@ -138,13 +138,13 @@ namespace ObleVex.Views.Vigilance
             }
             else
             {
-                var marcaje = (Ronda_Inicio) cboHorasPaso.SelectedItem;
+                var puntoRonda = (Ronda_Inicio) cboHorasPaso.SelectedItem;
                 // The point's RondaUID is stored as the current order, which is the value
                 // btnEnviar_Click sends as Marcaje.Orden.
-                AdvConfig.VIG_OrdenActual = marcaje.RondaUID;
+                AdvConfig.VIG_OrdenActual = puntoRonda.RondaUID;
 
                 // Controlar el punto seleccionado para ver si es QR o NFC
-                string punto = marcaje.PuntoId;
+                string punto = puntoRonda.PuntoId;
                 // The point's own TipoLectura overrides the global reading mode; the button is
                 // enabled only for a type that is active both globally and for this point. QR is
                 // preferred over NFC when both are allowed.
@@ -396,11 +396,11 @@ namespace ObleVex.Views.Vigilance
 
         private async void btnLeerCodigo_Clicked(object sender, EventArgs e)
         {
-            var marcaje = (Ronda_Inicio)cboHorasPaso.SelectedItem;
-            if (marcaje == null)
+            var puntoRonda = (Ronda_Inicio)cboHorasPaso.SelectedItem;
+            if (puntoRonda == null)
                 return;
 
-            string punto = marcaje.PuntoId;
+            string punto = puntoRonda.PuntoId;
 
             // actual_nfc was set when the point was selected.
             if (actual_nfc)     // NFC
@@ -446,8 +446,8 @@ namespace ObleVex.Views.Vigilance
             }
             else
             {
-                var pse = (Ronda_Inicio) cboHorasPaso.SelectedItem;
-                marcaje.Punto = pse.PuntoId;
+                var puntoRonda = (Ronda_Inicio) cboHorasPaso.SelectedItem;
+                marcaje.Punto = puntoRonda.PuntoId;
 
                 // The round name comes from the first passing-hour row of the current round;
                 // without one, nothing is sent.

@@ -120,13 +120,13 @@ namespace ObleVex.Forms.ViewModels.Viajes
 
                 var ws = AppUtilities.GetConnectedWS();
 
-                var markTdy = await ws.Viajes_GetViajes(empId, trabId, fi, ff);
+                var listaViajes = await ws.Viajes_GetViajes(empId, trabId, fi, ff);
 
                 // The connection is only closed when the call returns; an exception skips this
                 // line.
                 ws.DesConectar();
 
-                if (markTdy == null || markTdy.Count == 0)
+                if (listaViajes == null || listaViajes.Count == 0)
                 {
                     await AppUtilities.Mensajes_ErrorAsync(AppResources.NotDataFound, "Error");
                     // An empty result still returns true after the error message, so the caller
@@ -135,7 +135,7 @@ namespace ObleVex.Forms.ViewModels.Viajes
                 }
 
                 Trabajador tr = null;
-                foreach (var itm in markTdy)
+                foreach (var itm in listaViajes)
                 {
                     // With no cached worker list every returned trip is shown unnamed; with one,
                     // trips whose company and worker match no cached entry are dropped.
