@@ -147,7 +147,7 @@ namespace ObleVex.ViewModels
                         // logged-in identity.
                         await ws.ChangePWD(IsTrabajador, PWD_Actual, pwd_new, -1, -1, "Recovery", "", CodigoVerif);
                     AppUtilities.Mensajes_Info(AppResources.PasswordChangedOK, "Info");
-                    Code.Principal_controllers.OpenFormInMainFromId(-1, "");
+                    Code.Principal_controllers.OpenFormInMainFromId(Code.Principal_controllers.LOGOUT, "");
                 }
                 catch (Exception ex)
                 {
@@ -160,7 +160,7 @@ namespace ObleVex.ViewModels
 
         private void BtnCancel_Clicked(object sender, EventArgs e)
         {
-            Code.Principal_controllers.OpenFormInMainFromId(-1, "");
+            Code.Principal_controllers.OpenFormInMainFromId(Code.Principal_controllers.LOGOUT, "");
         }
     }
 

@@ -72,23 +72,23 @@ namespace ObleVex.Views
 
         void Home_Clicked(object sender, System.EventArgs e)
         {
-            Principal_controllers.OpenFormInMainFromId(1, ""); return;
+            Principal_controllers.OpenFormInMainFromId(Principal_controllers.FORM_PRINCIPAL, ""); return;
         }
 
         void About_Clicked(object sender, System.EventArgs e)
         {
-            Principal_controllers.OpenFormInMainFromId(3, ""); return;
+            Principal_controllers.OpenFormInMainFromId(Principal_controllers.FORM_ABOUT, ""); return;
         }
 
         void Config_Clicked(object sender, System.EventArgs e)
         {
-            Principal_controllers.OpenFormInMainFromId(4, ""); return;
+            Principal_controllers.OpenFormInMainFromId(Principal_controllers.FORM_CONFIG, ""); return;
         }
 
         void Logout_Clicked(object sender, System.EventArgs e)
         {
-            // The id -1 is passed for log-off, while the fixed screens use positive ids.
-            Principal_controllers.OpenFormInMainFromId(-1, ""); return;
+            // LOGOUT (-1) is passed for log-off, while the fixed screens use positive ids.
+            Principal_controllers.OpenFormInMainFromId(Principal_controllers.LOGOUT, ""); return;
         }
     }
 }

@@ -26,7 +26,7 @@ namespace ObleVex.Views.General
 
         private void BtnCancel_Clicked(object sender, System.EventArgs e)
         {
-            Code.Principal_controllers.OpenFormInMainFromId(-1, "");
+            Code.Principal_controllers.OpenFormInMainFromId(Code.Principal_controllers.LOGOUT, "");
         }
 
         private async void txtCodigo_TextChanged(object sender, TextChangedEventArgs e)
