@@ -57,10 +57,10 @@ namespace ObleVex.Views.Vigilance
 
                     //Buscamos el marcaje que corresponda teniendo en cuenta el orden
                     var mrc = Marcajes.Where(x => x.Orden == itm.Orden).FirstOrDefault();
-                    // "88:88" is the plain "not yet checked in" marker; the loop below compares
-                    // against this exact text, so both must stay in step.
+                    // MARCAJE_NO_REALIZADO is the plain "not yet checked in" marker; the loop below
+                    // compares against this exact text, so both must stay in step.
                     if (mrc == null)
-                        mr.HoraReal = "88:88";
+                        mr.HoraReal = MarcajesReales.MARCAJE_NO_REALIZADO;
                     else
                         mr.HoraReal = mrc.Hora.ToString("HH:mm");
                     lst.Add(mr);
@@ -74,17 +74,17 @@ namespace ObleVex.Views.Vigilance
             for (var n = lst.Count - 1; n >= 1; n--) //Siempre el primer punto esta marcado aunque no haya marcaje en el Marcajes
             {
                 // Walking back from the end, a slot with no check-in right after a checked-in slot
-                // starts a gap. The first such gap found (the latest one) becomes "99:99", the
-                // checkpoint now due; any earlier gap becomes "77:77", a missed point.
-                if (lst[n].HoraReal == "88:88" && (n - 1 == 0 || lst[n - 1].HoraReal != "88:88"))
+                // starts a gap. The first such gap found (the latest one) becomes SIGUIENTE_MARCAJE,
+                // the checkpoint now due; any earlier gap becomes MARCAJE_ERROR, a missed point.
+                if (lst[n].HoraReal == MarcajesReales.MARCAJE_NO_REALIZADO && (n - 1 == 0 || lst[n - 1].HoraReal != MarcajesReales.MARCAJE_NO_REALIZADO))
                 {
                     if (siguienteMarcado)
                     {
-                        lst[n].HoraReal = "77:77";
+                        lst[n].HoraReal = MarcajesReales.MARCAJE_ERROR;
                     }
                     else
                     {
-                        lst[n].HoraReal = "99:99";
+                        lst[n].HoraReal = MarcajesReales.SIGUIENTE_MARCAJE;
                         siguienteMarcado = true;
                     }
                 }

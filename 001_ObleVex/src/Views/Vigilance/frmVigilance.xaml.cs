@@ -254,10 +254,10 @@ namespace ObleVex.Views.Vigilance
                     comandos.Append("8-");
                 }
 
-                // With no configuration from the server, TipoValidacion 2 is used as the default
-                // reading mode.
+                // With no configuration from the server, TipoValidacion CodigoQR_Barras is used as
+                // the default reading mode.
                 if (ConfigVigilance == null)
-                { ConfigVigilance = new Ws_vig_config() { TipoValidacion = 2 }; }
+                { ConfigVigilance = new Ws_vig_config() { TipoValidacion = (int)Ws_config_types.CodigoQR_Barras }; }
 
                 // Actualizar variables
                 code_qr_active = ConfigVigilance.IsActiveType(Ws_config_types.CodigoQR_Barras);
