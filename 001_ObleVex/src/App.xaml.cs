@@ -26,7 +26,7 @@ namespace ObleVex
 
             // Forces the light theme whatever the device setting.
             Current.UserAppTheme = OSAppTheme.Light;
-            MainPage = (Page)new AppShell();
+            MainPage = new AppShell();
         }
 
         private void IxtaTec_DebugMessage(string msg)

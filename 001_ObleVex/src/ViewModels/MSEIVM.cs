@@ -126,7 +126,7 @@ namespace ObleVex.ViewModels
                         // match an entry in it are shown, named from that entry; records without a
                         // match are dropped. When no list is loaded, every record is shown without
                         // a name.
-                        t = ((System.Collections.IEnumerable)AppBase.LastListOfTrabajadores).Cast<Trabajador>()
+                        t = AppBase.LastListOfTrabajadores
                                             .Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador))
                                             .FirstOrDefault();
                         if (t != null)

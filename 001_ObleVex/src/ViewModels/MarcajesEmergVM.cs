@@ -294,7 +294,7 @@ namespace ObleVex.ViewModels
             if (Marcajes_emerg is not null && Marcajes_emerg.Count > 0)
             {
                 Marcados_saved = new List<string>();
-                foreach (var clave in Marcajes_emerg.Cast<Emergencia>().Where(m => m.selected).Select(m => m.clave))
+                foreach (var clave in Marcajes_emerg.Where(m => m.selected).Select(m => m.clave))
                 {
                     // Builds "k1#k2#k3" with no leading separator; with no selected rows it stores
                     // an empty string, which Load_marcados reads as no marks.
@@ -360,25 +360,25 @@ namespace ObleVex.ViewModels
                 return null;
             }
 
-            IEnumerable<Emergencia> result = Marcajes_emerg.Cast<Emergencia>().Select(m => m);
+            IEnumerable<Emergencia> result = Marcajes_emerg.Select(m => m);
 
             // Program key maps to App: P=0, A=1, V=2, T=all; any other key, including an unset
             // one, filters to App 1.
             switch (ProgramaSelected.Key)
             {
                 case "P":
-                    result = result.Where(m => ((int)m.App).Equals(0));
+                    result = result.Where(m => m.App.Equals(0));
                     break;
                 case "A":
-                    result = result.Where(m => ((int)m.App).Equals(1));
+                    result = result.Where(m => m.App.Equals(1));
                     break;
                 case "V":
-                    result = result.Where(m => ((int)m.App).Equals(2));
+                    result = result.Where(m => m.App.Equals(2));
                     break;
                 case "T":
                     break;
                 default:
-                    result = result.Where(m => ((int)m.App).Equals(1));
+                    result = result.Where(m => m.App.Equals(1));
                     break;
             }
 
@@ -390,10 +390,10 @@ namespace ObleVex.ViewModels
                 case "T":
                     break;
                 case "M":
-                    result = result.Cast<Emergencia>().Where(m => m.selected);
+                    result = result.Where(m => m.selected);
                     break;
                 case "N":
-                    result = result.Cast<Emergencia>().Where(m => m.selected.Equals(false));
+                    result = result.Where(m => m.selected.Equals(false));
                     break;
                 default:
                     break;
@@ -408,7 +408,7 @@ namespace ObleVex.ViewModels
                 }
             }
 
-            return result.Cast<Emergencia>().OrderBy(m => m.Nombre);
+            return result.OrderBy(m => m.Nombre);
         }
 
         /// <summary>

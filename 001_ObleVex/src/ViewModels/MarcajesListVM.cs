@@ -146,7 +146,7 @@ namespace ObleVex.ViewModels
                         // cached list, every record is shown without a name.
                         if (AppBase.LastListOfTrabajadores is not null)
                         {
-                            trab = AppBase.LastListOfTrabajadores.Cast<Trabajador>().Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador)).FirstOrDefault();
+                            trab = AppBase.LastListOfTrabajadores.Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador)).FirstOrDefault();
                             if (trab is not null)
                             {
                                 itm.Nombre = trab.TrabajadorName;

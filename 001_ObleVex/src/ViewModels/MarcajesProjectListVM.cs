@@ -126,7 +126,7 @@ namespace ObleVex.ViewModels
                         // kept.
                         if (UtilitiesLayer.Code.AppBase.LastListOfTrabajadores != null)
                         {
-                            t = UtilitiesLayer.Code.AppBase.LastListOfTrabajadores.Cast<Trabajador>().Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador)).FirstOrDefault();
+                            t = UtilitiesLayer.Code.AppBase.LastListOfTrabajadores.Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador)).FirstOrDefault();
                             if (t != null)
                             {
                                 itm.Nombre = t.TrabajadorName;

@@ -448,32 +448,32 @@ namespace ObleVex.ViewModels
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera:
                                 // The chosen status button takes the desactive colour and the
                                 // others take active.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Espera));
                                 ActivePendientes = this.desactive;
                                 ActiveAceptadas = this.ActiveDenegadas = this.active;
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada:
                                 // This filter keeps both cancelled and denied requests.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada:
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Aceptada));
                                 this.ActivePendientes = ActiveDenegadas = this.active;
                                 this.ActiveAceptadas = this.desactive;
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada:
                                 // The Denegadas filter also includes cancelled requests.
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Anulada || itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.Rechazada));
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc:
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.PendienteDoc));
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;
                             case UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc:
-                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Cast<ObleVex.UtilitiesLayer.Structures.Solicitud>().Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc));
+                                SolicitudesList = new ObservableCollection<ObleVex.UtilitiesLayer.Structures.Solicitud>(this.SolicitudesAll.Where(itm => itm.Estado == UtilitiesLayer.Structures.Solicitud.Estado_Solicitud.RevisarDoc));
                                 this.ActivePendientes = ActiveAceptadas = this.active;
                                 this.ActiveDenegadas = this.desactive;
                                 break;
@@ -492,7 +492,7 @@ namespace ObleVex.ViewModels
                     {
                         // The matches are gathered into a separate list before Clear, because the
                         // query reads the collection it is about to empty.
-                        List<Solicitud> ll = SolicitudesList.Cast<Solicitud>().Where(itm => itm.Nombre.ToLower().Contains(Filtro.ToLower())).ToList();
+                        List<Solicitud> ll = SolicitudesList.Where(itm => itm.Nombre.ToLower().Contains(Filtro.ToLower())).ToList();
                         SolicitudesList.Clear();
                         foreach (var i in ll)
                             SolicitudesList.Add(i);

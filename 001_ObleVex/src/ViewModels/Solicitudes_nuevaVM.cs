@@ -69,7 +69,7 @@ namespace ObleVex.ViewModels
             var ws = AppUtilities.GetConnectedWS();
             try
             {
-                sol.Empresa = (double)AppBase.gUsuario.Empresa;
+                sol.Empresa = AppBase.gUsuario.Empresa;
                 sol.Productor = AppBase.gUsuario.Trabajador;
                 sol.Nombre = AppBase.gUsuario.Nombre;
                 await ws.Propuestas_AddNew(sol);

@@ -105,7 +105,7 @@ namespace ObleVex.ViewModels
                     else if (IsSuperVisor)
                         lstNotas = await ws.Notes_GetFromSupervisor(AppBase.gUsuario.UserId, FechaIni);
                     else
-                        lstNotas = await ws.Notes_GetFromTrabajador((double)AppBase.gUsuario.Empresa,AppBase.gUsuario.Trabajador, FechaIni);
+                        lstNotas = await ws.Notes_GetFromTrabajador(AppBase.gUsuario.Empresa,AppBase.gUsuario.Trabajador, FechaIni);
                 }
                 finally
                 {

@@ -100,7 +100,7 @@ namespace ObleVex.Views.Accesos
                 but = (Button)sender;
                 int id = Convert.ToInt32(but.CommandParameter);
 
-                pa = viewModel.Puertas.Cast<PuertaApertura>().Where(p1 => p1.IdPuerta.Equals(id)).FirstOrDefault();                
+                pa = viewModel.Puertas.Where(p1 => p1.IdPuerta.Equals(id)).FirstOrDefault();                
 
                 // ButtonVisible false means the user is beyond the allowed distance, so no server
                 // call is made.

@@ -138,7 +138,7 @@ namespace ObleVex.Views.Solicitudes
                 var mi = ((MenuItem)sender);
                 // CommandParameter is converted to a long to match Id; a null parameter converts
                 // to 0, so no note matches unless one has Id 0.
-                var sol = ((IEnumerable<Solicitud>)viewModel.NotasList).Cast<Solicitud>().Where(itm => itm.Id == (Convert.ToInt64(mi.CommandParameter))).FirstOrDefault();
+                var sol = viewModel.NotasList.Where(itm => itm.Id == (Convert.ToInt64(mi.CommandParameter))).FirstOrDefault();
 
                 if (sol != null)
                 {
@@ -159,7 +159,7 @@ namespace ObleVex.Views.Solicitudes
             try
             {
                 var mi = ((MenuItem)sender);
-                var sol = ((IEnumerable<Solicitud>)viewModel.NotasList).Cast<Solicitud>().Where(itm => itm.Id == (Convert.ToInt64(mi.CommandParameter))).FirstOrDefault();
+                var sol = viewModel.NotasList.Where(itm => itm.Id == (Convert.ToInt64(mi.CommandParameter))).FirstOrDefault();
                 if (sol != null)
                 {
                     await AppUtilities.Notas_Replicar(sol, viewModel.IsSuperVisor);

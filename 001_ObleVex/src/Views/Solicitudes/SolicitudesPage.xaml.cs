@@ -251,7 +251,7 @@ namespace ObleVex.Views.Solicitudes
             try
             {
                 var itm = ((MenuItem)sender).CommandParameter;
-                var sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(itm_ => itm_.Id == Convert.ToInt64(itm)).FirstOrDefault();
+                var sol = viewModel.SolicitudesList.Where(itm_ => itm_.Id == Convert.ToInt64(itm)).FirstOrDefault();
                 if (sol != null)
                 {
                     Respuestas(sol);
@@ -734,7 +734,7 @@ namespace ObleVex.Views.Solicitudes
                 MenuItem mi = (MenuItem)sender;
                 // Looks up the entry by the id carried in the menu item's CommandParameter, which
                 // must convert to a number or the catch shows the error.
-                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+                Solicitud sol = viewModel.SolicitudesList.Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
 
                 if (sol != null)
                 {
@@ -760,7 +760,7 @@ namespace ObleVex.Views.Solicitudes
             try
             {
                 MenuItem mi = (MenuItem)sender;
-                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+                Solicitud sol = viewModel.SolicitudesList.Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
 
                 // Unlike the other handlers, sol is not null-checked here, so a missing id is
                 // passed through as null.
@@ -782,7 +782,7 @@ namespace ObleVex.Views.Solicitudes
             try
             {
                 MenuItem mi = (MenuItem)sender;
-                Solicitud sol = viewModel.SolicitudesList.Cast<Solicitud>().Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
+                Solicitud sol = viewModel.SolicitudesList.Where(x => x.Id == Convert.ToInt64(mi.CommandParameter)).FirstOrDefault();
 
                 if (sol != null)
                 {

@@ -62,7 +62,7 @@ namespace ObleVex.Views.Solicitudes {
                 return;
             }
             else {
-                solicitud.Empresa = (double)ObleVex.UtilitiesLayer.Code.AppBase.gUsuario.Empresa;
+                solicitud.Empresa = ObleVex.UtilitiesLayer.Code.AppBase.gUsuario.Empresa;
                 solicitud.Productor = ObleVex.UtilitiesLayer.Code.AppBase.gUsuario.Trabajador;
             }
             if ((cboMotivos.SelectedItem == null)) {

@@ -416,7 +416,7 @@ namespace ObleVex.Views.Vigilance
         private async void btnEnviar_Click(object sender, EventArgs e)
         {
             var strErr = string.Empty;
-            var ex = default(object);
+            Exception ex = null;
 
             bool ok = false;
             var marcaje = new Marcaje();
@@ -555,7 +555,7 @@ namespace ObleVex.Views.Vigilance
                                 ok = false;
                                 break;
                             case 2:     // Public Exception
-                                ex_Public = (Exception)ex;
+                                ex_Public = ex;
                                 // strErr lists the steps reached after a positive server reply
                                 // ("1," to "6,"), which shows where the local bookkeeping stopped.
                                 lblInfo.Text = "Error (" + "01:" + strErr + ") al crear el marcaje: " + ex_Public.Message;

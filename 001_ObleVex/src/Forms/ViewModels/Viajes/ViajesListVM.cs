@@ -141,7 +141,7 @@ namespace ObleVex.Forms.ViewModels.Viajes
                     // trips whose company and worker match no cached entry are dropped.
                     if (AppBase.LastListOfTrabajadores != null)
                     {
-                        tr = AppBase.LastListOfTrabajadores.Cast<Trabajador>().Where(itx => itx.Empresa == itm.EmpresaId && itx.Trabajador.Equals(itm.TrabajadorId)).FirstOrDefault();
+                        tr = AppBase.LastListOfTrabajadores.Where(itx => itx.Empresa == itm.EmpresaId && itx.Trabajador.Equals(itm.TrabajadorId)).FirstOrDefault();
 
                         if (tr != null)
                         {
