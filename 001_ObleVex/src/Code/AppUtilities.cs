@@ -220,13 +220,12 @@ namespace ObleVex.Code
 		/// </summary>
 		public static async Task<WSPruebaResult> ProbarWS(string direccion)
 		{
-			string url = direccion;
 			WSPruebaResult resultado = new WSPruebaResult
 			{
 				Correcto = false,
 				ErrorMessage = string.Empty
 			};
-			if (string.IsNullOrWhiteSpace(url))
+			if (string.IsNullOrWhiteSpace(direccion))
 			{
 				resultado.Correcto = false;
 				resultado.ErrorMessage += "Por favor, indique la ruta de acceso al servicio web.";
@@ -234,18 +233,18 @@ namespace ObleVex.Code
 			else
 			{
 				IxtaTec ws = new IxtaTec();
-				ws.ConectarAPI(url);
+				ws.ConectarAPI(direccion);
 				// The address and connection type are written to the global config before the
 				// test, so later calls to GetConnectedWS use this address even if the test fails.
 				// A failure falls back to the web service and resets the type to 0.
 				AdvConfig.TipoConecc = 1;
-				AdvConfig.HostWS = url;
+				AdvConfig.HostWS = direccion;
 				try
 				{
 					await ws.GetFechaHora();
 					ws.DesConectar();
-					resultado.Value_ToShow = url;
-					resultado.Value_Intern = url;
+					resultado.Value_ToShow = direccion;
+					resultado.Value_Intern = direccion;
 					resultado.Correcto = true;
 				}
 				catch (Exception ex)
@@ -253,14 +252,14 @@ namespace ObleVex.Code
 					// AddLog goes through GetConnectedWS, so the first failure is reported to the
 					// address under test and not to the previous one.
 					await AddLog(ex);
-					ws.Conectar(url, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
+					ws.Conectar(direccion, RuntimeInformation.IsOSPlatform(System.Runtime.InteropServices.OSPlatform.OSX));
 					AdvConfig.TipoConecc = 0;
 					try
 					{
 						await ws.GetFechaHora();
 						ws.DesConectar();
-						resultado.Value_ToShow = url;
-						resultado.Value_Intern = url;
+						resultado.Value_ToShow = direccion;
+						resultado.Value_Intern = direccion;
 						resultado.Correcto = true;
 					}
 					catch (Exception e)

@@ -113,8 +113,7 @@ namespace ObleVex.ViewModels
                     // row is kept and no name is filled in.
                     if (AppBase.LastListOfTrabajadores != null)
                     {
-                        var selt = AppBase.LastListOfTrabajadores.Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador));
-                        tr = selt.FirstOrDefault();
+                        tr = AppBase.LastListOfTrabajadores.Where(itx => itx.Empresa == itm.Empresa && itx.Trabajador.Equals(itm.Trabajador)).FirstOrDefault();
 
                         if (tr != null)
                         {

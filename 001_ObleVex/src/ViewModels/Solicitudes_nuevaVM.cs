@@ -53,8 +53,7 @@ namespace ObleVex.ViewModels
         {
             var ws = AppUtilities.GetConnectedWS();
             motivos = new ObservableCollection<Propuestas_Motivos>();
-            var motis = await ws.Propuestas_GetMotivos();
-            foreach (var mot in motis)
+            foreach (var mot in await ws.Propuestas_GetMotivos())
             {
                 motivos.Add(mot);
             }

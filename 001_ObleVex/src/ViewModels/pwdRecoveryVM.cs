@@ -142,10 +142,9 @@ namespace ObleVex.ViewModels
                         {
                              IsTrab = false;
                         }
-                        bool IsTrabajador = (bool)IsTrab;
                         // The -1 ids and "Recovery" tag go with the e-mailed code instead of a
                         // logged-in identity.
-                        await ws.ChangePWD(IsTrabajador, PWD_Actual, pwd_new, -1, -1, "Recovery", "", CodigoVerif);
+                        await ws.ChangePWD((bool)IsTrab, PWD_Actual, pwd_new, -1, -1, "Recovery", "", CodigoVerif);
                     AppUtilities.Mensajes_Info(AppResources.PasswordChangedOK, "Info");
                     Code.Principal_controllers.OpenFormInMainFromId(Code.Principal_controllers.LOGOUT, "");
                 }

@@ -149,21 +149,17 @@ namespace ObleVex.Views
             catch (FeatureNotSupportedException fnsEx)
             {
                 // Handle not supported on device exception
-                string s = fnsEx.Message;
             }
             catch (FeatureNotEnabledException fneEx)
             {
                 // Handle not enabled on device exception
-                string s = fneEx.Message;
             }
             catch (PermissionException pEx)
             {
-                string s = pEx.Message;
                 // Handle permission exception
             }
             catch (Exception ex)
             {
-                string s = ex.Message;
                 // Unable to get location
             }
 
@@ -230,9 +226,7 @@ namespace ObleVex.Views
             }
             catch (Exception ex)
             {
-                string s = ex.Message;
-
-                await DisplayAlert("Advanced Mobile App", "ERROR: " + s, "Aceptar");
+                await DisplayAlert("Advanced Mobile App", "ERROR: " + ex.Message, "Aceptar");
             }
         }
         private async Task BtnCheckVersion()
@@ -258,9 +252,7 @@ namespace ObleVex.Views
             }
             catch (Exception ex)
             {
-                string s = ex.Message;
-
-                await DisplayAlert("Advanced Mobile App", "ERROR: " + s, "Aceptar");
+                await DisplayAlert("Advanced Mobile App", "ERROR: " + ex.Message, "Aceptar");
             }
         }
         private async void BtnSetWS_Click(object sender, EventArgs e)
@@ -286,9 +278,7 @@ namespace ObleVex.Views
             }
             catch (Exception ex)
             {
-                string s = ex.Message;
-
-                await DisplayAlert("Advanced Mobile App", "ERROR: " + s, "Aceptar");
+                await DisplayAlert("Advanced Mobile App", "ERROR: " + ex.Message, "Aceptar");
             }
         }
         private async void BtnAccederDemoSQL_Click(object sender, EventArgs e)
