@@ -53,8 +53,7 @@ namespace ObleVex.ViewModels
         {
             var ws = AppUtilities.GetConnectedWS();
             motivos = new ObservableCollection<Propuestas_Motivos>();
-            var motis = await ws.Propuestas_GetMotivos();
-            foreach (var mot in motis)
+            foreach (var mot in await ws.Propuestas_GetMotivos())
             {
                 motivos.Add(mot);
             }
@@ -69,7 +68,7 @@ namespace ObleVex.ViewModels
             var ws = AppUtilities.GetConnectedWS();
             try
             {
-                sol.Empresa = (double)AppBase.gUsuario.Empresa;
+                sol.Empresa = AppBase.gUsuario.Empresa;
                 sol.Productor = AppBase.gUsuario.Trabajador;
                 sol.Nombre = AppBase.gUsuario.Nombre;
                 await ws.Propuestas_AddNew(sol);

@@ -138,13 +138,13 @@ namespace ObleVex.Views.Vigilance
             }
             else
             {
-                var marcaje = (Ronda_Inicio) cboHorasPaso.SelectedItem;
+                var puntoRonda = (Ronda_Inicio) cboHorasPaso.SelectedItem;
                 // The point's RondaUID is stored as the current order, which is the value
                 // btnEnviar_Click sends as Marcaje.Orden.
-                AdvConfig.VIG_OrdenActual = marcaje.RondaUID;
+                AdvConfig.VIG_OrdenActual = puntoRonda.RondaUID;
 
                 // Controlar el punto seleccionado para ver si es QR o NFC
-                string punto = marcaje.PuntoId;
+                string punto = puntoRonda.PuntoId;
                 // The point's own TipoLectura overrides the global reading mode; the button is
                 // enabled only for a type that is active both globally and for this point. QR is
                 // preferred over NFC when both are allowed.
@@ -254,10 +254,10 @@ namespace ObleVex.Views.Vigilance
                     comandos.Append("8-");
                 }
 
-                // With no configuration from the server, TipoValidacion 2 is used as the default
-                // reading mode.
+                // With no configuration from the server, TipoValidacion CodigoQR_Barras is used as
+                // the default reading mode.
                 if (ConfigVigilance == null)
-                { ConfigVigilance = new Ws_vig_config() { TipoValidacion = 2 }; }
+                { ConfigVigilance = new Ws_vig_config() { TipoValidacion = (int)Ws_config_types.CodigoQR_Barras }; }
 
                 // Actualizar variables
                 code_qr_active = ConfigVigilance.IsActiveType(Ws_config_types.CodigoQR_Barras);
@@ -396,11 +396,11 @@ namespace ObleVex.Views.Vigilance
 
         private async void btnLeerCodigo_Clicked(object sender, EventArgs e)
         {
-            var marcaje = (Ronda_Inicio)cboHorasPaso.SelectedItem;
-            if (marcaje == null)
+            var puntoRonda = (Ronda_Inicio)cboHorasPaso.SelectedItem;
+            if (puntoRonda == null)
                 return;
 
-            string punto = marcaje.PuntoId;
+            string punto = puntoRonda.PuntoId;
 
             // actual_nfc was set when the point was selected.
             if (actual_nfc)     // NFC
@@ -416,7 +416,7 @@ namespace ObleVex.Views.Vigilance
         private async void btnEnviar_Click(object sender, EventArgs e)
         {
             var strErr = string.Empty;
-            var ex = default(object);
+            Exception ex = null;
 
             bool ok = false;
             var marcaje = new Marcaje();
@@ -446,8 +446,8 @@ namespace ObleVex.Views.Vigilance
             }
             else
             {
-                var pse = (Ronda_Inicio) cboHorasPaso.SelectedItem;
-                marcaje.Punto = pse.PuntoId;
+                var puntoRonda = (Ronda_Inicio) cboHorasPaso.SelectedItem;
+                marcaje.Punto = puntoRonda.PuntoId;
 
                 // The round name comes from the first passing-hour row of the current round;
                 // without one, nothing is sent.
@@ -555,7 +555,7 @@ namespace ObleVex.Views.Vigilance
                                 ok = false;
                                 break;
                             case 2:     // Public Exception
-                                ex_Public = (Exception)ex;
+                                ex_Public = ex;
                                 // strErr lists the steps reached after a positive server reply
                                 // ("1," to "6,"), which shows where the local bookkeeping stopped.
                                 lblInfo.Text = "Error (" + "01:" + strErr + ") al crear el marcaje: " + ex_Public.Message;
