@@ -32,7 +32,7 @@ Namespace Code
         Public Shared Tag_NotDataFound As String = String.Empty
         Public Shared HostSignal As String = String.Empty
         Public Shared LoggedIn As Boolean = False
-        Private Shared _serverdesfhase As Int64
+        Private Shared _serverDesfase As Int64
         Public Shared RecursoGrupoSelected As Structures.Reservas.RecursoGrupo
         'Control Accesos - Incidencias
         Public Shared FiltroIncidencias As New List(Of Integer)
@@ -52,13 +52,13 @@ Namespace Code
             Get
                 ' Stays equal to the device clock until the setter runs, because the offset starts
                 ' at zero.
-                Return Date.Now.AddSeconds(_serverdesfhase)
+                Return Date.Now.AddSeconds(_serverDesfase)
             End Get
             Set(value As Date)
                 ' Stores only the offset in whole seconds, so the server time keeps advancing with
                 ' the device clock. For example, a server time of 10:00:30 set while the device
                 ' reads 10:00:00 gives 30, and the offset is negative when the device is ahead.
-                _serverdesfhase = (value - Date.Now).TotalSeconds
+                _serverDesfase = (value - Date.Now).TotalSeconds
             End Set
         End Property
 

@@ -176,23 +176,23 @@ Partial Public Class IxtaTec
     Dim strfile = str_File
 
     While strfile.Length > 0
-      Dim argumentsduplicado = New AppArguments()
-      argumentsduplicado.Datos = New String(1) {}
+      Dim argsTrozo = New AppArguments()
+      argsTrozo.Datos = New String(1) {}
       ' Each call carries the value returned by the last successful call, so the server can join
       ' the chunks. The final value identifies the whole file.
-      argumentsduplicado.Datos(0) = str_Tmp
+      argsTrozo.Datos(0) = str_Tmp
       If strfile.Length <= 10000 Then
-        argumentsduplicado.Datos(1) = strfile
+        argsTrozo.Datos(1) = strfile
         strfile = String.Empty
       Else
-        argumentsduplicado.Datos(1) = strfile.Substring(0, 10000)
+        argsTrozo.Datos(1) = strfile.Substring(0, 10000)
         strfile = strfile.Substring(10000)
       End If
 
 
-      Dim duplresult = Await CallFunction(argumentsduplicado, _EnumAppFunctions.F111_SOL_UploadFile, False)
-      If duplresult.IsError = False Then
-        str_Tmp = duplresult.ResultString
+      Dim resultadoTrozo = Await CallFunction(argsTrozo, _EnumAppFunctions.F111_SOL_UploadFile, False)
+      If resultadoTrozo.IsError = False Then
+        str_Tmp = resultadoTrozo.ResultString
       End If
     End While
 
@@ -201,7 +201,7 @@ Partial Public Class IxtaTec
 
   Public Async Function Propuestas_UpdateJustificante(Id As Long, fichero As FilePicked) As Task(Of Boolean)
     Try
-      Dim duplResult As AppResult
+      Dim resultado As AppResult
 
       Dim arguments = New AppArguments()
       arguments.Empresa = CInt(Id)
@@ -218,7 +218,7 @@ Partial Public Class IxtaTec
 
       ' An empty value means no chunk call succeeded, or the upload threw.
       If String.IsNullOrWhiteSpace(fichero_server) Then
-        Throw New WebserviceException("Error 0x9925: No se pudo subir el fichero. Por favor, hable con su proveedor.", NameOf(Propuestas_UpdateJustificante), duplResult)
+        Throw New WebserviceException("Error 0x9925: No se pudo subir el fichero. Por favor, hable con su proveedor.", NameOf(Propuestas_UpdateJustificante), resultado)
       End If
 
       arguments.Datos = New String(2) {}
@@ -227,10 +227,10 @@ Partial Public Class IxtaTec
       arguments.Datos(1) = fichero_server
       arguments.Datos(2) = AppBase.gUsuario.SupervisoresOf
 
-      duplResult = Await CallFunction(arguments, _EnumAppFunctions.F109_SOL_AddJustificante, False)
-      If duplResult.IsError Then
+      resultado = Await CallFunction(arguments, _EnumAppFunctions.F109_SOL_AddJustificante, False)
+      If resultado.IsError Then
         'Manejar el error aqui
-        Throw New WebserviceException(duplResult.ResultString, NameOf(Propuestas_UpdateJustificante), duplResult)
+        Throw New WebserviceException(resultado.ResultString, NameOf(Propuestas_UpdateJustificante), resultado)
       End If
     Catch ex As NotLoggedException
       Throw ex

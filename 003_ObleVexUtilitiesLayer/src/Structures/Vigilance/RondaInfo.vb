@@ -171,13 +171,13 @@ Public Class Marcaje
    ''' StringToList skips the empty pieces.
    ''' </summary>
    Public Shared Function ListToString(oList As List(Of Marcaje)) As String
-      Dim tsbwRESULT As New Text.StringBuilder
+      Dim sbResultado As New Text.StringBuilder
       If Not oList Is Nothing Then
          For Each Itm In oList
-            tsbwRESULT.AppendFormat("{0}#", Itm.ToSerializedString)
+            sbResultado.AppendFormat("{0}#", Itm.ToSerializedString)
          Next
       End If
-      Return tsbwRESULT.ToString
+      Return sbResultado.ToString
    End Function
 
    ''' <summary>

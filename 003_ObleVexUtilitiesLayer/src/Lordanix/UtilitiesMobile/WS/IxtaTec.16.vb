@@ -12,21 +12,21 @@ Partial Public Class IxtaTec : Implements IDisposable
     ''' </summary>
     Private Async Function Viajes_sendFile(str_File As String) As Task(Of String)
         Dim Result As String = String.Empty
-        Dim str_Name As String = String.Empty
+        Dim pendiente As String = String.Empty
 
-        str_Name = str_File
-        Do While str_Name.Length > 0
+        pendiente = str_File
+        Do While pendiente.Length > 0
             Dim AppArgs As New AppArguments
             AppArgs.Datos = New String(1) {}
             ' Each call passes the result string from the previous successful call, chaining the
             ' chunks together.
             AppArgs.Datos(0) = Result
-            If str_Name.Length <= 10000 Then
-                AppArgs.Datos(1) = str_Name
-                str_Name = String.Empty
+            If pendiente.Length <= 10000 Then
+                AppArgs.Datos(1) = pendiente
+                pendiente = String.Empty
             Else
-                AppArgs.Datos(1) = str_Name.Substring(0, 10000)
-                str_Name = str_Name.Substring(10000)
+                AppArgs.Datos(1) = pendiente.Substring(0, 10000)
+                pendiente = pendiente.Substring(10000)
             End If
 
             Dim Res As AppResult = Await CallFunction(AppArgs, _EnumAppFunctions.F055_Viajes_SendFile, False)

@@ -85,7 +85,7 @@ Partial Public Class IxtaTec
             .oLista_ReservasProx = New ObjectModel.ObservableCollection(Of Reserva),
             .oLista_ReservasHistorico = New ObjectModel.ObservableCollection(Of Reserva)
         }
-        Dim wsJSonData As String = String.Empty
+        Dim strDatos As String = String.Empty
         Dim oElement As String()
 
         Try
@@ -112,18 +112,18 @@ Partial Public Class IxtaTec
             Else
 
                 ' 3. Devolver
-                wsJSonData = oResultApp.ResultString
+                strDatos = oResultApp.ResultString
 
-                If Not String.IsNullOrWhiteSpace(wsJSonData) Then
+                If Not String.IsNullOrWhiteSpace(strDatos) Then
                     ' If decompression fails, the method returns the lists filled so far instead
                     ' of throwing.
                     Try
-                        wsJSonData = CompressionUtilities.ZipDeCompress_NoBase64(wsJSonData)
+                        strDatos = CompressionUtilities.ZipDeCompress_NoBase64(strDatos)
 
                         ' A payload with no "#" yields no records at all, even if it holds a
                         ' single well-formed record.
-                        If Not String.IsNullOrWhiteSpace(wsJSonData) AndAlso wsJSonData.Contains("#") Then
-                            oElement = wsJSonData.Split("#")
+                        If Not String.IsNullOrWhiteSpace(strDatos) AndAlso strDatos.Contains("#") Then
+                            oElement = strDatos.Split("#")
                             For Each sEleme As String In oElement
                                 ' Pieces without "|" are skipped, which also drops empty pieces
                                 ' from leading, trailing or doubled "#".
@@ -201,7 +201,7 @@ Partial Public Class IxtaTec
 
         '1. Iniciamos las variables
         Dim mReturn As New ObjectModel.ObservableCollection(Of RecursoGrupo)
-        Dim wsJSonData As String = String.Empty
+        Dim strDatos As String = String.Empty
         Dim oElement As String()
 
         Try
@@ -218,17 +218,17 @@ Partial Public Class IxtaTec
             Else
 
                 ' 6. Devolver
-                wsJSonData = oResultApp.ResultString
+                strDatos = oResultApp.ResultString
 
-                If Not String.IsNullOrWhiteSpace(wsJSonData) Then
+                If Not String.IsNullOrWhiteSpace(strDatos) Then
                     Try
                         ' This follows the same parsing rules as Reservas_GetReservasInfoAll:
                         ' records are split by "#", pieces without "|" are skipped, and a bad
                         ' record is dropped.
-                        wsJSonData = CompressionUtilities.ZipDeCompress_NoBase64(wsJSonData)
+                        strDatos = CompressionUtilities.ZipDeCompress_NoBase64(strDatos)
 
-                        If Not String.IsNullOrWhiteSpace(wsJSonData) AndAlso wsJSonData.Contains("#") Then
-                            oElement = wsJSonData.Split("#")
+                        If Not String.IsNullOrWhiteSpace(strDatos) AndAlso strDatos.Contains("#") Then
+                            oElement = strDatos.Split("#")
                             For Each sEleme As String In oElement
                                 If sEleme.Contains("|") Then
                                     Try
@@ -268,7 +268,7 @@ Partial Public Class IxtaTec
 
         '1. Iniciamos las variables
         Dim mReturn As New ObjectModel.ObservableCollection(Of Recurso_Zona)
-        Dim wsJSonData As String = String.Empty
+        Dim strDatos As String = String.Empty
         Dim oElement As String()
 
         Try
@@ -287,14 +287,14 @@ Partial Public Class IxtaTec
             Else
 
                 ' 6. Devolver
-                wsJSonData = oResultApp.ResultString
+                strDatos = oResultApp.ResultString
 
-                If Not String.IsNullOrWhiteSpace(wsJSonData) Then
+                If Not String.IsNullOrWhiteSpace(strDatos) Then
                     Try
-                        wsJSonData = CompressionUtilities.ZipDeCompress_NoBase64(wsJSonData)
+                        strDatos = CompressionUtilities.ZipDeCompress_NoBase64(strDatos)
 
-                        If Not String.IsNullOrWhiteSpace(wsJSonData) AndAlso wsJSonData.Contains("#") Then
-                            oElement = wsJSonData.Split("#")
+                        If Not String.IsNullOrWhiteSpace(strDatos) AndAlso strDatos.Contains("#") Then
+                            oElement = strDatos.Split("#")
                             For Each sEleme As String In oElement
                                 If sEleme.Contains("|") Then
                                     Try

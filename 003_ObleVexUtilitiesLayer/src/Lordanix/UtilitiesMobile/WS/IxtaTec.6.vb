@@ -72,7 +72,7 @@ Namespace Lordanix.UtilitiesMobile.WS
         Public Async Function GetApiVersion() As Task(Of Integer)
             Try
                 Dim ga As New AppArguments
-                Dim result2 As AppResult = Await CallFunction(ga, _EnumAppFunctions.F998_InvegratorVersion)
+                Dim result2 As AppResult = Await CallFunction(ga, _EnumAppFunctions.F998_IntegratorVersion)
                 If result2.IsError Then Throw New Exception
                 ' The decompressed text is converted to Integer; any failure, including
                 ' non-numeric text, returns 0.

@@ -78,7 +78,7 @@ Partial Public Class IxtaTec
         Dim _Ret As AppResult
         Dim _Result As New List(Of Marcaje)
         Dim _Msg As String = String.Empty
-        Dim _Json As String = String.Empty
+        Dim strDatos As String = String.Empty
 
         Try
             _Args = New AppArguments
@@ -101,15 +101,15 @@ Partial Public Class IxtaTec
             ' the incidence pass and returns whatever was parsed.
             If _Ret.IsError Then Throw New WebserviceException(_Ret.ResultString, "GetMarcajes", _Ret)
 
-            _Json = _Ret.ResultString
+            strDatos = _Ret.ResultString
 
-            If Not String.IsNullOrWhiteSpace(_Json) Then
+            If Not String.IsNullOrWhiteSpace(strDatos) Then
                 Try
-                    _Json = CompressionUtilities.ZipDeCompress_NoBase64(_Json)
+                    strDatos = CompressionUtilities.ZipDeCompress_NoBase64(strDatos)
                     ' Records are separated by "#"; a payload without "#" yields no records.
-                    If Not String.IsNullOrWhiteSpace(_Json) AndAlso _Json.Contains("#") Then
+                    If Not String.IsNullOrWhiteSpace(strDatos) AndAlso strDatos.Contains("#") Then
                         Dim _markD As Date = Nothing
-                        Dim sp As String() = _Json.Split("#"c)
+                        Dim sp As String() = strDatos.Split("#"c)
                         Dim _tmp As String
                         Dim spt As String()
                         For Each _tmp In sp

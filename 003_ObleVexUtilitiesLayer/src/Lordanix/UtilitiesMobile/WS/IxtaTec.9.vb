@@ -74,10 +74,10 @@ Partial Public Class IxtaTec
 
             End If
 
-        Catch aaa As NotLoggedException
+        Catch ex As NotLoggedException
             ' Only this exception reaches the caller; any other error returns what was collected
             ' so far.
-            Throw aaa
+            Throw ex
 
         Catch ex As Exception
             Dim x = "Err 01: " & ex.Message

@@ -139,7 +139,7 @@ Namespace Lordanix.UtilitiesMobile.WS
             '---
             F200_BLE_Login = 200
             F201_BLE_GetList = 201
-            F998_InvegratorVersion = 998
+            F998_IntegratorVersion = 998
             F999_LogMobile = 999
         End Enum
 
