@@ -53,8 +53,7 @@ Public Class Recurso
     Public Function ToSerialized() As String
         ' Field order is id, description, order, notes, zone, type, group. Descripcion and
         ' Observaciones must not contain "|", or every later field shifts.
-        Dim strValue As String = $"<Recurso>{RecursoId}|{Descripcion}|{Orden}|{Observaciones}|{ZonaId}|{RecursoTipoId}|{RecursoGrupoId}</Recurso>"
-        Return strValue
+        Return $"<Recurso>{RecursoId}|{Descripcion}|{Orden}|{Observaciones}|{ZonaId}|{RecursoTipoId}|{RecursoGrupoId}</Recurso>"
     End Function
     ''' <summary>
     ''' Empty or whitespace input, or text with no "|", leaves the object unchanged.
@@ -260,8 +259,7 @@ Public Class Recurso_TipoPlazaAforo
     Public Function ToSerialized() As String
         ' ZonaId is written before TipoId. Keep FromSerialized reading in the same order. Tipo and
         ' Zona are not written.
-        Dim strValue As String = $"<Recurso_TipoPlazaAforo>{RecursoGrupoId}|{ZonaId}|{TipoId}|{NumPlazasMax}|{NumPlazasOcupadas}</Recurso_TipoPlazaAforo>"
-        Return strValue
+        Return $"<Recurso_TipoPlazaAforo>{RecursoGrupoId}|{ZonaId}|{TipoId}|{NumPlazasMax}|{NumPlazasOcupadas}</Recurso_TipoPlazaAforo>"
     End Function
     Public Sub FromSerialized(strSerialized As String)
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub

@@ -27,8 +27,7 @@ Public Class RecursoGrupo
     'XML
     Public Function ToSerialized() As String
         ' Field order is id, description, category. Descripcion must not contain "|".
-        Dim strValue As String = $"<RecursoGrupo>{Me.RecursoGrupoId}|{Descripcion}|{Me.Categoria}</RecursoGrupo>"
-        Return strValue
+        Return $"<RecursoGrupo>{Me.RecursoGrupoId}|{Descripcion}|{Me.Categoria}</RecursoGrupo>"
     End Function
     ''' <summary>
     ''' Empty input or text with no "|" changes nothing. A parse failure is logged, and fields

@@ -50,10 +50,9 @@ Namespace Lordanix.UtilitiesMobile.WS
                 Else
                     ' Side effect: the shared server time is refreshed before returning.
                     AppBase.ServerDateTime = DirectCast(oResult.ResultObject, DateTime)
-                    Dim dt = AppBase.ServerDateTime
                     ' IsError is always False here, so the key is always True. Failures reach the
                     ' caller only as exceptions.
-                    Return New KeyValuePair(Of Boolean, DateTime)(Not oResult.IsError, dt)
+                    Return New KeyValuePair(Of Boolean, DateTime)(Not oResult.IsError, AppBase.ServerDateTime)
                 End If
             End If
 
@@ -142,9 +141,8 @@ Namespace Lordanix.UtilitiesMobile.WS
             Dim IsValid As Boolean = False
             Try
                 Dim oArgs As New AppArguments
-                Dim myCod As String = Codigo
                 ReDim oArgs.Datos(0)
-                oArgs.Datos(0) = CompressionUtilities.ZipCompress_NoBase64(myCod)
+                oArgs.Datos(0) = CompressionUtilities.ZipCompress_NoBase64(Codigo)
                 Dim oResult As AppResult = Await CallFunction(oArgs, _EnumAppFunctions.F007_CheckTicketApp, False)
 
                 If oResult.IsError Then

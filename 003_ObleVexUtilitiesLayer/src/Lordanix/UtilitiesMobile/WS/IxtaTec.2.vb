@@ -24,9 +24,8 @@ Namespace Lordanix.UtilitiesMobile.WS
             Dim xResultObj As AppResult = Await CallFunction(xArgs, _EnumAppFunctions.F122_NOTAS_GetPropuestas, False)
 
             If xResultObj.IsError Then Throw New WebserviceException(xResultObj.ResultString, "Notes_GetPropuestas", xResultObj)
-            Dim xInfo As String = xResultObj.ResultString
 
-            xRdo = ResultStringToListSolicitudes(xInfo, xBuilderCommand)
+            xRdo = ResultStringToListSolicitudes(xResultObj.ResultString, xBuilderCommand)
 
         Catch ex As NotLoggedException
             ' NotLoggedException passes through unwrapped so callers can detect a lost session.

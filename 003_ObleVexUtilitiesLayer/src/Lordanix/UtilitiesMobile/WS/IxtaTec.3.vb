@@ -296,10 +296,9 @@ Partial Public Class IxtaTec
         If oCallResult.ResultObject Is Nothing OrElse Not TypeOf (oCallResult.ResultObject) Is Date Then Throw New WebserviceException("Marcaje guardado correctamente. Error al obtener la fecha del servidor.", "UpdateMarcaje", oCallResult)
         AppBase.ServerDateTime = DirectCast(oCallResult.ResultObject, Date)
 
-        Dim fDate = AppBase.ServerDateTime
         ' IsError was checked above, so the key here is always True; callers only learn of a
         ' failure through an exception.
-        Return New KeyValuePair(Of Boolean, Date)(Not oCallResult.IsError, fDate)
+        Return New KeyValuePair(Of Boolean, Date)(Not oCallResult.IsError, AppBase.ServerDateTime)
     End Function
 #End Region
 

@@ -46,11 +46,10 @@ Partial Public Class IxtaTec
             oReturn.isError = True
             oReturn.Mensaje = "Respuesta nula del servidor"
         Else
-            Dim mRsT As String = CompressionUtilities.ZipDeCompress_NoBase64(oResultApp.ResultString)
             ' The reply holds four "|" fields: step, info flag, message and finished flag. A flag
             ' is true only when it is "1". For example, "3|0|text|1" means step 3, not info,
             ' finished.
-            Dim sD() As String = mRsT.Split("|")
+            Dim sD() As String = CompressionUtilities.ZipDeCompress_NoBase64(oResultApp.ResultString).Split("|")
 
             oReturn.UserId = UserTerminal
             oReturn.iPaso = sD(0)

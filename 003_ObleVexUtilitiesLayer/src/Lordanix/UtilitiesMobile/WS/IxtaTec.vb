@@ -242,8 +242,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                     Throw New WebserviceException(objResult.ResultString, "Notes_GetFromSupervisor", objResult)
                 Else
 
-                    Dim str_Result As String = objResult.ResultString
-                    Return ResultStringToListSolicitudes(str_Result, orr)
+                    Return ResultStringToListSolicitudes(objResult.ResultString, orr)
 
                 End If
             Catch noLog As NotLoggedException

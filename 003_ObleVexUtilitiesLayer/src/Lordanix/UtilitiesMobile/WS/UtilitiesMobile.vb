@@ -282,9 +282,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                 If oRes.IsError Then
                     Throw New WebserviceException(oRes.ResultString, "Notes_GetFromTrabajador", oRes)
                 Else
-                    Dim oJson As String
-                    oJson = oRes.ResultString
-                    lst = ResultStringToListSolicitudes(oJson, NextIds)
+                    lst = ResultStringToListSolicitudes(oRes.ResultString, NextIds)
                 End If
             Catch ex As NotLoggedException
                 Throw ex
