@@ -62,7 +62,7 @@ Public Class Recurso
         If String.IsNullOrWhiteSpace(strSerialized) = False Then
             strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso")
             If strSerialized.Contains("|") = True Then
-                Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+                Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
                 ' On a bad index or a non-numeric field, the fields assigned before the failure
                 ' keep their new values and the rest keep their old ones.
                 Try
@@ -141,7 +141,7 @@ Public Class Recurso_Tipo
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_Tipo")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(0)
             TipoId = CInt(PartesString(1))
@@ -197,7 +197,7 @@ Public Class Recurso_Zona
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_Zona")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(PartesString(0))
             ZonaId = CInt(PartesString(1))
@@ -265,7 +265,7 @@ Public Class Recurso_TipoPlazaAforo
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_TipoPlazaAforo")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(PartesString(0))
             ZonaId = CInt(PartesString(1))

@@ -37,7 +37,7 @@ Public Class RecursoGrupo
         If String.IsNullOrWhiteSpace(strSerialized) = False Then
             strSerialized = AppBase.zGetXmlItem(strSerialized, "RecursoGrupo")
             If strSerialized.Contains("|") = True Then
-                Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+                Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
                 Try
                     Me.RecursoGrupoId = CInt(PartesString(0))
                     Me.Descripcion = PartesString(1)

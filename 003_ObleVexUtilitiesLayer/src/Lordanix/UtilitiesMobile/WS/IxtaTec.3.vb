@@ -241,9 +241,9 @@ Partial Public Class IxtaTec
             oArgs.Datos = New String(1) {}
             If Tipo = GetLastTareaInfoTipoEnum.UltimatareaCerrada Then
                 ' Only a closed-task type sends "0"; every other type sends "1".
-                oArgs.Datos(0) = CStr(0)
+                oArgs.Datos(0) = "0"
             Else
-                oArgs.Datos(0) = CStr(1)
+                oArgs.Datos(0) = "1"
             End If
 
             oArgs.Datos(1) = Ids
