@@ -23,7 +23,7 @@ Partial Public Class IxtaTec
                                 pass,
                                 deviceId)
         newData = CompressionUtilities.ZipCompress_NoBase64(newData)
-        Dim arg As AppArguments = New AppArguments With {.Datos = {newData}, .Funcion = 1}
+        Dim arg As AppArguments = New AppArguments With {.Datos = {newData}, .Funcion = _EnumAppFunctions.F001_Login}
         Dim result = Await CallFunction(arg, _EnumAppFunctions.F001_Login, False)
         newData = result.ResultString
         ' If decompression fails, the reply is kept as received.
