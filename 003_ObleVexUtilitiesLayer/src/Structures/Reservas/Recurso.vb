@@ -53,8 +53,7 @@ Public Class Recurso
     Public Function ToSerialized() As String
         ' Field order is id, description, order, notes, zone, type, group. Descripcion and
         ' Observaciones must not contain "|", or every later field shifts.
-        Dim strValue As String = $"<Recurso>{RecursoId}|{Descripcion}|{Orden}|{Observaciones}|{ZonaId}|{RecursoTipoId}|{RecursoGrupoId}</Recurso>"
-        Return strValue
+        Return $"<Recurso>{RecursoId}|{Descripcion}|{Orden}|{Observaciones}|{ZonaId}|{RecursoTipoId}|{RecursoGrupoId}</Recurso>"
     End Function
     ''' <summary>
     ''' Empty or whitespace input, or text with no "|", leaves the object unchanged.
@@ -63,7 +62,7 @@ Public Class Recurso
         If String.IsNullOrWhiteSpace(strSerialized) = False Then
             strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso")
             If strSerialized.Contains("|") = True Then
-                Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+                Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
                 ' On a bad index or a non-numeric field, the fields assigned before the failure
                 ' keep their new values and the rest keep their old ones.
                 Try
@@ -142,7 +141,7 @@ Public Class Recurso_Tipo
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_Tipo")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(0)
             TipoId = CInt(PartesString(1))
@@ -198,7 +197,7 @@ Public Class Recurso_Zona
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_Zona")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(PartesString(0))
             ZonaId = CInt(PartesString(1))
@@ -260,14 +259,13 @@ Public Class Recurso_TipoPlazaAforo
     Public Function ToSerialized() As String
         ' ZonaId is written before TipoId. Keep FromSerialized reading in the same order. Tipo and
         ' Zona are not written.
-        Dim strValue As String = $"<Recurso_TipoPlazaAforo>{RecursoGrupoId}|{ZonaId}|{TipoId}|{NumPlazasMax}|{NumPlazasOcupadas}</Recurso_TipoPlazaAforo>"
-        Return strValue
+        Return $"<Recurso_TipoPlazaAforo>{RecursoGrupoId}|{ZonaId}|{TipoId}|{NumPlazasMax}|{NumPlazasOcupadas}</Recurso_TipoPlazaAforo>"
     End Function
     Public Sub FromSerialized(strSerialized As String)
         If String.IsNullOrWhiteSpace(strSerialized) = True Then Exit Sub
         strSerialized = AppBase.zGetXmlItem(strSerialized, "Recurso_TipoPlazaAforo")
         If strSerialized.Contains("|") = False Then Exit Sub
-        Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+        Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
             RecursoGrupoId = CInt(PartesString(0))
             ZonaId = CInt(PartesString(1))

@@ -27,8 +27,7 @@ Public Class RecursoGrupo
     'XML
     Public Function ToSerialized() As String
         ' Field order is id, description, category. Descripcion must not contain "|".
-        Dim strValue As String = $"<RecursoGrupo>{Me.RecursoGrupoId}|{Descripcion}|{Me.Categoria}</RecursoGrupo>"
-        Return strValue
+        Return $"<RecursoGrupo>{Me.RecursoGrupoId}|{Descripcion}|{Me.Categoria}</RecursoGrupo>"
     End Function
     ''' <summary>
     ''' Empty input or text with no "|" changes nothing. A parse failure is logged, and fields
@@ -38,7 +37,7 @@ Public Class RecursoGrupo
         If String.IsNullOrWhiteSpace(strSerialized) = False Then
             strSerialized = AppBase.zGetXmlItem(strSerialized, "RecursoGrupo")
             If strSerialized.Contains("|") = True Then
-                Dim PartesString() As String = strSerialized.Split(New Char() {CType("|", Char)})
+                Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
                 Try
                     Me.RecursoGrupoId = CInt(PartesString(0))
                     Me.Descripcion = PartesString(1)

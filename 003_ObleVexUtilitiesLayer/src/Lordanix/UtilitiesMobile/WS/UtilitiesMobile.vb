@@ -139,7 +139,7 @@ Namespace Lordanix.UtilitiesMobile.WS
             '---
             F200_BLE_Login = 200
             F201_BLE_GetList = 201
-            F998_InvegratorVersion = 998
+            F998_IntegratorVersion = 998
             F999_LogMobile = 999
         End Enum
 
@@ -282,9 +282,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                 If oRes.IsError Then
                     Throw New WebserviceException(oRes.ResultString, "Notes_GetFromTrabajador", oRes)
                 Else
-                    Dim oJson As String
-                    oJson = oRes.ResultString
-                    lst = ResultStringToListSolicitudes(oJson, NextIds)
+                    lst = ResultStringToListSolicitudes(oRes.ResultString, NextIds)
                 End If
             Catch ex As NotLoggedException
                 Throw ex
