@@ -76,7 +76,7 @@ namespace ObleVex.Views.Vigilance
                 // Walking back from the end, a slot with no check-in right after a checked-in slot
                 // starts a gap. The first such gap found (the latest one) becomes SIGUIENTE_MARCAJE,
                 // the checkpoint now due; any earlier gap becomes MARCAJE_ERROR, a missed point.
-                if (lst[n].HoraReal == MarcajesReales.MARCAJE_NO_REALIZADO && (n - 1 == 0 || lst[n - 1].HoraReal != MarcajesReales.MARCAJE_NO_REALIZADO))
+                if (lst[n].HoraReal == MarcajesReales.MARCAJE_NO_REALIZADO && (n == 1 || lst[n - 1].HoraReal != MarcajesReales.MARCAJE_NO_REALIZADO))
                 {
                     if (siguienteMarcado)
                     {
