@@ -16,6 +16,7 @@ Public Class UtilitiesTests
     <Fact>
     Public Sub MiFareTagToUidReadsBytesFromLast()
         Assert.Equal("3569595041", MyUtilities.MiFareTAGToUID("A1B2C3D4"))
+        Assert.Equal("9272331", MyUtilities.MiFareTAGToUID("B7C8D"))
         Assert.Equal("3569595041", MyUtilities.MiFareTAGToUID("OK-161-178-195-212"))
         Assert.Equal("0706050403020100", MyUtilities.MiFareTAGToUID("OK-0-1-2-3-4-5-6-7"))
         Dim ex = Assert.Throws(Of Exception)(Function() MyUtilities.MiFareTAGToUID("ERR-sin tarjeta"))

@@ -151,7 +151,8 @@ Public NotInheritable Class MyUtilities
             While (count >= 0)
                 uid.Append(TAGID.Substring(count, 2).PadLeft(2, "0"c).ToUpper)
                 If count = 1 Then 'Caso especial
-                    count = 0
+                    uid.Append(TAGID.Substring(0, 1).PadLeft(2, "0"c).ToUpper)
+                    count = -1
                 Else
                     count = count - 2
                 End If
