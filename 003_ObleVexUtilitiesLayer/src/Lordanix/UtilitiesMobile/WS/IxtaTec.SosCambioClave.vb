@@ -84,7 +84,7 @@ Partial Public Class IxtaTec
 
                 ' Company -1 with the Essentials id in the worker field marks this request form.
                 args.Empresa = -1
-                args.Trabajador = AppBase.gUsuario.EssentialsId
+                args.Trabajador = EssentialsId
 
                 Dim res As AppResult = Await CallFunction(args, _EnumAppFunctions.F017_ChangeUserPWD, False)
                 If res.IsError Then
