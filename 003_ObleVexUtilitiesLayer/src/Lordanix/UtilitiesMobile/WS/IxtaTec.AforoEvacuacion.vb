@@ -127,9 +127,11 @@ Partial Public Class IxtaTec
                                         i = i.Replace("<GrupoEvacuacion>", "").Replace("</GrupoEvacuacion>", "").Trim
                                         Dim values() As String = i.Split("|"c)
                                         If values.Length > 1 Then
-                                            If Code.AppBase.IsNumeric(values(0)) Then responseresult = New KeyValuePair(Of Integer, String)(CInt(values(0)), values(1))
+                                            If Code.AppBase.IsNumeric(values(0)) Then
+                                                responseresult = New KeyValuePair(Of Integer, String)(CInt(values(0)), values(1))
+                                                response.Add(responseresult)
+                                            End If
                                         End If
-                                        response.Add(responseresult)
                                     End If
                                 Catch ex As Exception
                                     Throw New WebserviceException("Err 03: " & ex.Message, ex, "GetGruposEvacuacion", Nothing)
@@ -162,6 +164,7 @@ Partial Public Class IxtaTec
             arguments.Datos = {CStr(EstadoNuevo), CStr(Aplicacion), CStr(usuario)}
 
             resultws = Await CallFunction(arguments, _EnumAppFunctions.F028_EvacuationChangeEstado, False)
+            If resultws.IsError Then Throw New WebserviceException(resultws.ResultString, "Evacuation_ChangeEstado", resultws)
 
         Catch ex2 As NotLoggedException
             Throw ex2
@@ -185,6 +188,7 @@ Partial Public Class IxtaTec
             arguments.Trabajador = Code.AppBase.EvacuationOf
 
             resultws = Await CallFunction(arguments, _EnumAppFunctions.F029_GetEvacuationChanges, False)
+            If resultws.IsError Then Throw New WebserviceException(resultws.ResultString, "Evacuation_GetEvacuationChanges", resultws)
             result = resultws.ResultString
             If Not String.IsNullOrWhiteSpace(result) Then
                 Try
