@@ -232,7 +232,9 @@ Namespace Lordanix.UtilitiesMobile.WS
                 args.Trabajador = itm_gasto.TrabajadorId
                 args.Datos = {CompressionUtilities.ZipCompress_NoBase64(itm_gasto.ToSerializedString())}
                 Dim res_ As AppResult = Await CallFunction(args, _EnumAppFunctions.F053_Viajes_SetGasto, False)
-
+                If (res_.IsError) Then
+                    Throw New Exception(res_.ResultString)
+                End If
             Catch eNL As NotLoggedException
                 Throw eNL
             Catch ex As Exception
