@@ -30,9 +30,9 @@ Partial Public Class IxtaTec : Implements IDisposable
             End If
 
             Dim Res As AppResult = Await CallFunction(AppArgs, _EnumAppFunctions.F055_Viajes_SendFile, False)
-            ' A failed chunk leaves Result unchanged, and the loop still goes on to send the next
-            ' chunk.
-            If Res.IsError = False Then Result = Res.ResultString
+            ' A failed chunk raises an error, and no further chunks are sent.
+            If Res.IsError Then Throw New WebserviceException(Res.ResultString, NameOf(Viajes_sendFile), Res)
+            Result = Res.ResultString
         Loop
         Return Result
     End Function
