@@ -130,8 +130,8 @@ Partial Public Class IxtaTec
                                         oMarcs = New Project_Marcaje
                                         oMarcs.FromSerialized(Item)
 
+                                        oRet.Add(oMarcs)
                                     End If
-                                    oRet.Add(oMarcs)
                                 Catch ex As Exception
                                     Dim s = "Err 03: " & ex.Message
                                 End Try
@@ -204,8 +204,8 @@ Partial Public Class IxtaTec
                                         oMarcs = New Project_Marcaje
                                         oMarcs.FromSerialized(Item)
 
+                                        oRet.Add(oMarcs)
                                     End If
-                                    oRet.Add(oMarcs)
                                 Catch ex As Exception
                                     Dim s = "Err 03: " & ex.Message
                                 End Try
