@@ -57,6 +57,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                         End If
                     Catch ex As Exception
                         Dim msgError As String = "Err 02: " & ex.Message
+                        Throw
                     End Try
                 End If
             Catch ex2 As NotLoggedException
