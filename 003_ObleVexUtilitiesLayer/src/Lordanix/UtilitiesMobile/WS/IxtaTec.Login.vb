@@ -113,7 +113,7 @@ Partial Public Class IxtaTec
                     End If
 
 
-                    If (args.Length > 8) Then
+                    If (args.Length > 8 AndAlso AppBase.gUsuario IsNot Nothing) Then
                         Try
                             AppBase.gUsuario.IsSupervisor = (args(8) = "1")
                         Catch ex As Exception
@@ -199,7 +199,7 @@ Partial Public Class IxtaTec
 
                             End If
                         Catch
-                            AppBase.HostSignal = String.Empty
+                            AppBase.FiltroIncidencias = New List(Of Integer)
                         End Try
                     End If
 
@@ -235,7 +235,7 @@ Partial Public Class IxtaTec
 
                     If (args.Length > 20 AndAlso AppBase.IsNumeric(args(20))) Then AppBase.ModoEvacuacionOnline = (CInt(args(20)) = 1)
 
-                    If (args.Length > 21) Then AppBase.gUsuario.SupervisorIsNivelZero = (args(21) = "1")
+                    If (args.Length > 21 AndAlso AppBase.gUsuario IsNot Nothing) Then AppBase.gUsuario.SupervisorIsNivelZero = (args(21) = "1")
 
                     If (AppBase.gUsuario Is Nothing) Then
                         AppBase.TrabajadorSeleccionado = Nothing
@@ -294,9 +294,9 @@ Partial Public Class IxtaTec
 
         End If
 
-        ' LoggedIn depends only on gUsuario. A numeric result code does not touch gUsuario here,
-        ' so the flag reflects whatever an earlier login left.
-        AppBase.LoggedIn = (AppBase.gUsuario IsNot Nothing)
+        ' LoggedIn requires a correct result and a user profile. A numeric result code does not
+        ' touch gUsuario here.
+        AppBase.LoggedIn = (resultado = ResultadosLogin.Correcto AndAlso AppBase.gUsuario IsNot Nothing)
 
         If (AppBase.LoggedIn) Then
             _login = usuario
