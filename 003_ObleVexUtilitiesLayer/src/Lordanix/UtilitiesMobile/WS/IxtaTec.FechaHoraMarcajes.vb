@@ -97,8 +97,7 @@ Partial Public Class IxtaTec
                 _Ret = Await CallFunction(_Args, _EnumAppFunctions.F002_GetMarcajes, False)
             End If
 
-            ' Everything except NotLoggedException is caught below, so a server error ends with
-            ' the incidence pass and returns whatever was parsed.
+            ' A server error is raised here and the handler below passes it on to the caller.
             If _Ret.IsError Then Throw New WebserviceException(_Ret.ResultString, "GetMarcajes", _Ret)
 
             strDatos = _Ret.ResultString
@@ -178,6 +177,7 @@ Partial Public Class IxtaTec
             Throw wsex
         Catch ex As Exception
             _Msg = "Err 01: " & ex.Message
+            Throw
         End Try
 
         ' A null incidence list counts as empty, so each record's Incidencia stays Nothing when
