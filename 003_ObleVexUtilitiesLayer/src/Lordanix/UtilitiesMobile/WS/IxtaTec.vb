@@ -247,6 +247,8 @@ Namespace Lordanix.UtilitiesMobile.WS
                 End If
             Catch noLog As NotLoggedException
                 Throw noLog
+            Catch wsEx As WebserviceException
+                Throw
             Catch ex As Exception
                 Throw New WebserviceException(ex.Message, ex, "Notes_GetFromSupervisor", Nothing)
             End Try
