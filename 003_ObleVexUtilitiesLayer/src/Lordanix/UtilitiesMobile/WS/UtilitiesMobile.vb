@@ -199,7 +199,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                 ' Pipe-separated fields in this order: user id, SupervisoresOf, nivel-zero flag,
                 ' direct-accept flag, Empresa, Trabajador, Username. Flags are sent as "1" or "0".
                 ' Adding or reordering fields changes what each position means to the receiver.
-                oArgs.Trabajador = $"{Id}|{gUsuario.SupervisoresOf}|{If(gUsuario.SupervisorIsNivelZero, "1", "0")}|{If(gUsuario.DirectAccept, "1", "0")}|{gUsuario.Empresa}|{gUsuario.Trabajador}|{gUsuario.Username}"
+                oArgs.Trabajador = $"{Id}|{gUsuario?.SupervisoresOf}|{If(gUsuario IsNot Nothing AndAlso gUsuario.SupervisorIsNivelZero, "1", "0")}|{If(gUsuario IsNot Nothing AndAlso gUsuario.DirectAccept, "1", "0")}|{gUsuario?.Empresa}|{gUsuario?.Trabajador}|{gUsuario?.Username}"
                 oRes = Await CallFunction(oArgs, _EnumAppFunctions.F112_SOL_DelMarcaje)
                 If oRes.IsError Then
                     Throw New WebserviceException(oRes.ResultString, "Propuestas_DelMarcaje", oRes)
