@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.Threading.Tasks
 
 Namespace Lordanix.UtilitiesMobile
 
@@ -18,12 +19,20 @@ Public Class WebRequestUtilities
             Dim asyncResult As IAsyncResult = request.BeginGetResponse(Nothing, Nothing)
 
             'Check for timeout
-            asyncResult.AsyncWaitHandle.WaitOne(30000)
+            Dim responseTask = Task.Factory.FromAsync(Of WebResponse)(asyncResult, AddressOf request.EndGetResponse)
+            If Await Task.WhenAny(responseTask, Task.Delay(30000)) IsNot responseTask Then
+                request.Abort()
+                Throw New TimeoutException("Tiempo de espera agotado.")
+            End If
 
-            Dim response = DirectCast(request.EndGetResponse(asyncResult), HttpWebResponse)
-            Dim responseStream As Stream = response.GetResponseStream()
-            responseString = Await New StreamReader(responseStream).ReadToEndAsync()
-            Await responseStream.FlushAsync()
+            Using response = DirectCast(Await responseTask, HttpWebResponse)
+                Using responseStream As Stream = response.GetResponseStream()
+                    Using reader As New StreamReader(responseStream)
+                        responseString = Await reader.ReadToEndAsync()
+                        Await responseStream.FlushAsync()
+                    End Using
+                End Using
+            End Using
         Catch ex As Exception
             Throw New Exception("Error obteniendo el url. " & ex.Message, ex)
         End Try
