@@ -14,7 +14,8 @@ Imports ObleVex.UtilitiesLayer.Code
 ''' </summary>
 Public Class RestConn
     ''' <summary>
-    ''' This value is shared by all callers and is replaced after every non-200 response.
+    ''' This value is shared by all callers. After a non-200 response it is replaced by the token
+    ''' that a successful authentication returns.
     ''' </summary>
     Public Shared Property LastToken As String
 
@@ -39,13 +40,14 @@ Public Class RestConn
 
             Dim client As RestClient = New RestClient(url)
 
-            ' A wrapped value such as ["abc"] becomes abc. When str is not blank, it must have
-            ' at least two characters for Substring(0, 2).
-            If Not String.IsNullOrWhiteSpace(str) AndAlso str.Substring(0, 2) = "[""" Then strJson = str.Trim(""""c, "["c, "]"c)
+            ' A wrapped value such as ["abc"] becomes abc. Values that do not start with [" are
+            ' left as they are.
+            If Not String.IsNullOrWhiteSpace(str) AndAlso str.StartsWith("[""", StringComparison.Ordinal) Then strJson = str.Trim(""""c, "["c, "]"c)
 
             ' For login, the unwrapped value is appended to the URL. Any POST body still
             ' carries the original str.
             If url.Contains("api/app/login?str=") Then
+                client.Dispose()
                 client = New RestClient(url & strJson)
             End If
 
@@ -84,6 +86,7 @@ Public Class RestConn
                 Dim strHost As String = AppBase.HostWS
                 If Not strHost.StartsWith("http") Then strHost = "https://" & AppBase.HostWS
 
+                client.Dispose()
                 client = New RestClient(strHost & "/api/login/authenticate")
 
                 request = New RestRequest() With {.Method = Method.Post}
@@ -103,7 +106,7 @@ Public Class RestConn
                     strToken = strToken.Substring(1, strToken.Length - 2)
                 End If
 
-                LastToken = strToken
+                If response.StatusCode = HttpStatusCode.OK Then LastToken = strToken
 
                 ' The count goes from 0 to 1 after the first failure, which allows exactly one
                 ' retry. A second failure ends the loop at 2.
@@ -112,6 +115,7 @@ Public Class RestConn
                 ' Success ends the loop at once.
                 Intento = 2
             End If
+            client.Dispose()
         Loop While Intento <= 1
 
         Return Ret
