@@ -24,14 +24,15 @@ Namespace Structures
                 Dim result As SKBitmap = New SKBitmap(img.Height, img.Width)
 
                 Using surface As SKCanvas = New SKCanvas(result)
-                    surface.Translate(img.Width, 0)
-                    surface.RotateDegrees(45)
+                    surface.Translate(img.Height, 0)
+                    surface.RotateDegrees(90)
                     surface.DrawBitmap(img, 0, 0)
                 End Using
                 ' Set through the field so the unscaled bitmap is not encoded; ReduceImage assigns
                 ' through the property and refreshes ImageBase64 once.
                 _img = result
                 ReduceImage()
+                result.Dispose()
             End If
 
         End Sub
@@ -67,11 +68,12 @@ Namespace Structures
         End Sub
         Private Sub _toBase64()
             ' JPEG quality 80 of 100.
-            Dim data As SKData = img.Encode(SKEncodedImageFormat.Jpeg, 80)
             Dim Bytes() As Byte
-            Using memStream As New IO.MemoryStream()
-                data.SaveTo(memStream)
-                Bytes = memStream.ToArray()
+            Using data As SKData = img.Encode(SKEncodedImageFormat.Jpeg, 80)
+                Using memStream As New IO.MemoryStream()
+                    data.SaveTo(memStream)
+                    Bytes = memStream.ToArray()
+                End Using
             End Using
             ImageBase64 = Convert.ToBase64String(Bytes)
         End Sub
