@@ -72,6 +72,7 @@ Public Class Recurso
                     Observaciones = PartesString(3)
                     ZonaId = CInt(PartesString(4))
                     RecursoTipoId = CInt(PartesString(5))
+                    RecursoGrupoId = CInt(PartesString(6))
                 Catch ex As Exception
                     MyUtilities.AddError(ex)
                 End Try
@@ -143,7 +144,7 @@ Public Class Recurso_Tipo
         If strSerialized.Contains("|") = False Then Exit Sub
         Dim PartesString() As String = strSerialized.Split(New Char() {"|"c})
         Try
-            RecursoGrupoId = CInt(0)
+            RecursoGrupoId = CInt(PartesString(0))
             TipoId = CInt(PartesString(1))
             Descripcion = PartesString(2)
             ' Rebuilds the colour from the three components written at positions 3 to 5.
