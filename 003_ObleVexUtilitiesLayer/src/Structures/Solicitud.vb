@@ -145,10 +145,10 @@ Public Class Solicitud
     Public ReadOnly Property DiasFaltanText As String
         Get
             Dim msg As String
-            ' ApplyDateStart must have a value, or .Value throws. CLng rounds to the nearest whole
-            ' number, with halves going to the even one. For example, 3.6 days gives 4, 2.5 gives
-            ' 2, and 0.4 gives 0.
-            Dim diasFalta As Long = CLng((ApplyDateStart.Value - DateTime.Now).TotalDays)
+            ' A blank ApplyDateStart counts as now, so it gives 0 days. CLng rounds to the nearest
+            ' whole number, with halves going to the even one. For example, 3.6 days gives 4, 2.5
+            ' gives 2, and 0.4 gives 0.
+            Dim diasFalta As Long = CLng((ApplyDateStart.GetValueOrDefault(DateTime.Now) - DateTime.Now).TotalDays)
 
             ' Any result of 0 or less, including a start less than half a day away, shows
             ' "Solicitud caducada".
@@ -166,7 +166,7 @@ Public Class Solicitud
     Public ReadOnly Property DiasFaltanColor As System.Drawing.Color
         Get
             Dim retColor As System.Drawing.Color
-            Dim diasFalta As Long = CLng((ApplyDateStart.Value - DateTime.Now).TotalDays)
+            Dim diasFalta As Long = CLng((ApplyDateStart.GetValueOrDefault(DateTime.Now) - DateTime.Now).TotalDays)
             If diasFalta > 0 AndAlso diasFalta < AppBase.SOL_WEB_SOLICITUD_MINDAYS Then
                 retColor = System.Drawing.Color.Black
             ElseIf diasFalta >= AppBase.SOL_WEB_SOLICITUD_MINDAYS Then
@@ -186,7 +186,7 @@ Public Class Solicitud
 
     Public ReadOnly Property MostrarRespuestaOk As Boolean
         Get
-            Dim diasFalta As Long = CLng((ApplyDateStart.Value - DateTime.Now).TotalDays)
+            Dim diasFalta As Long = CLng((ApplyDateStart.GetValueOrDefault(DateTime.Now) - DateTime.Now).TotalDays)
             ' Accept is hidden for cancelled or already accepted requests. Once the start date has
             ' passed, it is shown only if SOL_WEB_SOLICITUD_EDITEXPIRED allows it.
             Dim retOk As Boolean = Me.Estado <> Solicitud.Estado_Solicitud.Anulada AndAlso Me.Estado <> Solicitud.Estado_Solicitud.Aceptada
@@ -200,7 +200,7 @@ Public Class Solicitud
 
     Public ReadOnly Property MostrarRespuestaCancel As Boolean
         Get
-            Dim diasFalta As Long = CLng((ApplyDateStart.Value - DateTime.Now).TotalDays)
+            Dim diasFalta As Long = CLng((ApplyDateStart.GetValueOrDefault(DateTime.Now) - DateTime.Now).TotalDays)
             ' Same rule as MostrarRespuestaOk, but it excludes cancelled or rejected requests.
             Dim retOk As Boolean = Me.Estado <> Solicitud.Estado_Solicitud.Anulada AndAlso Me.Estado <> Solicitud.Estado_Solicitud.Rechazada
 
