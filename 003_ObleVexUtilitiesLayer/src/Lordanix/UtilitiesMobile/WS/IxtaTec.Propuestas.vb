@@ -191,9 +191,8 @@ Partial Public Class IxtaTec
 
 
       Dim resultadoTrozo = Await CallFunction(argsTrozo, _EnumAppFunctions.F111_SOL_UploadFile, False)
-      If resultadoTrozo.IsError = False Then
-        str_Tmp = resultadoTrozo.ResultString
-      End If
+      If resultadoTrozo.IsError Then Throw New WebserviceException(resultadoTrozo.ResultString, NameOf(_sendFile), resultadoTrozo)
+      str_Tmp = resultadoTrozo.ResultString
     End While
 
     Return str_Tmp
