@@ -146,7 +146,7 @@ Partial Public Class IxtaTec
                     End If
 
                     ' Fields 12 and 13 are read together, so both must be present.
-                    If (args.Length > 13) Then
+                    If (args.Length > 13 AndAlso AppBase.gUsuario IsNot Nothing) Then
                         Try
                             AppBase.gUsuario.SupervisoresOf = args(12)
                             AppBase.gUsuario.SupervisorDirecto = (args(13) = "1")
@@ -155,7 +155,7 @@ Partial Public Class IxtaTec
                         End Try
                     End If
 
-                    If (args.Length > 14) Then
+                    If (args.Length > 14 AndAlso AppBase.gUsuario IsNot Nothing) Then
                         Try
                             AppBase.gUsuario.DirectAccept = (args(14) = "1")
                         Catch ex As Exception
