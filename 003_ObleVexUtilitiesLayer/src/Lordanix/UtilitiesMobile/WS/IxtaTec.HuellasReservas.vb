@@ -114,8 +114,7 @@ Partial Public Class IxtaTec
                 strDatos = oResultApp.ResultString
 
                 If Not String.IsNullOrWhiteSpace(strDatos) Then
-                    ' If decompression fails, the method returns the lists filled so far instead
-                    ' of throwing.
+                    ' If decompression fails, the error is passed on to the caller.
                     Try
                         strDatos = CompressionUtilities.ZipDeCompress_NoBase64(strDatos)
 
@@ -175,6 +174,7 @@ Partial Public Class IxtaTec
                         End If
                     Catch ex As Exception
                         Dim mErr As String = "Err 02: " & ex.Message
+                        Throw
                     End Try
                 End If
             End If
@@ -244,6 +244,7 @@ Partial Public Class IxtaTec
                         End If
                     Catch ex As Exception
                         Dim mErr As String = "Err 02: " & ex.Message
+                        Throw
                     End Try
                 End If
             End If
@@ -310,6 +311,7 @@ Partial Public Class IxtaTec
                         End If
                     Catch ex As Exception
                         Dim mErr As String = "Err 02: " & ex.Message
+                        Throw
                     End Try
                 End If
             End If
