@@ -19,7 +19,7 @@ Namespace Structures
                 _toBase64()
             End Set
         End Property
-        Sub Rotar45()
+        Sub Rotar90()
             If img IsNot Nothing Then
                 Dim result As SKBitmap = New SKBitmap(img.Height, img.Width)
 

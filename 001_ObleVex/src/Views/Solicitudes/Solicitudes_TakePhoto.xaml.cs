@@ -91,7 +91,7 @@ namespace ObleVex.Views.Solicitudes
             {
                 if (last != null)
                 {
-                    last.Rotar45();
+                    last.Rotar90();
                     // A new Source is assigned after rotating so the image redraws from the
                     // rotated data.
                     img.Source = ImageSource.FromStream(() => new MemoryStream(Convert.FromBase64String(last.ImageBase64)));
