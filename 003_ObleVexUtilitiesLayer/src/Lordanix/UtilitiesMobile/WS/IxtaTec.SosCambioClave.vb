@@ -38,7 +38,7 @@ Partial Public Class IxtaTec
         Try
             ' Captures the new password before compression overwrites NewPWD, so _pass can later
             ' store the plain value.
-            Dim oldpass As String = NewPWD
+            Dim newPassPlain As String = NewPWD
             Dim args As New AppArguments
 
             ' Both passwords are required for every branch, and this is checked before any
@@ -90,7 +90,7 @@ Partial Public Class IxtaTec
                 If res.IsError Then
                     Throw New WebserviceException(res.ResultString, "ChangePWD", res)
                 End If
-                _pass = oldpass
+                _pass = newPassPlain
             Else
                 Throw New Exception("Parámetros incorrectos.02")
             End If
