@@ -91,7 +91,7 @@ Namespace Lordanix.UtilitiesMobile.WS
         ''' </summary>
         Private Function ResultStringToListSolicitudes(strResult As String, Optional ByRef errStr As String = "") As List(Of ObleVex.UtilitiesLayer.Structures.Solicitud)
             ResultStringToListSolicitudes = New List(Of ObleVex.UtilitiesLayer.Structures.Solicitud)
-            Dim orignResult As String = strResult
+            Dim originalResult As String = strResult
             Dim item As ObleVex.UtilitiesLayer.Structures.Solicitud
             Dim error_desc As String
             If Not String.IsNullOrWhiteSpace(strResult) Then
@@ -143,7 +143,7 @@ Namespace Lordanix.UtilitiesMobile.WS
                     End If
                 Else
                     ' Err 01 and Err 02 replace errStr, while the per-record errors add to it.
-                    errStr = " Err 02: " & orignResult
+                    errStr = " Err 02: " & originalResult
                 End If
             Else
                 errStr = " Err 01"
