@@ -58,7 +58,6 @@ Namespace Lordanix.UtilitiesMobile.WS
             Dim bindings As New BasicHttpBinding
             ' Replies larger than 10,000,000 bytes are rejected by the binding.
             bindings.MaxReceivedMessageSize = 10000000
-            Dim mybinding As BasicHttpBinding = bindings
 
             'Conectándonos al servicio WCF
             If Not url.ToLower.EndsWith("/mobile") AndAlso Not url.ToLower.EndsWith("/mobile/") Then
@@ -75,7 +74,7 @@ Namespace Lordanix.UtilitiesMobile.WS
             End If
 
             Dim _endpointAddress As New EndpointAddress(url)
-            Client = New ServiceMobileClient(mybinding, _endpointAddress)
+            Client = New ServiceMobileClient(bindings, _endpointAddress)
         End Sub
         Public Function DesConectar() As Boolean
             Try
