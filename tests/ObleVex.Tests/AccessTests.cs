@@ -85,6 +85,19 @@ public class AccessTests
         h.Phone.Tap("Ok");
         h.Expect("Operación OK");
         Assert.Contains("Comedor | 30/60", h.Screen);
+        // Text that is no whole number changes nothing, for either value.
+        h.Phone.Tap("7");
+        _ = h.Screen;
+        h.Phone.Type("1", "sesenta");
+        h.Phone.Tap("Ok");
+        h.Expect("No se ha realizado el cambio.");
+        _ = h.Screen;
+        h.Phone.Tap("6");
+        _ = h.Screen;
+        h.Phone.Type("1", "99999999999");
+        h.Phone.Tap("Ok");
+        h.Expect("No se ha realizado el cambio.");
+        Assert.Empty(h.Phone.Errors);
         lock (h.Store) Assert.Equal((30, 60), h.Store.Zones.Where(z => z.Name == "Comedor").Select(z => (z.Current, z.Max)).Single());
     }
 

@@ -33,16 +33,14 @@ namespace ObleVex.ViewModels
             DialogResultClass res = await AppPopups.InputBox_stringSiNo(string.Format(AppResources.AforoIntroduceValor, AppResources.AforoMax, AppResources.btnOK), AppResources.btnOK, "Cancelar", "El campo es obligatorio.", AppResources.AforoMax, "", true);
             if (res.Resultado == DialogResult.Yes)
             {
-                // A blank entry is reported as no change and nothing is sent.
-                if (String.IsNullOrWhiteSpace(res.Texto))
+                // A blank, non-numeric or out-of-range entry is reported as no change and nothing
+                // is sent.
+                if (!int.TryParse(res.Texto, out int xVal))
                 {
                     AppUtilities.Mensajes_Info("No se ha realizado el cambio.", "Info");
                 }
                 else
                 {
-                    // Non-numeric or out-of-range text throws here, and nothing in this method
-                    // catches it.
-                    int xVal = Convert.ToInt32(res.Texto);
                     bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.AforoMax, xVal);
 
                     if (isOk)
@@ -64,13 +62,12 @@ namespace ObleVex.ViewModels
             DialogResultClass res = await AppPopups.InputBox_stringSiNo(string.Format(AppResources.AforoIntroduceValor, AppResources.AforoActual, AppResources.btnOK), AppResources.btnOK, "Cancelar", "El campo es obligatorio.", AppResources.AforoActual, "", true);
             if (res.Resultado == DialogResult.Yes)
             {
-                if (String.IsNullOrWhiteSpace(res.Texto))
+                if (!int.TryParse(res.Texto, out int xVal))
                 {
                     AppUtilities.Mensajes_Info("No se ha realizado el cambio.", "Info");
                 }
                 else
                 {
-                    int xVal = Convert.ToInt32(res.Texto);
                     bool isOk = await AppUtilities.GetConnectedWS().SetAforoValue(AppBase.gUsuario.Empresa, AppBase.gUsuario.Trabajador, ZonaId, IxtaTec.AforoValueTypes.AforoActual, xVal);
 
                     if (isOk)
