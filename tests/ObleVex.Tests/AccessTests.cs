@@ -158,6 +158,11 @@ public class AccessTests
         h.Phone.Nfc("04A1B2C3");
         h.Expect("Punto leído correctamente");
         Assert.Contains("cboHorasPaso: (22:30) Parking", h.Screen);
+        // A send the guard cancels keeps the point, and the round goes on from it.
+        h.Phone.Tap("Enviar");
+        h.Phone.No();
+        Assert.Null(h.Dialog);
+        Assert.Contains("cboHorasPaso: (22:30) Parking", h.Screen);
 
         h.Phone.Type("txtComentario", "Todo correcto");
         h.Phone.Tap("Enviar");
@@ -170,6 +175,22 @@ public class AccessTests
             var last = h.Store.RoundCheckIns.Last();
             Assert.Equal(("Todo correcto", 41.3851), (last.Comment, double.Parse(last.Latitude)));
         }
+    }
+
+    // With the server out of reach when the page loads, a send fails on the page and the app goes on.
+    [Fact]
+    public void RoundPageWithoutItsServerStillHandlesASend()
+    {
+        using var h = new Harness();
+        StartNightRound(h);
+        h.Phone.Back();
+        h.StopServer();
+        h.Phone.Tap("Rondas");
+        h.Expect("Error al obtener los datos");
+        h.Phone.Tap("Enviar");
+        h.Expect("¿ Desea generar un marcaje");
+        Assert.Contains("al crear el marcaje", h.Screen);
+        Assert.Empty(h.Phone.Errors);
     }
 
     [Fact]

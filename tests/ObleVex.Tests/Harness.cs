@@ -125,6 +125,9 @@ public sealed class Harness : IDisposable
         if (Page is LoginPage) throw new XunitException($"Login as {user} failed; the screen is:\n{Screen}");
     }
 
+    /// <summary>Stops the server, as when it goes out of reach.</summary>
+    public void StopServer() => server.StopAsync().GetAwaiter().GetResult();
+
     public void Dispose()
     {
         Phone.Dispose();

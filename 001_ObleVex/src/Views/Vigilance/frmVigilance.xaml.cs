@@ -427,15 +427,12 @@ namespace ObleVex.Views.Vigilance
 
             // Coordinates are sent only when GPS is an active type in the configuration; otherwise
             // they stay null.
-            if (ConfigVigilance.IsActiveType(Ws_config_types.GPS))
+            if (ConfigVigilance?.IsActiveType(Ws_config_types.GPS) == true)
             {
                 await AppUtilities.Refresh_posicion();
                 marcaje.Latitud = AppBase.LastLatitud;
                 marcaje.Longitud = AppBase.LastLongitud;
             }
-
-            // Siguiente orden ...
-            AdvConfig.VIG_OrdenActual = AdvConfig.VIG_OrdenActual + 1;
 
             if (puntos == null)
             {
@@ -502,6 +499,8 @@ namespace ObleVex.Views.Vigilance
 
                             if (result.Key)
                             {
+                                // Siguiente orden ...
+                                AdvConfig.VIG_OrdenActual = AdvConfig.VIG_OrdenActual + 1;
                                 strErr += "1,";
                                 var list = AdvConfig.VIG_Marcajes;
                                 strErr += "2,";
