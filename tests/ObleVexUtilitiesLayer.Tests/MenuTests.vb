@@ -34,5 +34,7 @@ Public Class MenuTests
         Assert.Equal({100, 150, 200, 201, 400}, Ids("$INTROM$", "", False, True))
         Assert.Equal({100, 101, 150, 152, 110, 111, 200, 201, 103, 104, 400}, Ids("$PRE$$INTROM$$SOL$", "", True, True))
         Assert.Equal({100, 152}, Ids("$PRE$$INTROM$", "$100$$152$", True, True))
+        ' The reading button (152) has its own label, not the one of manual entry (150).
+        Assert.Equal({"btnIntroMarcajes", "btnIntroMarcajesSup"}, PrincipalButton.GetButtonsIntegrator("$INTROM$", "$150$$152$").Select(Function(b) b.Nombre))
     End Sub
 End Class

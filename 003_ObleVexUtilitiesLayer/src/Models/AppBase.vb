@@ -59,7 +59,7 @@ Public Class PrincipalButton
             If Modulos.Contains("$INTROM$") AndAlso AppBase.gUsuario.Empresa >= 0 AndAlso Not String.IsNullOrEmpty(AppBase.gUsuario.Trabajador) Then Res.Add(New PrincipalButton With {.Id = 150, .Grupo = "INTROM", .APP = "PRE", .Texto = "Introducción de Marcajes", .Nombre = "btnIntroMarcajes", .Imagen = "btn_marcajesAdd.png", .ColorFondo = ColorFromHex("#911844")})
         End If
         If String.IsNullOrWhiteSpace(Filtro) OrElse Filtro.Contains("$152$") Then
-            If Modulos.Contains("$INTROM$") AndAlso AppBase.gUsuario.IsSupervisor Then Res.Add(New PrincipalButton With {.Id = 152, .Grupo = "INTROM", .APP = "PRE", .Texto = "Lectura de Marcajes", .Nombre = "btnIntroMarcajes", .Imagen = "btn_rfid.png", .ColorFondo = ColorFromHex("#eb3c00")})
+            If Modulos.Contains("$INTROM$") AndAlso AppBase.gUsuario.IsSupervisor Then Res.Add(New PrincipalButton With {.Id = 152, .Grupo = "INTROM", .APP = "PRE", .Texto = "Lectura de Marcajes", .Nombre = "btnIntroMarcajesSup", .Imagen = "btn_rfid.png", .ColorFondo = ColorFromHex("#eb3c00")})
         End If
 
         Select Case AppBase.IntegratorTipoProg
