@@ -99,11 +99,13 @@ namespace ObleVex.ViewModels
             }
             else
             {
-                // Outside demo mode Recursos and RecursosFiltered are not set here, so Filtrar
-                // throws until they are assigned elsewhere.
+                // The resources come from the combined bookings call, as in ReservasVM.
                 IxtaTec ws = Code.AppUtilities.GetConnectedWS();
                 Zonas = await ws.Reservas_GetRecursoZonas(UtilitiesLayer.Code.AppBase.RecursoGrupoSelected.RecursoGrupoId);
                 Tipos = await ws.Reservas_GetRecursoTipo(UtilitiesLayer.Code.AppBase.RecursoGrupoSelected.RecursoGrupoId);
+                Recursos = (await ws.Reservas_GetReservasInfoAll(UtilitiesLayer.Code.AppBase.gUsuario.Empresa, UtilitiesLayer.Code.AppBase.gUsuario.Trabajador,
+                                                                 UtilitiesLayer.Code.AppBase.RecursoGrupoSelected.RecursoGrupoId)).oLista_Recursos;
+                RecursosFiltered = new ObservableCollection<Recurso>(Recursos);
             }
             // Only the date part of FechaSelected is used when building the booking times.
             FechaSelected = DateTime.Now;
