@@ -62,8 +62,8 @@ namespace ObleVex.ViewModels
 
         /// <summary>
         /// In demo mode all collections come from TEST data. Otherwise the service call's result is
-        /// not assigned here. On any exception the error is logged and Transitos is reset to an
-        /// empty list.
+        /// not assigned here. On any exception the error is logged and Transitos and
+        /// TransitosFiltered are reset to empty lists.
         /// </summary>
         public async Task GetDatosIni()
         {
@@ -85,6 +85,7 @@ namespace ObleVex.ViewModels
             {
                 await AppUtilities.AddLog(ex);
                 Transitos = new ObservableCollection<Transito>();
+                TransitosFiltered = new ObservableCollection<Transito>();
             }
 
             // Runs whether loading succeeded or failed.
@@ -110,7 +111,7 @@ namespace ObleVex.ViewModels
             
 
             // The existing TransitosFiltered instance is refilled in place, so it must already
-            // exist. GetDatosIni only assigns it in demo mode.
+            // exist. GetDatosIni assigns it in demo mode and after a failed load.
             this.TransitosFiltered.Clear();
             foreach (var item in lst)
             {
