@@ -100,11 +100,11 @@ namespace ObleVex.Views.Solicitudes
         }
 
         /// <summary>
-        /// Deselection raises this event with a null item, which throws on the Count access and
-        /// shows the error alert.
+        /// Deselection raises this event with a null item, which changes nothing.
         /// </summary>
         void LstSolicitudes_ItemSelected(object sender, SelectedItemChangedEventArgs e)
         {
+            if (e.SelectedItem == null) return;
             try
             {
                 Solicitud sol = (Solicitud)e.SelectedItem;

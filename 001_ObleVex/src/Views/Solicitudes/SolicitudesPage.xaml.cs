@@ -499,10 +499,11 @@ namespace ObleVex.Views.Solicitudes
         //-------------------------------------------------------------
         private void LstSolicitudes_ItemSelected(object sender, SelectedItemChangedEventArgs e)
         {
+            // A deselection (null item) changes nothing.
+            if (e.SelectedItem == null) return;
             try
             {
-                // The cast assumes that the selected item is a Solicitud. A null selection leads
-                // to a NullReferenceException, which the catch shows as an alert.
+                // The cast assumes that the selected item is a Solicitud.
                 var objSolicitud = (Solicitud)e.SelectedItem;
                 viewModel.SolicitudSelected = objSolicitud;
                 // Review mode drives the buttons from the request's own flags, and copying is
